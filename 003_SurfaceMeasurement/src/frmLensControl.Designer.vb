@@ -1,0 +1,4 @@
+Partial Class frmLensControl
+    Inherits frmFixedToolWindow
+
+End Class

@@ -1,0 +1,7 @@
+''' <summary>
+''' Adds no members of its own; everything comes from frmFixedToolWindow.
+''' </summary>
+Public Class frmLensControl
+    Inherits frmFixedToolWindow
+
+End Class
