@@ -12,7 +12,7 @@ namespace VelmeRel.Devices
 
 		protected static uint maxArgs;
 
-		protected uint _timeOut;
+		protected uint _timeOut = 1000u;
 
 		protected static uint commandBlockSize;
 
@@ -241,8 +241,7 @@ namespace VelmeRel.Devices
 			uint elapsed = 0u;
 			int status = 0;
 			// The wait is measured by counting sleeps, not by a clock. With a 250 ms retry rate
-			// and a 1000 ms timeout it polls about four times before giving up. If _timeOut is
-			// zero, the loop never runs and the method times out at once.
+			// and a 1000 ms timeout it polls about four times before giving up.
 			while (elapsed < _timeOut)
 			{
 				lock (_device)
@@ -258,7 +257,7 @@ namespace VelmeRel.Devices
 					{
 						// Zeroing the command block clears the failed command so the next call
 						// does not see the same error.
-						ModbusDevice.Write((short)0, new short[maxArgs]);
+						ModbusDevice.Write((short)0, new short[commandBlockSize]);
 						throw new global::System.NotSupportedException("PLC returned an error: command unsupported");
 					}
 					// Sleeping inside the lock holds off other register access for the whole wait.
@@ -268,7 +267,7 @@ namespace VelmeRel.Devices
 			}
 			// On timeout the block is cleared as well, and elapsed reports how many milliseconds
 			// were waited.
-			ModbusDevice.Write((short)0, new short[maxArgs]);
+			ModbusDevice.Write((short)0, new short[commandBlockSize]);
 			throw new global::System.TimeoutException("Timed out after " + elapsed.ToString() + " waiting for PLC to process previous command " + status.ToString() + ".");
 		}
 
