@@ -215,7 +215,7 @@ Public Class MimeliaRS
             mMutex.WaitOne()
             Try
                 ' True is written as 1 and False as 0.
-                mDevice.Settings.Set("knob.enable", Convert.ToInt32(Value))
+                mAxis.Settings.Set("knob.enable", Convert.ToInt32(Value))
             Finally
                 mMutex.ReleaseMutex()
             End Try
@@ -252,7 +252,7 @@ Public Class MimeliaRS
 
     Public Sub ShutDown()
         ' Does nothing if Init never completed.
-        If mInitialized Then mMimeliaConnection.Close()
+        If mInitialized Then mMimeliaConnection.Close() : mInitialized = False
     End Sub
 
     ''' <summary>

@@ -109,9 +109,8 @@ Public Class MimeliaXMCC
     Public Sub New(ByVal ComPort As String, ByVal BaudRate As BaudRateValue)
         mComPort = ComPort
         mMutex = New Mutex
-        ' The baud rate is mapped by member name, so every BaudRateValue name must also exist in
-        ' SerialIO.BaudRateValue, or Enum.Parse throws.
-        mPortSettings.BaudRate = [Enum].Parse(GetType(SerialIO.BaudRateValue), BaudRate.ToString)
+        ' The baud rate is mapped by member name: _115200 becomes SerialIO's br115200_bps.
+        mPortSettings.BaudRate = [Enum].Parse(GetType(SerialIO.BaudRateValue), "br" & BaudRate.ToString.TrimStart("_"c) & "_bps")
         mPortSettings.DataBits = SerialIO.DataBitsValue._8
         mPortSettings.FlowControl = IO.Ports.Handshake.None
         mPortSettings.Parity = IO.Ports.Parity.None

@@ -3,7 +3,7 @@ Imports VelmeRel.Timing
 Imports VelmeRel.Utility
 Imports System.Threading
 Imports VelmeRel.Algorithms
-Imports VelmeRel.MotionSystems.IMotionSystem
+Imports LimitValue = VelmeRel.MotionSystems.IMotionSystem.LimitValue
 
 ''' <summary>
 ''' Drives the stage through a MimeliaXMCC controller. Position, limit and motion state are read
@@ -182,7 +182,7 @@ Public Class MultiAxisMimelia
 
     Public ReadOnly Property HomingSequenceInProgress As Boolean Implements IMotionSystem.HomingSequenceInProgress
         Get
-            Throw New NotImplementedException
+            Return mHomingSequenceInProgress
         End Get
     End Property
 
@@ -258,9 +258,9 @@ Public Class MultiAxisMimelia
         myDelegate = AddressOf HomeSequence
         myExceptionToEvent = New ExceptionToEvent(myDelegate)
         AddHandler myExceptionToEvent.ExceptionRaised, AddressOf myExceptionToEvent_ExceptionRaised
-        ' Home returns at once. The outcome arrives as the HomingSequenceComplete or the
-        ' MotionAborted event.
-        t = New Thread(New ThreadStart(AddressOf HomeSequence))
+        ' Home returns at once. The outcome arrives as the HomingSequenceComplete, the
+        ' MotionAborted or, when the sequence fails, the ExceptionRaised event.
+        t = New Thread(New ThreadStart(AddressOf myExceptionToEvent.Execute))
         t.Start()
     End Sub
 
@@ -553,7 +553,7 @@ Public Class MultiAxisMimelia
 
     End Sub
     Public Sub AbortMotion() Implements IMotionSystem.AbortMotion
-        Throw New NotImplementedException
+        mAbortMotion = True
     End Sub
     ''' <summary>
     ''' MotionAbortedEvent is the delegate field VB declares for the MotionAborted event. It is

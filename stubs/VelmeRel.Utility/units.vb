@@ -1,7 +1,6 @@
 ' Stand-in for the maker's VelmeRel.Utility units of measure (not served by any registry): each unit
 ' knows its quantity and how to convert to that quantity's base unit, and is found by name, plural
 ' name or abbreviation.
-Imports System.Globalization
 
 Namespace VelmeRel.Utility
 
