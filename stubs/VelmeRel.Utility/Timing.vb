@@ -69,7 +69,7 @@ Namespace VelmeRel.Timing
             Try
                 RaiseEvent Tick()
             Catch ex As Exception
-                VelmeRel.Utility.LogFile.error("HiResTimer", "Tick handler failed: " & ex.Message)
+                Trace.WriteLine("HiResTimer: tick handler failed: " & ex.Message)
             End Try
         End Sub
     End Class

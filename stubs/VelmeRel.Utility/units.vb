@@ -65,8 +65,10 @@ Namespace VelmeRel.Utility
             ''' <summary>Finds Text among the names, plural names and abbreviations of Table, ignoring case.</summary>
             Protected Shared Function find(Of T As unit)(Table As T(), Text As String) As T
                 Dim key As String = If(Text, "").Trim()
+                Dim bare As String = key.TrimStart("°"c)
                 For Each u As T In Table
                     If String.Equals(u.mName, key, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(u.mPluralName, key, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(u.mAbbr, key, StringComparison.OrdinalIgnoreCase) Then Return u
+                    If bare <> "" AndAlso u.mAbbr.StartsWith("°") AndAlso String.Equals(u.mAbbr.TrimStart("°"c), bare, StringComparison.OrdinalIgnoreCase) Then Return u
                 Next
                 Throw New ArgumentException("Unknown unit: '" & Text & "'.")
             End Function
@@ -83,6 +85,15 @@ Namespace VelmeRel.Utility
             Public Overrides Function ToString() As String
                 Return mName
             End Function
+
+            Public Shared Operator =(a As unit, b As unit) As Boolean
+                If a Is Nothing OrElse b Is Nothing Then Return a Is b
+                Return a.Equals(b)
+            End Operator
+
+            Public Shared Operator <>(a As unit, b As unit) As Boolean
+                Return Not a = b
+            End Operator
         End Class
 
         ''' <summary>Units of length; the base unit is the metre.</summary>
@@ -183,6 +194,95 @@ Namespace VelmeRel.Utility
                 Return mTable(4)
             End Function
         End Class
+
+        ''' <summary>Units of temperature; the base unit is the kelvin.</summary>
+        Public Class temperature
+            Inherits unit
+
+            Private Shared ReadOnly mTable As temperature() = {
+                New temperature("none", "None", "", Double.NaN, 0),
+                New temperature("celsius", "Celsius", "°C", 1, 273.15),
+                New temperature("fahrenheit", "Fahrenheit", "°F", 5 / 9, 273.15 - 32 * 5 / 9),
+                New temperature("kelvin", "Kelvin", "K", 1, 0)}
+
+            Private Sub New(Name As String, PluralName As String, Abbr As String, Factor As Double, Offset As Double)
+                MyBase.New(Name, PluralName, Abbr, Factor, Offset)
+            End Sub
+
+            Public Sub New(Name As String)
+                MyBase.New(find(mTable, Name))
+            End Sub
+
+            Public Shared Function create(Name As String) As temperature
+                Return find(mTable, Name)
+            End Function
+
+            Public Shared Function none() As temperature
+                Return mTable(0)
+            End Function
+
+            Public Shared Function celsius() As temperature
+                Return mTable(1)
+            End Function
+
+            Public Shared Function fahrenheit() As temperature
+                Return mTable(2)
+            End Function
+
+            Public Shared Function kelvin() As temperature
+                Return mTable(3)
+            End Function
+        End Class
+
+        ''' <summary>Units of angle; the base unit is the radian.</summary>
+        Public Class angle
+            Inherits unit
+
+            Private Shared ReadOnly mTable As angle() = {
+                New angle("none", "None", "", Double.NaN),
+                New angle("degree", "Degrees", "°", Math.PI / 180),
+                New angle("radian", "Radians", "rad", 1)}
+
+            Private Sub New(Name As String, PluralName As String, Abbr As String, Factor As Double)
+                MyBase.New(Name, PluralName, Abbr, Factor)
+            End Sub
+
+            Public Sub New(Name As String)
+                MyBase.New(find(mTable, Name))
+            End Sub
+
+            Public Shared Function create(Name As String) As angle
+                Return find(mTable, Name)
+            End Function
+
+            Public Shared Function none() As angle
+                Return mTable(0)
+            End Function
+
+            Public Shared Function degree() As angle
+                Return mTable(1)
+            End Function
+
+            Public Shared Function radian() As angle
+                Return mTable(2)
+            End Function
+        End Class
+
+        ''' <summary>
+        ''' The unit of any quantity that Text names (name, plural name or abbreviation); an empty
+        ''' text or "none" gives the length none, the unit of a plain number.
+        ''' </summary>
+        Public Shared Function find_any(Text As String) As unit
+            Dim key As String = If(Text, "").Trim()
+            If key = "" OrElse String.Equals(key, "none", StringComparison.OrdinalIgnoreCase) Then Return length.none()
+            For Each finder As Func(Of String, unit) In New Func(Of String, unit)() {AddressOf length.create, AddressOf time.create, AddressOf temperature.create, AddressOf angle.create}
+                Try
+                    Return finder(key)
+                Catch ex As ArgumentException
+                End Try
+            Next
+            Throw New ArgumentException("Unknown unit: '" & Text & "'.")
+        End Function
 
     End Class
 

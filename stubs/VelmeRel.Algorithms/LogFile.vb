@@ -1,6 +1,6 @@
-' Stand-in for the maker's VelmeRel.Utility LogFile (not served by any registry): appends time-stamped
+' Stand-in for the maker's VelmeRel.Algorithms LogFile (not served by any registry): appends time-stamped
 ' info and error lines to the file given to init; before init, lines go to the trace listeners.
-Namespace VelmeRel.Utility
+Namespace VelmeRel.Algorithms
 
     Public NotInheritable Class LogFile
         Private Shared mPath As String
