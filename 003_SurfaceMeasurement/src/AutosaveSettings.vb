@@ -650,8 +650,8 @@ Partial Public Class AutosaveSettings
   ''' Stores a new zenvetra_recipe built from value, and Validate edits that stored one. At least one
   ''' ProfileAcq is required because validation iterates them.
   ''' </summary>
-  Public WriteOnly Property ZenvetraRecipeForValidation As zenvetra_recipe
-    Set(value As zenvetra_recipe)
+  Public WriteOnly Property AkxRecipeForValidation As akx_recipe
+    Set(value As akx_recipe)
       If value Is Nothing Then
         Throw New Exception("ZenvetraRecipeForValidation cannot be null.")
       End If
@@ -660,7 +660,7 @@ Partial Public Class AutosaveSettings
         Throw New Exception("ZenvetraRecipeForValidation must contain at least 1 ProfileAcq.")
       End If
 
-      mZenvetraRecipeForValidation = New zenvetra_recipe(value, AnalysisRecipeBase.CopyFilter.Everything)
+      mZenvetraRecipeForValidation = New akx_recipe(value, AnalysisRecipeBase.CopyFilter.Everything)
     End Set
   End Property
 
@@ -684,7 +684,7 @@ Partial Public Class AutosaveSettings
   End Property
 
   Private mTemplateVariables As List(Of String)
-  Private mZenvetraRecipeForValidation As zenvetra_recipe
+  Private mZenvetraRecipeForValidation As akx_recipe
   Private mAnalysisRecipeForValidation As AnalysisRecipe
   Private mOutputPath As String
   Private mMetadataTags As List(Of String)
@@ -1241,11 +1241,11 @@ Partial Public Class AutosaveSettings
 
     Dim outputlist As List(Of AnalysisRecipeBase.OutputFilename)
     If mThermalProfilerSupport Then
-      For Each recipe In mZenvetraRecipeForValidation.ProfileAcq
+      For Each recipe As AnalysisRecipe In mZenvetraRecipeForValidation.ProfileAcq
         ' Each ProfileAcq is left with exactly one output config, an OutputConfigZenvetraDisp,
         ' before names are generated.
         recipe.LocalOutputConfig.Clear()
-        recipe.LocalOutputConfig.Add(New OutputConfigZenvetraDisp)
+        recipe.LocalOutputConfig.Add(New OutputConfigAkxDisp)
       Next
       format = Regex.Replace(cmbFilenameTemplate.Text, "<ProfileSecondsAndTemp>", _
                              "<ProfileRuntime:D5>s(<TemperatureReading:F0>C)", RegexOptions.IgnoreCase)
@@ -1258,7 +1258,7 @@ Partial Public Class AutosaveSettings
       ' dummy is built before the Clear below, and the filenames are generated from dummy.
       Dim dummy As New AnalysisRecipe(mAnalysisRecipeForValidation, AnalysisRecipeBase.CopyFilter.Everything)
       mAnalysisRecipeForValidation.LocalOutputConfig.Clear()
-      mAnalysisRecipeForValidation.LocalOutputConfig.Add(New OutputConfigZenvetraDisp)
+      mAnalysisRecipeForValidation.LocalOutputConfig.Add(New OutputConfigAkxDisp)
       outputlist = dummy.GenerateOutputFilenames(fullpath & "\" & cmbFilenameTemplate.Text)
     End If
 

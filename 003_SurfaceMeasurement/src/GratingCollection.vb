@@ -35,15 +35,15 @@ Public Class GratingCollection
         Public Function Compare(ByVal x As Algorithms.Grating, ByVal y As Algorithms.Grating) As Integer Implements System.Collections.Generic.IComparer(Of Algorithms.Grating).Compare
             Select Case mSortBy
                 Case SortByValue.FringeHeight
-                    Return CInt(x.FringeHeight < y.FringeHeight)
+                    Return CInt(x.FringeHeight < y.FringeHeight) - CInt(x.FringeHeight > y.FringeHeight)
                 Case SortByValue.Frequency
-                    Return CInt(x.LineFrequency.val < y.LineFrequency.val)
+                    Return CInt(x.LineFrequency.val < y.LineFrequency.val) - CInt(x.LineFrequency.val > y.LineFrequency.val)
                 Case SortByValue.FringeValue
-                    Return CInt(x.FringeValue < y.FringeValue)
+                    Return CInt(x.FringeValue < y.FringeValue) - CInt(x.FringeValue > y.FringeValue)
                 Case SortByValue.Pitch
-                    Return CInt(x.Pitch < y.Pitch)
+                    Return CInt(x.Pitch < y.Pitch) - CInt(x.Pitch > y.Pitch)
                 Case SortByValue.SerialNumber
-                    Return CInt(x.SerialNumber < y.SerialNumber)
+                    Return CInt(x.SerialNumber < y.SerialNumber) - CInt(x.SerialNumber > y.SerialNumber)
             End Select
         End Function
     End Class
@@ -78,7 +78,7 @@ Public Class GratingCollection
     Public Sub Save(ByVal Filename As String)
         Dim TempGratingPropertySet As Utility.property_set
         Dim PropertySets As New List(Of Utility.property_set)
-        For Each item In Me
+        For Each item As Algorithms.Grating In Me
             TempGratingPropertySet = item.properties
             ' Each property set is named by the grating's serial number, which is the entry name
             ' Load reads back.
@@ -105,6 +105,18 @@ Public Class GratingCollection
         End Get
     End Property
 
+    ''' <summary>
+    ''' The list's own item at Index, readable and writable through the default property.
+    ''' </summary>
+    Default Public Shadows Property ItemWithSerialNumber(ByVal Index As Integer) As Algorithms.Grating
+        Get
+            Return MyBase.Item(Index)
+        End Get
+        Set(ByVal Value As Algorithms.Grating)
+            MyBase.Item(Index) = Value
+        End Set
+    End Property
+
     Public Shadows ReadOnly Property IndexWithSerialNumber(ByVal SerialNumber As String) As Integer
         Get
             SerialNumberToFind = SerialNumber
@@ -129,6 +141,8 @@ Public Class GratingCollection
                 Return MyBase.FindAll(New Predicate(Of Algorithms.Grating)(AddressOf FindItemDefinedByFrequency))
             Case Algorithms.Grating.GratingDefinition.Pitch
                 Return MyBase.FindAll(New Predicate(Of Algorithms.Grating)(AddressOf FindItemDefinedByPitch))
+            Case Algorithms.Grating.GratingDefinition.bySerialNum
+                Return MyBase.FindAll(Function(item) item.DefinedBy = Algorithms.Grating.GratingDefinition.bySerialNum)
         End Select
     End Function
 

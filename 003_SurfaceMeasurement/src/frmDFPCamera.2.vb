@@ -1,4 +1,5 @@
 Imports VelmeRel.Utility
+Imports SurfaceMeasurement.frmCamera
 
 Partial Public Class frmDFPCamera
     Inherits System.Windows.Forms.Form

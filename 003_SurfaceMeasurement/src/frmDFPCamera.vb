@@ -18,6 +18,7 @@ Imports System.Threading
 Imports Velmerel.StudioControls.DialogWindows
 Imports VelmeRel.TemperatureControllers
 Imports VelmeRel.Timing
+Imports SurfaceMeasurement.frmCamera
 
 #End Region
 

@@ -838,7 +838,7 @@ Public Class frmDICcameras
                 includeTargetDotInfo = Me.tsmiFrontIncludeTargetDotInfo.Checked
             End If
             ' roi.Data must be an akx_phase; its intensity is what frmDICimages receives.
-            Dim intensityData As Intensity16 = CType(roi.Data, VelmeRel.Algorithms.akx_phase).intensity
+            Dim intensityData As List(Of Intensity16) = CType(roi.Data, VelmeRel.Algorithms.akx_phase).intensity
             ' The exposure label text goes along with the image. It is "Camera Exposure Time"
             ' unless a ShutterSpeed property set it at startup.
             Dim F As New frmDICimages(filename, Me.tsslCameraIris.Text, intensityData, DriverMgr.singleton().drv_camera().DICCameraGroup, True, includeTargetDotInfo)

@@ -38,7 +38,7 @@ Partial Public Class frmDicCameraConfiguration
         If AvailableLensConfigurations Is Nothing OrElse AvailableLensConfigurations.Count = 0 Then
             Throw New Exception("AvailableLensConfigurations list cannot be null.")
         End If
-        For Each Configuration In AvailableLensConfigurations
+        For Each Configuration As VelmeRel.LensController.LensControllerConfiguration In AvailableLensConfigurations
             If String.IsNullOrWhiteSpace(Configuration.SourceFilename) Then
                 Throw New Exception("AvailableLensConfigurations must have a SourceFilename.")
             End If
@@ -270,7 +270,7 @@ Partial Public Class frmDicCameraConfiguration
         btnSwapFrontAndBack.Enabled = False
 
         Dim Details As String
-        For Each Configuration In mAvailableLensConfigurations
+        For Each Configuration As VelmeRel.LensController.LensControllerConfiguration In mAvailableLensConfigurations
             ' The layout is read from the radio buttons, not from CamConfiguration, so the
             ' matching button must already be checked before this is called. Click auto-checks it,
             ' and the setter checks it first.

@@ -99,7 +99,7 @@ Partial Public Class frmMain : Inherits System.Windows.Forms.Form
                         ' If the camera cannot connect, End stops the program at once. Code below
                         ' can therefore rely on mExternalInspectionWindow being set.
                         mExternalInspectionWindow = New frmIsmExternalCamera("acA4112-20um")
-                    Catch exc As VelmeRel.Algorithms.PylonCamera.CameraNotConnectedException
+                    Catch exc As PylonCamera.CameraNotConnectedException
                         LogFile.info("SurfaceMeasurement", "ISM Initialization Failure - cannot connect to the external inspection camera 'acA4112-20um'.")
                         MessageBox.Show("Cannot connect to the external inspection camera." + ControlChars.Lf + "Surface Measurement will now close.", "ISM Initialization Failure", MessageBoxButtons.OK, MessageBoxIcon.Error)
                         End

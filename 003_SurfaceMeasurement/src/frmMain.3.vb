@@ -218,7 +218,7 @@ Partial Public Class frmMain
     ''' </summary>
     Private Sub SingleAxisMisumi_HomeSequenceComplete(sender As Object)
         'This event happens on a background thread; this routine causes a synchronous task to execute on the GUI thread.
-        Me.Invoke(New Delegate5(AddressOf SingleAxisMisumi_HomeSequenceComplete_Handler), New Object() {sender})
+        Me.Invoke(New SenderDelegate(AddressOf SingleAxisMisumi_HomeSequenceComplete_Handler), New Object() {sender})
     End Sub
     Private Sub SingleAxisMisumi_HomeSequenceComplete_Handler(sender As Object)
         ' Unsubscribed first, so a later homing sequence does not repeat the return-to-start step

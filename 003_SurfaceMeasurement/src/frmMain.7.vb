@@ -1,4 +1,5 @@
 Imports VelmeRel.Engine
+Imports SurfaceMeasurement.Globals
 Imports VelmeRel.Engine.Drivers
 Imports VelmeRel.AtalasoftSupport.VB6XfrmSupport
 Imports VelmeRel.Recipe
@@ -190,7 +191,7 @@ Partial Public Class frmMain
 
         ' COP mode loads no simulated file. The other simulation modes take the next file from the
         ' source folder and only warn when none can be loaded.
-        If (mySimulationSettings IsNot Nothing) AndAlso (mySimulationSettings.Mode <> frmSimulationSettings.SourceMode.COP) Then
+        If (mySimulationSettings IsNot Nothing) AndAlso (mySimulationSettings.Mode <> frmSimulationSettings.ModeValue.Folder) Then
             Dim ImageFile As String = mySimulationSettings.NextSourceFile
             If String.IsNullOrWhiteSpace(ImageFile) Then
                 MessageBox.Show("A new source file could not be loaded from the current 'Camera Source Folder'.", "Acquisition Warning", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -232,7 +233,7 @@ Partial Public Class frmMain
         Else
             ' The first recipe whose gauge summary is FAIL marks the wafer failed and ends the
             ' scan. An empty IsmRecipeResults leaves the wafer passing.
-            For Each A As AnalysisRecipe In SurfaceMeasurement.Singleton.IsmRecipeResults
+            For Each A As AnalysisRecipe In Globals.Singleton.IsmRecipeResults
                 If (CType(A, AnalysisRecipeBase)).GaugeResultSummary = GaugeResultSummaryValue.FAIL Then
                     InternalInspectionFailed = True
                     AnyGaugeFailedResults = True
@@ -242,7 +243,7 @@ Partial Public Class frmMain
         End If
         ' In AutoMode a failure is reported straight to the handler. Otherwise a failed wafer
         ' waits for the operator's decision in the wafer failed dialog.
-        If SurfaceMeasurement.Singleton.CurrentIsmSettings.AutoMode Then
+        If Globals.Singleton.CurrentIsmSettings.AutoMode Then
             Dim NetworkResultsMessage As String
 
             If AnyGaugeFailedResults Then

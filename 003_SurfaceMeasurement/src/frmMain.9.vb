@@ -145,7 +145,7 @@ Partial Public Class frmMain
     ''' The main menu stays disabled for as long as the profiler reports it is running.
     ''' </summary>
     Private Sub ThermalProfiler_STATE_CHANGED_Handler(e As EventProfilerStateChanged)
-        EnableMainMenu(Not ThermalProfiler.singleton.IsRunning)
+        EnableMainMenu(Not Engine.ThermalProfiler.singleton.IsRunning)
 
         Select Case AnalysisEngine.singleton().Equipment
             Case Engine.AnalysisEngine.Equipment_t.PAX1000TSM_THERMAL,
@@ -697,7 +697,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub OpenAboutWindow()
-        Dim aboutBox As IfrmSplash
+        Dim aboutBox As VelmeRel.Utility.IfrmSplash
         aboutBox = New VelmeRel.Utility.frmSplash(FormBorderStyle.FixedDialog, Me)
         Dim appVersion As Version = [Assembly].GetExecutingAssembly.GetName.Version
         aboutBox.Application = Me.Text

@@ -6,6 +6,7 @@ Imports VelmeRel.Engine
 Imports System.Math
 Imports VelmeRel.ThermalProfile
 Imports ZedGraph
+Imports Label = System.Windows.Forms.Label
 Imports VelmeRel.Recipe
 Imports VelmeRel.Controls
 Imports VelmeRel.DFP

@@ -35,18 +35,18 @@ Partial Public Class frmThermalProfiler
     ''' <summary>
     ''' The recipe currently associated with the client application.
     ''' </summary>
-    Public Property Recipe() As VelmeRel.Recipe.zenvetra_recipe
-        Set(ByVal value As VelmeRel.Recipe.zenvetra_recipe)
+    Public Property Recipe() As VelmeRel.Recipe.akx_recipe
+        Set(ByVal value As VelmeRel.Recipe.akx_recipe)
             ' Null is rejected, and so is a recipe whose region definitions differ between
             ' temperatures when element positions are ignored.
             If value Is Nothing Then
                 Throw New Exception("Recipe cannot be null")
-            ElseIf value.DifferentDescendants(AnalysisRecipeBase.CopyFilter.eNo_Element_Positions) Then
+            ElseIf value.DifferentDescendants(AnalysisRecipeBase.CopyFilter.NoElementPositions) Then
                 Throw New Exception("zenvetra_recipe contains different region definitions across temperatures.")
             Else
                 ' Setting a recipe equal to the current one, ignoring element positions, does
                 ' nothing, so the graph, table, viewer and tabs keep their state.
-                If mRecipe Is Nothing OrElse Not value.SameAs(mRecipe, AnalysisRecipeBase.CopyFilter.eNo_Element_Positions) Then
+                If mRecipe Is Nothing OrElse Not value.SameAs(mRecipe, AnalysisRecipeBase.CopyFilter.NoElementPositions) Then
                     Dim firstGauge As AnalysisGaugeDefinition = Nothing
                     ' Outside OnDemand mode both viewers get an empty gauge. In OnDemand mode they
                     ' get the first gauge of the first ROI or Group, then the first gauge of the
@@ -112,7 +112,7 @@ Partial Public Class frmThermalProfiler
                             ClearGraph()
                             ' The recipe must reach RecipeProcessor before ProcessedProfile is
                             ' read below, because the steps for the table and graph come from it.
-                            RecipeProcessor.singleton.ZenvetraRecipe = value
+                            RecipeProcessor.singleton.AkxRecipe = value
                             ' Cell (0,0) holds either the graph or the status label, so the graph
                             ' is swapped back in before it is loaded.
                             If TableLayoutPanel1.Controls.Item(0) IsNot ZedGraphControl1 Then
@@ -137,7 +137,7 @@ Partial Public Class frmThermalProfiler
                                 Select Case AnalysisEngine.singleton.BasePlatform
                                     Case VelmeRel.Engine.AnalysisEngine.Equipment_t.TP_AXP2, VelmeRel.Engine.AnalysisEngine.Equipment_t.TP_AXP2M, VelmeRel.Engine.AnalysisEngine.Equipment_t.TP_CKT_1L
                                     Case Else
-                                        If mAutomatedProfileActions.Contains(VelmeRel.ThermalProfile.Utility.AutomatedActionValue.eOutputLimit) Then
+                                        If mAutomatedProfileActions.Contains(VelmeRel.ThermalProfile.Utility.AutomatedActionValue.Setup_Temperature_Controller_Power_Output_Limit_Per_Profile) Then
                                             tsslPowerOutputLimit.Text = "Power Output Limit: PER PROFILE"
                                         Else
                                             tsslPowerOutputLimit.Text = "Power Output Limit: " & UserConfiguration.Singleton.PowerOutputLimit
@@ -146,7 +146,7 @@ Partial Public Class frmThermalProfiler
                             End If
                             tsslErrorBand.Enabled = False
 
-                            If mAutomatedProfileActions.Contains(VelmeRel.ThermalProfile.Utility.AutomatedActionValue.eControlCriteria) Then
+                            If mAutomatedProfileActions.Contains(VelmeRel.ThermalProfile.Utility.AutomatedActionValue.Setup_Error_Band) Then
                                 tsslErrorBand.Text = "Error Band: PER PROFILE"
                             Else
                                 ' Control criteria values other than these two leave the error
@@ -176,7 +176,7 @@ Partial Public Class frmThermalProfiler
 
                     ' Stored with the same element-position filter used by the comparisons above,
                     ' so the next SameAs check compares like with like.
-                    mRecipe = New zenvetra_recipe(value, AnalysisRecipeBase.CopyFilter.eNo_Element_Positions) ' copy
+                    mRecipe = New akx_recipe(value, AnalysisRecipeBase.CopyFilter.NoElementPositions) ' copy
 
                     ' SourceSize is taken from the camera before the viewer receives the OnDemand
                     ' recipe.
@@ -253,9 +253,9 @@ Partial Public Class frmThermalProfiler
         ' Profiles that already raise, lower or return are refused, so this cannot run twice on
         ' the same profile.
         If Profile.ProfileActions.Where(Function(aProfileAction As VelmeRel.ThermalProfile.ProfileAction) _
-                                        aProfileAction.Action = ProfileActionValue.eLower Or _
-                                        aProfileAction.Action = ProfileActionValue.eRaise Or _
-                                        aProfileAction.Action = ProfileActionValue.eReturn).Any Then
+                                        aProfileAction.Action = ProfileActionValue.LowerSearchArea Or _
+                                        aProfileAction.Action = ProfileActionValue.RaiseSearchArea Or _
+                                        aProfileAction.Action = ProfileActionValue.ReturnSearchArea).Any Then
             Throw New Exception("Profile already contains Raise / Lower / Return actions and cannot be modified.")
         Else
             If LowerDistance Is Nothing Then
@@ -269,26 +269,26 @@ Partial Public Class frmThermalProfiler
                 Dim NewProfileActions As New VelmeRel.ThermalProfile.ProfileActionList(Profile.ProfileActions)
                 ' add the lower at zero if there is no move at zero
                 If Not NewProfileActions.Where(Function(aProfileAction As VelmeRel.ThermalProfile.ProfileAction) _
-                                                     aProfileAction.Action = ProfileActionValue.eMove And _
+                                                     aProfileAction.Action = ProfileActionValue.MoveSearchArea And _
                                                      aProfileAction._Step = 0).Any Then
                     ' When the profile has no moves, this lower is dropped, because the original
                     ' profile is returned below.
-                    NewProfileActions.Add(New VelmeRel.ThermalProfile.ProfileAction(0, ProfileActionValue.eLower, New VelmeRel.Utility.Single_w_unit(LowerDistance.ToString())))
+                    NewProfileActions.Add(New VelmeRel.ThermalProfile.ProfileAction(0, ProfileActionValue.LowerSearchArea, New VelmeRel.Utility.Single_w_unit(LowerDistance.ToString())))
                 End If
 
                 ' find all moves, add a return and a lower for each
                 Dim ProfileMoves = Profile.ProfileActions.Where(Function(aProfileAction As VelmeRel.ThermalProfile.ProfileAction) _
-                                                                    aProfileAction.Action = ProfileActionValue.eMove)
+                                                                    aProfileAction.Action = ProfileActionValue.MoveSearchArea)
 
                 If ProfileMoves.Any Then
                     ' Example: moves at steps 3 and 10 with a last point at step 10 add a return
                     ' at 3, a lower at 3 and a return at 10, but no lower at 10.
                     For Each tMoveStep In ProfileMoves ' add return for each move
-                        NewProfileActions.Add(New VelmeRel.ThermalProfile.ProfileAction(tMoveStep._Step, ProfileActionValue.eReturn))
+                        NewProfileActions.Add(New VelmeRel.ThermalProfile.ProfileAction(tMoveStep._Step, ProfileActionValue.ReturnSearchArea))
                         ' Uses the last point in the list as the end of the profile, while
                         ' LastStep below uses the largest step. An empty point list throws here.
                         If (tMoveStep._Step < Profile.Points(Profile.Points.Count - 1)._Step) Then ' only add lower if move step is not at end of profile
-                            NewProfileActions.Add(New VelmeRel.ThermalProfile.ProfileAction(tMoveStep._Step, ProfileActionValue.eLower, New VelmeRel.Utility.Single_w_unit(LowerDistance.ToString())))
+                            NewProfileActions.Add(New VelmeRel.ThermalProfile.ProfileAction(tMoveStep._Step, ProfileActionValue.LowerSearchArea, New VelmeRel.Utility.Single_w_unit(LowerDistance.ToString())))
                         End If
                     Next
 
@@ -296,8 +296,8 @@ Partial Public Class frmThermalProfiler
                     Dim LastStep As Integer = Output.Points.Max(Function(x) x._Step)
 
                     ' add return if it doesn't exist
-                    If Not (Output.ProfileActions.Where(Function(aProfileAction) aProfileAction.Action = ProfileActionValue.eReturn).Any) Then
-                        NewProfileActions.Add(New VelmeRel.ThermalProfile.ProfileAction(LastStep, ProfileActionValue.eReturn))
+                    If Not (Output.ProfileActions.Where(Function(aProfileAction) aProfileAction.Action = ProfileActionValue.ReturnSearchArea).Any) Then
+                        NewProfileActions.Add(New VelmeRel.ThermalProfile.ProfileAction(LastStep, ProfileActionValue.ReturnSearchArea))
                     End If
 
                     Output.ProfileActions = NewProfileActions
@@ -375,26 +375,26 @@ Partial Public Class frmThermalProfiler
         ' Settings driven by the loaded profile's automated actions are locked and not filled from
         ' the configuration. On OK, locked settings are skipped, so the controller and the
         ' configuration keep their values for them.
-        If (mAutomatedProfileActions.Contains(VelmeRel.ThermalProfile.Utility.AutomatedActionValue.eTopHeater)) Then
+        If (mAutomatedProfileActions.Contains(VelmeRel.ThermalProfile.Utility.AutomatedActionValue.Enable_Top_Heater_Per_Profile)) Then
             OvenParametersDialog.OvenParameters.TopHeaterEnabledUserConfigurable = False
         Else
             OvenParametersDialog.OvenParameters.TopHeaterEnabled = UserConfiguration.Singleton.TopHeaterActive
         End If
 
-        If (mAutomatedProfileActions.Contains(VelmeRel.ThermalProfile.Utility.AutomatedActionValue.eTopHeaterOffset)) Then
+        If (mAutomatedProfileActions.Contains(VelmeRel.ThermalProfile.Utility.AutomatedActionValue.Load_Top_Heater_Feedback_Thermocouple_Offset_Per_Profile)) Then
             OvenParametersDialog.OvenParameters.TopHeaterSetpointOffsetUserConfigurable = False
         Else
             OvenParametersDialog.OvenParameters.TopHeaterSetpointOffset = UserConfiguration.Singleton.TopHeaterSetpointOffset
         End If
 
 
-        If (mAutomatedProfileActions.Contains(VelmeRel.ThermalProfile.Utility.AutomatedActionValue.eOutputLimit)) Then
+        If (mAutomatedProfileActions.Contains(VelmeRel.ThermalProfile.Utility.AutomatedActionValue.Setup_Temperature_Controller_Power_Output_Limit_Per_Profile)) Then
             OvenParametersDialog.OvenParameters.BottomHeaterPowerOutputLimitUserConfigurable = False
         Else
             OvenParametersDialog.OvenParameters.BottomHeaterPowerOutputLimit = UserConfiguration.Singleton.PowerOutputLimit
         End If
 
-        If (mAutomatedProfileActions.Contains(VelmeRel.ThermalProfile.Utility.AutomatedActionValue.eOvenPerformance)) Then
+        If (mAutomatedProfileActions.Contains(VelmeRel.ThermalProfile.Utility.AutomatedActionValue.Override_Oven_Balance_Per_Profile)) Then
             OvenParametersDialog.OvenParameters.OvenPerformanceUserConfigurable = False
         Else
             ' Custom inner and outer powers are loaded even when a predefined performance is
@@ -526,7 +526,7 @@ Partial Public Class frmThermalProfiler
     Private Sub mOutputWriter_RoiOutputSaveComplete(sender As Object, e As OutputWriter.RoiOutputSaveCompleteEventArgs)
         If Me.Visible Then
             If e.Output.Config.GetType IsNot GetType(OutputConfigRecipeReport) AndAlso
-                (e.Output.Config.GetType Is GetType(OutputConfigZenvetraDisp) And
+                (e.Output.Config.GetType Is GetType(OutputConfigAkxDisp) And
                 RecipeProcessor.singleton.OutputConfigZenvetraDispAddedByEngine) Then
 
             End If

@@ -731,7 +731,7 @@ Partial Public Class frmThermalProfiler
                     ' The report is added to OnDemand here, and ocReport is also attached again to
                     ' the output configs rebuilt below.
                     If mRecipeTool.Mode = RecipeTool.ModeValue.RecipeSetup Then
-                        If UserConfiguration.Singleton.RtaSettings.ReportSummary Or UserConfiguration.Singleton.RtaSettings.ReportContent <> ReportContentValues.None Then
+                        If UserConfiguration.Singleton.RtaSettings.ReportSummary Or UserConfiguration.Singleton.RtaSettings.ReportContent <> OutputConfigRecipeReport.ContentValue.None Then
                             ocReport = New OutputConfigRecipeReport
                             ocReport.GaugeName = Gauges.GaugeName.Coplanarity
                             ocReport.FilenameSuffix = "<TestId> Recipe Report"

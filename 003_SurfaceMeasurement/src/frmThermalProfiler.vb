@@ -4,6 +4,7 @@ Imports System.Runtime.InteropServices
 Imports System.Windows.Forms
 Imports System.Threading
 Imports ZedGraph
+Imports Label = System.Windows.Forms.Label
 Imports Atalasoft.Annotate
 Imports VelmeRel.Controls
 Imports VelmeRel.ThermalProfile
