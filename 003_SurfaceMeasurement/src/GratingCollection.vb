@@ -135,14 +135,14 @@ Public Class GratingCollection
     End Function
 
     Public Function FindAllDefinedBy(ByVal Definition As Algorithms.Grating.GratingDefinition) As List(Of Algorithms.Grating)
-        ' Any other definition falls through and returns Nothing.
         Select Case Definition
             Case Algorithms.Grating.GratingDefinition.Frequency
                 Return MyBase.FindAll(New Predicate(Of Algorithms.Grating)(AddressOf FindItemDefinedByFrequency))
             Case Algorithms.Grating.GratingDefinition.Pitch
                 Return MyBase.FindAll(New Predicate(Of Algorithms.Grating)(AddressOf FindItemDefinedByPitch))
-            Case Algorithms.Grating.GratingDefinition.bySerialNum
-                Return MyBase.FindAll(Function(item) item.DefinedBy = Algorithms.Grating.GratingDefinition.bySerialNum)
+            Case Algorithms.Grating.GratingDefinition.FringeHeight, Algorithms.Grating.GratingDefinition.bySerialNum
+                ' Every grating has a serial number and a fringe height, so these list them all.
+                Return New List(Of Algorithms.Grating)(Me)
         End Select
     End Function
 

@@ -44,6 +44,8 @@ Partial Public Class frmCamera
    ''' </summary>
    Public Enum ModeValue
       Standard = 0
+      None = 0
+      Normal = 0
       AccuracyCheck = 1
       CalibrateDAQFringeHeight = 2
       CalibrateFringeValue = 3

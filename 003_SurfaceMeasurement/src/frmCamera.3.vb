@@ -209,9 +209,13 @@ Partial Public Class frmCamera
             Return mMode
         End Get
     End Property
-    Public ReadOnly Property AccuracyCheckModeEnabled As Boolean
+    Public Property AccuracyCheckModeEnabled As Boolean
         Get
+            Return mMode = ModeValue.AccuracyCheck
         End Get
+        Set(value As Boolean)
+            SetMode(If(value, ModeValue.AccuracyCheck, ModeValue.Standard))
+        End Set
     End Property
 
     ''' <summary>

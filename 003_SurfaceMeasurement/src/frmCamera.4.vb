@@ -187,7 +187,7 @@ Partial Public Class frmCamera
     Private Sub Engine_ROI_ANALYZED_HANDLER(e As VelmeRel.Engine.EventRoiAnalyzed)
         ' This key must equal the RecipeResult.Id used when the window was added in
         ' ANALYSIS_START, or progress is never shown.
-        Dim ResultWindowID As Guid = e.Recipe.AkxRecipeId
+        Dim ResultWindowID As Guid = e.Recipe.Id
         ' possible cross thread call to form in process of being disposed, so even with most recent fix...
         ' ...see if it is not in the collection any longer and just exit the sub
         If (Not ResultWindow.ContainsKey(ResultWindowID)) Then
@@ -257,6 +257,7 @@ Partial Public Class frmCamera
         Try
             System.Windows.Forms.Application.DoEvents() ' process any Resize events prior to reparenting out of the MDI container
 
+            If e.RecipeResult Is Nothing Then Exit Sub
             ' The window was added under this Id in ANALYSIS_START.
             Dim myDAQResult = ResultWindow(e.RecipeResult.Id)
             If (myDAQResult Is Nothing) Then
@@ -280,8 +281,6 @@ Partial Public Class frmCamera
                 ' This is the count of files the window expects to be saved.
                 myDAQResult.FilesToSave = e.RecipeResult.OnDemand.OutputFileCount(False)
             End If
-
-            If e.RecipeResult Is Nothing Then Exit Sub
 
             Select Case mMode
                 Case ModeValue.Standard

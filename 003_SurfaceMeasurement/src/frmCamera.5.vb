@@ -62,7 +62,7 @@ Partial Public Class frmCamera
             myGrating.FringeHeight = New Single_w_length(e.fringe_height, units.length.mil)
             ' The collection entry is found by serial number, so the grating's serial number must
             ' already be in the collection.
-            GratingCollection.Singleton()(GratingCollection.Singleton().get_IndexWithSerialNumber(myGrating.SerialNumber)) = New Grating(myGrating)
+            GratingCollection.Singleton()(GratingCollection.Singleton().IndexWithSerialNumber(myGrating.SerialNumber)) = New Grating(myGrating)
             ConfigMgr.singleton.Grating = myGrating
             ' Save runs after the collection entry is replaced, so the saved data holds the new
             ' height.

@@ -180,11 +180,12 @@ Partial Public Class frmCamera
                                         Case RecipeTool.FileSavingModeValue.OnWarningResult
                                             filterConditions.Add(New Condition(ConditionType.Warning))
                                         Case RecipeTool.FileSavingModeValue.OnWarningOrFailResult
-                                            filterConditions.Add(New Condition(ConditionType.Pass))
+                                            filterConditions.Add(New Condition(ConditionType.Fail))
                                             filterConditions.Add(New Condition(ConditionType.Warning))
                                         Case RecipeTool.FileSavingModeValue.OnPassOrFailOrWarningResult
                                             filterConditions.Add(New Condition(ConditionType.Fail))
                                             filterConditions.Add(New Condition(ConditionType.Warning))
+                                            filterConditions.Add(New Condition(ConditionType.Pass))
                                         Case Else
                                     End Select
                                 End If
@@ -257,7 +258,7 @@ Partial Public Class frmCamera
 
                                 ' The 3D graph is also produced whenever a single-run report has
                                 ' content, even if the graph image option is off.
-                                If UserConfiguration.Singleton.ImageFilesToSave._3dGraphImage Or (mRecipeTool.Mode = RecipeTool.ModeValue.SingleRun And UserConfiguration.Singleton.RtaSettings.ReportContent <> OutputConfigRecipeReport.SelectedContent.None) Then
+                                If UserConfiguration.Singleton.ImageFilesToSave._3dGraphImage Or (mRecipeTool.Mode = RecipeTool.ModeValue.SingleRun And UserConfiguration.Singleton.RtaSettings.ReportContent <> OutputConfigRecipeReport.ContentValue.None) Then
                                     Dim config = New OutputConfigSurfaceGraph
                                     If filterConditions.Conditions.Count > 0 Then
                                         config.SaveCondition.Add(filterConditions)
@@ -302,7 +303,7 @@ Partial Public Class frmCamera
                                     akxRecipe.OnDemand.LocalOutputConfig.Remove(locaAcqConfig)
                                 End If
                                 'Add the PDF report if it is activated in single run mode and report artifacts to be included in the report are selected.
-                                If mRecipeTool.Mode = RecipeTool.ModeValue.SingleRun AndAlso (UserConfiguration.Singleton.RtaSettings.ReportSummary Or UserConfiguration.Singleton.RtaSettings.ReportContent <> OutputConfigRecipeReport.SelectedContent.None) Then
+                                If mRecipeTool.Mode = RecipeTool.ModeValue.SingleRun AndAlso (UserConfiguration.Singleton.RtaSettings.ReportSummary Or UserConfiguration.Singleton.RtaSettings.ReportContent <> OutputConfigRecipeReport.ContentValue.None) Then
                                     Dim AcqConfigRecipeReport = New OutputConfigRecipeReport()
                                     AcqConfigRecipeReport.FilenameSuffix = "Recipe Report"
                                     AcqConfigRecipeReport.Summary = UserConfiguration.Singleton.RtaSettings.ReportSummary

@@ -65,7 +65,7 @@ Partial Public Class frmCamera
 		myDialog.ShowHelp = False
 		myDialog.Title = "Save Full Field Image"
 		myDialog.OverwritePrompt = True
-		myDialog.InitialDirectory = mSaveImagePath
+		myDialog.InitialDirectory = UserConfiguration.Singleton().SaveImagePath
 		myDialog.FileName = ""
 		Dim filetypes As New List(Of FileType)
 		filetypes.Add(New FileType("png", "PNG"))

@@ -45,10 +45,10 @@ Partial Public Class frmCamera
         myOrientationDialog.Orientation.InterfaceLocation = [Enum].Parse(GetType(XYOrientation.InterfaceLocation_t), splt)
 
         If myOrientationDialog.ShowDialog = Windows.Forms.DialogResult.OK Then
-            ' Only the region held in the phase/amplitude label's Tag is changed, together with
+            ' Only the region held in the orientation label's Tag is changed, together with
             ' the copy of it in each ProfileAcq, matched by full name.
             If Not myOrientationDialog.Orientation.AllRegions Then
-                Dim selected_recipe = CType(tsslPhaseAmplitudeThreshold.Tag, AnalysisRecipeBase)
+                Dim selected_recipe = CType(tsslOrientation.Tag, AnalysisRecipeBase)
 
                 selected_recipe.MeasuredSide = myOrientationDialog.Orientation.MeasuredSide
                 selected_recipe.Pin1Location = myOrientationDialog.Orientation.Pin1Location
@@ -423,7 +423,7 @@ Partial Public Class frmCamera
     Public Sub SetCurrentGrating(ByVal SerialNumber As String)
         Dim SelectedGrating As Grating
 
-        SelectedGrating = GratingCollection.Singleton.Item(UserConfiguration.Singleton.Grating)
+        SelectedGrating = GratingCollection.Singleton.ItemWithSerialNumber(SerialNumber)
         ' An unknown grating throws before any state is changed.
         If SelectedGrating Is Nothing Then Throw New Exception("A grating with serial number " & SerialNumber & " does not exist.")
         myGrating = New Grating(SelectedGrating)

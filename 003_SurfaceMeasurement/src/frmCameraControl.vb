@@ -22,7 +22,7 @@ Public Class frmCameraControl
   Private mHideOnClose As Boolean
   Private mCameraOwner As frmCamera
   Private mDICcamerasOwner As frmDICcameras
-  Private mDICcameraOwner As frmDICcamera
+  Private mDICcameraOwner As frmDICcameras
   Private mDFPcamerasOwner As frmDFPCamera
   ''' <summary>
   ''' Shared across all instances and written only by BrightnessParameter_ScaleFactor.

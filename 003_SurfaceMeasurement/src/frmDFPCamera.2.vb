@@ -66,10 +66,11 @@ Partial Public Class frmDFPCamera
             AddHandler mRecipeTool.ContextMenuStrip.Opening, AddressOf mRecipeTool_ContextMenuStrip_Opening
             mRecipeTool.Visible = True
             ' Every item is inserted at index 0, so they end up in reverse order. The top of the
-            ' menu reads Acquire, separator, Standby, Alignment Grid, separator, and then the
-            ' recipe tool's own items.
+            ' menu reads Acquire, separator, Standby, Alignment Grid, Crosshairs, separator, and
+            ' then the recipe tool's own items.
             If tsmiAlignmentGrid IsNot Nothing Then
                 mRecipeTool.ContextMenuStrip.Items.Insert(0, New ToolStripSeparator())
+                mRecipeTool.ContextMenuStrip.Items.Insert(0, CrossHairsContextMenuItem)
                 mRecipeTool.ContextMenuStrip.Items.Insert(0, tsmiAlignmentGrid)
             End If
             If tsmiStandby IsNot Nothing Then
@@ -177,7 +178,7 @@ Partial Public Class frmDFPCamera
                     Dim TrackedGroup As VelmeRel.Recipe.Group = mRecipeTool.Recipe.OnDemand.GroupFromFullNameWithinRecipe("Tracked Parts")
                     ' FirstOrDefault gives Nothing when the group has no threshold filter, which
                     ' is checked further down.
-                    PatFilter = CType(TrackedGroup.LocalPhaseFilters.Where(Function(x) x.name = "PhaseAmplitudeThresholdFilter").FirstOrDefault(), VelmeRel.Algorithms.Filters.PhaseAmplitudeThresholdFilter)
+                    PatFilter = CType(TrackedGroup.LocalDisplacementFilters.Where(Function(x) x.name = "PhaseAmplitudeThresholdFilter").FirstOrDefault(), VelmeRel.Algorithms.Filters.PhaseAmplitudeThresholdFilter)
                     ' The tags hold the recipe object that the label texts describe. They are
                     ' cleared together with the texts in the reset below.
                     tsslPhaseAmplitudeThreshold.Tag = TrackedGroup
@@ -185,7 +186,7 @@ Partial Public Class frmDFPCamera
                     tsslOrientation.Text = "Orientation - Pin 1 Loc: " & TrackedGroup.EffectivePin1Location.ToString().FromCamelCase() & ",  Measured Side: " & TrackedGroup.EffectiveMeasuredSide.ToString() & ",  Interface Loc: " & TrackedGroup.EffectiveInterfaceLocation.ToString()
                 Else
                     Dim SelectedRoi As VelmeRel.Recipe.ROI = mRecipeTool.Recipe.OnDemand.RoiFromFullNameWithinRecipe(Annotation.Name)
-                    PatFilter = CType(SelectedRoi.LocalPhaseFilters.Where(Function(x) x.name = "PhaseAmplitudeThresholdFilter").FirstOrDefault(), VelmeRel.Algorithms.Filters.PhaseAmplitudeThresholdFilter)
+                    PatFilter = CType(SelectedRoi.LocalDisplacementFilters.Where(Function(x) x.name = "PhaseAmplitudeThresholdFilter").FirstOrDefault(), VelmeRel.Algorithms.Filters.PhaseAmplitudeThresholdFilter)
                     tsslPhaseAmplitudeThreshold.Tag = SelectedRoi
                     tsslOrientation.Tag = SelectedRoi
                     tsslOrientation.Text = "Orientation - Pin 1 Loc: " & SelectedRoi.EffectivePin1Location.ToString().FromCamelCase() & ",  Measured Side: " & SelectedRoi.EffectiveMeasuredSide.ToString() & ",  Interface Loc: " & SelectedRoi.EffectiveInterfaceLocation.ToString()

@@ -26,10 +26,13 @@ Partial Public Class frmDFPCamera
         End Get
     End Property
 
-    Public ReadOnly Property AccuracyCheckModeEnabled As Boolean
+    Public Property AccuracyCheckModeEnabled As Boolean
         Get
-            Return False
+            Return mMode = ModeValue.AccuracyCheck
         End Get
+        Set(value As Boolean)
+            SetMode(If(value, ModeValue.AccuracyCheck, ModeValue.Standard))
+        End Set
     End Property
 
     Public Sub mRecipeTool_RecipeLoaded(sender As Object, Recipe As akx_recipe)
@@ -161,9 +164,9 @@ Partial Public Class frmDFPCamera
         'Configure alignment lines based on s,5:5:5,5 naming scheme
         If VerticalLineCount = 0 And HorizontalLineCount = 0 Then
             Throw New Exception("VerticalLineCount and HorizontalLineCount cannot both be zero.")
-        ElseIf VerticalLineCount > 0 AndAlso VerticalLineCount / 2 = 0 Then
+        ElseIf VerticalLineCount > 0 AndAlso VerticalLineCount Mod 2 = 0 Then
             Throw New Exception("VerticalLineCount must be odd.")
-        ElseIf HorizontalLineCount > 0 AndAlso HorizontalLineCount / 2 = 0 Then
+        ElseIf HorizontalLineCount > 0 AndAlso HorizontalLineCount Mod 2 = 0 Then
             Throw New Exception("HorizontalLineCount must be odd.")
         End If
 

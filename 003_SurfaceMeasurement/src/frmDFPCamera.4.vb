@@ -187,7 +187,7 @@ Partial Public Class frmDFPCamera
 
         ' Progress reaches a window only when this id equals the RecipeResult.Id used as key at
         ' ANALYSIS_START; unknown ids are ignored.
-        Dim Key As Guid = e.Recipe.AkxRecipeId
+        Dim Key As Guid = e.Recipe.Id
         If ResultWindow.ContainsKey(Key) Then
             With ResultWindow(Key)
 

@@ -103,7 +103,7 @@ Partial Public Class frmDFPCamera
         SaveFileDialog.ShowHelp = False
         SaveFileDialog.Title = "Save Full Field Image"
         SaveFileDialog.OverwritePrompt = True
-        SaveFileDialog.InitialDirectory = mSaveImagePath
+        SaveFileDialog.InitialDirectory = UserConfiguration.Singleton.SaveImagePath
         SaveFileDialog.FileName = ""
 
         Dim SupportedImageFileTypes As New List(Of FileType)

@@ -45,10 +45,10 @@ Partial Public Class frmDFPCamera
         myOrientationDialog.Orientation.InterfaceLocation = [Enum].Parse(GetType(XYOrientation.InterfaceLocation_t), InterfaceLocationText)
 
         If myOrientationDialog.ShowDialog() = DialogResult.OK Then
-            ' The single region edited here comes from the Tag of the phase amplitude label.
+            ' The single region edited here comes from the Tag of the orientation label.
             ' DirectCast throws if that Tag is not an AnalysisRecipeBase.
             If Not myOrientationDialog.Orientation.AllRegions Then
-                Dim RecipeBase = DirectCast(tsslPhaseAmplitudeThreshold.Tag, AnalysisRecipeBase)
+                Dim RecipeBase = DirectCast(tsslOrientation.Tag, AnalysisRecipeBase)
                 RecipeBase.MeasuredSide = myOrientationDialog.Orientation.MeasuredSide
                 RecipeBase.Pin1Location = myOrientationDialog.Orientation.Pin1Location
                 RecipeBase.InterfaceLocation = myOrientationDialog.Orientation.Interfacelocation

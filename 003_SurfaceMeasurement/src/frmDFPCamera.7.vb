@@ -210,7 +210,7 @@ Partial Public Class frmDFPCamera
 
     Dim CalibrationData As VolumetricCalibration
     Dim CalibrationMetaDataPath As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) _
-                                            & "\Contoso\DFP Surface Measurement\calibration_settings.txt"
+                                            & "\Velmerel\DFP Surface Measurement\calibration_settings.txt"
     Dim CoefficientPathTemplate As String
     Dim CalibrationMetaDataLines As String()
     Dim CalibrationMetaData As List(Of String)
@@ -252,7 +252,7 @@ Partial Public Class frmDFPCamera
     ' The wildcard allows one character after "coefficients", and the regex keeps only names where
     ' that character is a digit.
     CoefficientFiles = Directory.EnumerateFiles(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) &
-                                                "\Contoso\DFP Surface Measurement",
+                                                "\Velmerel\DFP Surface Measurement",
                                                 "coefficients?.akx_disp", SearchOption.TopDirectoryOnly).ToList().
       Where(Function(x) Regex.IsMatch(x.ToLower, "\d\.akx_disp$")).
       ToList
@@ -278,7 +278,7 @@ Partial Public Class frmDFPCamera
     ' First make sure we have files with the correct pixel dimensions
     CameraPixelSize = DriverMgr.singleton.drv_camera.resolution
     CoefficientPathTemplate = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) _
-                                            & "\Contoso\DFP Surface Measurement\coefficients{0}.akx_disp"
+                                            & "\Velmerel\DFP Surface Measurement\coefficients{0}.akx_disp"
     ' ReDim with OrderTag gives OrderTag+1 slots, indices 0 to OrderTag.
     ReDim Displacements(OrderTag)
     For i = 0 To OrderTag

@@ -271,6 +271,7 @@ Partial Public Class frmMain : Inherits System.Windows.Forms.Form
 
             ' The height control window is created for every equipment type.
             NewHeightControlWindow()
+            HeightToolStripMenuItem_Click(Me, EventArgs.Empty)
 
 
             If AnalysisEngine.singleton.Equipment = AnalysisEngine.Equipment_t.EQUIPMENT_TTSM_JS And Globals.Singleton.TtsmMachineControls.Initialized Then

@@ -237,6 +237,9 @@ Partial Public Class frmMain
                 AddHandler DirectCast(Globals.Singleton, Globals).ApplicationIdle.IdleAsync, AddressOf ApplicationIdle_IdleAsync
                 DirectCast(Globals.Singleton, Globals).ApplicationIdle.Enabled = True
         End Select
+        ' The revealed main window's first focus opens the station's windows; where no window
+        ' manager hands it the focus, it is given here once the start is over.
+        BeginInvoke(New EventHandler(AddressOf frmMain_GotFocus), Me, EventArgs.Empty)
     End Sub
     Private Sub FadeForm(ByVal Form As Form)
         ' Opacity steps from 0.01 to 0.99 and never reaches 1.0. With a 2 ms sleep per step, the

@@ -398,7 +398,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub NewDIC2CameraWindow()
-        myDIC2CameraForm = New frmDICcamera(True)
+        myDIC2CameraForm = New frmDICcameras()
         myDIC2CameraForm.MdiParent = Me
         myDIC2CameraForm.Location = New System.Drawing.Point(((Me.ClientSize.Width - myDIC2CameraForm.Width) / 2), ((Me.ClientSize.Height - Me.MenuStrip1.Height - Me.StatusStrip1.Height - myDIC2CameraForm.Height) / 2))
     End Sub

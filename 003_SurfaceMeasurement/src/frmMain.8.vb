@@ -488,7 +488,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub ExitToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ExitToolStripMenuItem.Click
-        ExitApplication(False)
+        ExitApplication(True)
     End Sub
 
     Private Sub Engine_WARNING(e As EventWarning)

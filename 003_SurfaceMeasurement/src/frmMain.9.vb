@@ -599,7 +599,7 @@ Partial Public Class frmMain
                     SaveAllChildren(mdiActionValue.Quit)
                 End If
 
-                MyBase.WndProc(m)
+                If stResult = DialogResult.Yes Then MyBase.WndProc(m)
             Case Else
                 MyBase.WndProc(m)
         End Select

@@ -332,7 +332,7 @@ Partial Class frmMain
 	Private myCameraForm As frmCamera
 
 	Private myDICCameraForm As frmDICcameras
-	Private myDIC2CameraForm As frmDICcamera
+	Private myDIC2CameraForm As frmDICcameras
 
 	Private myDFPCameraForm As frmDFPCamera
 

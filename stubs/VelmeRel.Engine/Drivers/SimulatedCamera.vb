@@ -16,7 +16,7 @@ Namespace VelmeRel.Engine.Drivers
         ' The exposure the data file's frames were taken with (µs); other exposures scale them.
         Public Const ReferenceShutterSpeed As Single = 10000.0F
         Public Const MinimumShutterSpeed As Single = 20.0F
-        Public Const MaximumShutterSpeed As Single = 1000000.0F
+        Public Const MaximumShutterSpeed As Single = 20000.0F
 
         Private ReadOnly mSettings As StationSettings
         Private ReadOnly mLock As New Object
@@ -41,8 +41,8 @@ Namespace VelmeRel.Engine.Drivers
             mSettings = Settings
             mCameraCount = If(IsDicStation(Settings.Equipment), If(Settings.DICCameraGroup = DICCameraGroupEnum.All, 4, 2), 1)
             Dim p As DriverProperties = global_properties
-            p.define(PropertyName.ShutterSpeed.ToString(), ReferenceShutterSpeed)
-            If mCameraCount = 4 Then p.define(PropertyName.ShutterSpeed2.ToString(), ReferenceShutterSpeed)
+            p.define(PropertyName.ShutterSpeed.ToString(), 50.0F)
+            If mCameraCount = 4 Then p.define(PropertyName.ShutterSpeed2.ToString(), 50.0F)
             p.define(PropertyName.Gain.ToString(), 0.0F)
             p.define(PropertyName.AbsoluteExposureTime.ToString(), ReferenceShutterSpeed)
             p.define(PropertyName.AbsoluteExposureTimeMin.ToString(), MinimumShutterSpeed)
@@ -212,10 +212,15 @@ Namespace VelmeRel.Engine.Drivers
         Public Overrides Property ApplyXYCalibration As Boolean
         Public Overrides Property XYCalibration As XYCalibration
 
-        ''' <summary>The exposure (µs) of a camera: the front/back pair of a 4-camera group has ShutterSpeed2.</summary>
+        ''' <summary>
+        ''' The exposure (µs) of a camera. ShutterSpeed (ShutterSpeed2 for the front/back pair of a
+        ''' 4-camera group) is the percent of the exposure range AbsoluteExposureTimeMin..Max, as the
+        ''' program's camera control writes it; 50 % is about the exposure the data file was taken with.
+        ''' </summary>
         Private Function ShutterSpeed(Camera As Integer) As Single
             Dim name As String = If(Camera >= 2 AndAlso global_properties.exists(PropertyName.ShutterSpeed2.ToString()), PropertyName.ShutterSpeed2.ToString(), PropertyName.ShutterSpeed.ToString())
-            Return Math.Max(MinimumShutterSpeed, CSng(global_properties.RawItem(name).val_obj))
+            Dim percent As Single = Math.Max(0.0F, Math.Min(100.0F, CSng(global_properties.RawItem(name).val_obj)))
+            Return MinimumShutterSpeed + percent / 100.0F * (MaximumShutterSpeed - MinimumShutterSpeed)
         End Function
 
         ''' <summary>One frame of Camera as 12-bit values: the data scaled by exposure and gain, with noise.</summary>

@@ -272,6 +272,7 @@ Namespace VelmeRel.Engine
             SimulatedDevice.AttachAll(mSettings)
             SimulatedPlcPrograms.LoadAll(mSettings)
             DriverMgr.singleton.Start(mSettings)
+            SimulatedPylonCameras.RegisterAll(mSettings)
             SetState(State_t.IDLE)
         End Sub
 

@@ -12,6 +12,7 @@
 '     <Stage Name="fringe" Travel="1000 mil" Position="500 mil" Speed="400 mil"/>   repeatable
 '     <TemperatureController Thermocouples="4" Ambient="25" RatePerSecond="2"/>
 '     <Device Type="MisumiStage" Port="COM2"/>       other simulated devices on a port / serial number
+'     <Device Type="PylonCamera" Model="acA4112-20um" Serial="40000001" Image="frame.png"/>  a Basler camera
 '   </Engine>
 ' Relative file names are taken from the folder of the settings file.
 Imports System.Globalization
@@ -157,8 +158,9 @@ Namespace VelmeRel.Engine
         ''' <summary>
         ''' Every station has a fringe (grating / optics) stage and a part (sample) stage; the camera
         ''' station without settings file an oven; the DFP station a Misumi stage on COM2 (its
-        ''' calibration moves it); the TTSM-JS station its PLC on COM1 and module loader on COM4. A
-        ''' device type the file names is not added.
+        ''' calibration moves it); the TTSM-JS station its PLC on COM1, module loader on COM4 and
+        ''' scanning camera (a pylon camera); the ISM station its external inspection camera (a pylon
+        ''' camera). A device type the file names is not added.
         ''' </summary>
         Private Sub AddDefaultDevices()
             For Each name As String In {"fringe", "part"}
@@ -170,6 +172,9 @@ Namespace VelmeRel.Engine
                 Case AnalysisEngine.Equipment_t.EQUIPMENT_TTSM_JS
                     AddDevice("TtsmPlc", "COM1")
                     AddDevice("AnimaticsStage", "COM4")
+                    AddDevice("PylonCamera", "")
+                Case AnalysisEngine.Equipment_t.EQUIPMENT_IN_SITU_HIGH_TEMP_STRESS_MEASUREMENT
+                    AddDevice("PylonCamera", "")
             End Select
         End Sub
 
