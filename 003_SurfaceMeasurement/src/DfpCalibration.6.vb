@@ -221,15 +221,11 @@ Partial Public Class DfpCalibration
         End Select
     End Sub
 
+    ''' <summary>Back returns to the page the user came from; leaving a measuring step restarts the live view.</summary>
     Private Sub wizPage_CloseFromBack(ByVal sender As Object, ByVal e As EventArgs)
         Select Case Me.mWizard.Page.Name
-            Case "pageLightCompensation2", "pageZCalibration"
+            Case "pageLightCompensation2", "pageXyCalibration", "pageZCalibration"
                 StartLiveView()
-            Case "pageXyCalibration"
-                StartLiveView()
-                If Not Me.mSetup1.PerformLightCompensation Then Me.mWizard.BackTo(Me.pageLightCompensation1)
-            Case "pageZCalibrationSetup"
-                If Not Me.mSetup1.PerformXyCalibration Then Me.mWizard.BackTo(Me.pageSetup2)
         End Select
     End Sub
 

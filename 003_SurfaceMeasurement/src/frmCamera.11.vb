@@ -368,12 +368,12 @@ Partial Public Class frmCamera
     End Sub
 
     Private Sub SetGratingCompensation(Heights As Displacement)
-        ' Least squares of z = c00 + c10 x + c01 y + c20 x² + c11 x y + c02 y² over x, y normalized to 0..1.
+        ' Least squares of z = c00 + c10 x + c01 y + c20 x² + c11 x y + c02 y² (z in mils) over x, y normalized to 0..1.
         Dim a(5, 6) As Double
         For r As Integer = 0 To Heights.rows - 1
             For c As Integer = 0 To Heights.cols - 1
-                Dim z As Single = Heights(r, c)
-                If Single.IsNaN(z) Then Continue For
+                If Single.IsNaN(Heights(r, c)) Then Continue For
+                Dim z As Double = If(Heights.unit Is Nothing, Heights(r, c), Heights.unit.convert(Heights(r, c), units.length.mil))
                 Dim x As Double = c / Math.Max(1, Heights.cols - 1), y As Double = r / Math.Max(1, Heights.rows - 1)
                 Dim terms() As Double = {1, x, y, x * x, x * y, y * y}
                 For i As Integer = 0 To 5
