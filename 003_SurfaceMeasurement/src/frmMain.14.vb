@@ -48,9 +48,9 @@ Partial Public Class frmMain
     End Sub
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As System.Windows.Forms.Keys) As Boolean
-        ' F12 capture is handled only while the analysis engine is running and no thermal profile
-        ' is in progress. Otherwise every key takes normal processing.
-        If (VelmeRel.Engine.ThermalProfiler.singleton().IsRunning = True) Or (AnalysisEngine.singleton().state <> AnalysisEngine.State_t.RUNNING) Then
+        ' F12 capture is handled only while no acquisition and no thermal profile is in progress.
+        ' Otherwise every key takes normal processing.
+        If (VelmeRel.Engine.ThermalProfiler.singleton().IsRunning = True) Or (AnalysisEngine.singleton().state = AnalysisEngine.State_t.RUNNING) Then
             Return MyBase.ProcessCmdKey(msg, keyData)
         End If
         ' Only one window acquires per key press, tried in this order: camera, DFP camera, DIC

@@ -17,7 +17,7 @@ Partial Public Class frmMain
     ''' </summary>
     Public Sub New()
         InitializeComponent()
-        ' The main window stays minimized until CloseSplash. (ShowInTaskbar is left as it is: Mono
+        ' The main window stays minimized until CloseSplash. (ShowInTaskbar stays True: Mono
         ' rebuilds the window, and raises Load again, when it changes.)
         WindowState = FormWindowState.Minimized
 
@@ -109,6 +109,7 @@ Partial Public Class frmMain
         AddHandler mfrmMetadata.Deactivate, AddressOf mfrmMetadata_Deactivate
         AddHandler mfrmMetadata.FormClosing, AddressOf mfrmMetadata_FormClosing
 
+        myRandom = New Random()
         HomeDialog = New frmHomeDialog()
         AddHandler HomeDialog.AbortHomeClick, AddressOf HomeDialog_AbortHomeClick
         myGlobalKeyboardHook = New KeyboardHookListener(New GlobalHooker())
@@ -224,7 +225,8 @@ Partial Public Class frmMain
             tsmiSimulatedCameraSettings = New ToolStripMenuItem("Simulated Camera Settings", Nothing, AddressOf tsmiSimulatedCameraSettings_Click)
             WindowToolStripMenuItem.DropDownItems.Add(tsmiSimulatedCameraSettings)
         End If
-        If DFP AndAlso Not String.IsNullOrWhiteSpace(UserConfiguration.Singleton.DfpProjectorPositionController) Then
+        ' The projector's rotary stage (its serial number in the user configuration of a DFP station).
+        If Equipment = AnalysisEngine.Equipment_t.Dfp AndAlso Not String.IsNullOrWhiteSpace(UserConfiguration.Singleton.DfpProjectorPositionController) Then
             Globals.Singleton.DfpProjectorPositionControl = New frmProjectorPositionControl(CLng(UserConfiguration.Singleton.DfpProjectorPositionController))
             Globals.Singleton.DfpProjectorPositionControl.MdiParent = Me
             Globals.Singleton.DfpProjectorPositionControl.AbsoluteAngle = UserConfiguration.Singleton.DfpProjectorPositionAbsoluteAngle

@@ -62,11 +62,14 @@ Namespace VelmeRel.Engine.Drivers
             Return model
         End Function
 
-        ''' <summary>The frame (12-bit values) with the fringes shifted by Shift radians.</summary>
-        Public Function Frame(Shift As Double) As UShort()
+        ''' <summary>
+        ''' The frame (12-bit values) with the fringes shifted by Shift radians, Scale times as many
+        ''' fringes (Scale 0 and Shift 0: the light of a white pattern).
+        ''' </summary>
+        Public Function Frame(Shift As Double, Optional Scale As Double = 1) As UShort()
             Dim result(mA.Length - 1) As UShort
             For i As Integer = 0 To mA.Length - 1
-                result(i) = CUShort(Math.Max(0, Math.Min(4095, mA(i) + mB(i) * Math.Cos(mPhi(i) + Shift))))
+                result(i) = CUShort(Math.Max(0, Math.Min(4095, mA(i) + mB(i) * Math.Cos(mPhi(i) * Scale + Shift))))
             Next
             Return result
         End Function

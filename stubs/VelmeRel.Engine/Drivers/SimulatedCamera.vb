@@ -223,13 +223,16 @@ Namespace VelmeRel.Engine.Drivers
             Return MinimumShutterSpeed + percent / 100.0F * (MaximumShutterSpeed - MinimumShutterSpeed)
         End Function
 
-        ''' <summary>One frame of Camera as 12-bit values: the data scaled by exposure and gain, with noise.</summary>
-        Friend Function Frame(Camera As Integer) As UShort()
+        ''' <summary>
+        ''' One frame of Camera as 12-bit values: the data scaled by exposure and gain, with noise; the
+        ''' projector's pattern Shift radians on and Density times as fine (FringeModel.Frame).
+        ''' </summary>
+        Friend Function Frame(Camera As Integer, Optional Shift As Double = 0, Optional Density As Double = 1) As UShort()
             EnsureLoaded()
             Dim source As UShort()
             SyncLock mLock
                 If mFringeModel IsNot Nothing Then
-                    source = mFringeModel.Frame(2 * Math.PI * (GratingHeightMils() - mReferenceHeightMils) / TrueFringeHeightMils)
+                    source = mFringeModel.Frame(2 * Math.PI * (GratingHeightMils() - mReferenceHeightMils) / TrueFringeHeightMils + Shift, Density)
                 Else
                     source = mBaseFrames(Math.Min(Camera, mBaseFrames.Count - 1))
                 End If

@@ -1,8 +1,11 @@
 ' Stand-in for the camera trigger board / DLP projector driver of the maker's analysis engine (not
 ' served by any registry): a simulated projector that keeps its fringe settings, uploads its
 ' pattern sequence in chunks (UPLOAD_* events), switches between live view, measurement and standby,
-' and shows the pattern the DFP code asks for (crosshair, alignment lines).
+' and shows the pattern the DFP code asks for (crosshair, alignment lines). On a DFP station an
+' acquisition is the projector's sequence on the simulated camera, and the part's heights follow the
+' station's Z stage (its Misumi stage).
 Imports System.Threading
+Imports VelmeRel.Algorithms
 Imports VelmeRel.DFP
 Imports VelmeRel.Utility
 
@@ -22,9 +25,11 @@ Namespace VelmeRel.Engine.Drivers
         Private mMode As ModeValue = ModeValue.Idle
         Private mModeBeforeStandby As ModeValue = ModeValue.Idle
         Private mPattern As DFPPatterns = DFPPatterns.DisablePattern
+        Private ReadOnly mDfpStation As Boolean
 
         Public Sub New(Settings As StationSettings)
             MyBase.New("Simulated camera trigger")
+            mDfpStation = Settings.Equipment.ToString().ToLowerInvariant().Contains("dfp")
             Dim p As DriverProperties = global_properties
             p.define(PropertyName.ExposureTime.ToString(), 10000)
             p.define(PropertyName.PatternColor.ToString(), DLPProjector.PatternColorEnum.TO_DRV_COLOR_WHITE.ToString())
@@ -119,6 +124,75 @@ Namespace VelmeRel.Engine.Drivers
             Upload()
             mMode = ModeValue.Measurement
         End Sub
+
+        ''' <summary>
+        ''' The frames of one acquisition: on a DFP station (the board generates the patterns when
+        ''' acquiring) the projector's sequence on the simulated camera: a target frame under white
+        ''' light, then the phase steps of each fringe set; all of it twice when FringeShift2Direction
+        ''' is Both, the XY calibration's sequence, whose target frame shows the 11 x 9 circle grid
+        ''' the calibration lays on the stage. Elsewhere one grab.
+        ''' </summary>
+        Friend Function Grab(Camera As ICameraDriver) As List(Of Intensity16)
+            Dim simulated As SimulatedCamera = TryCast(Camera, SimulatedCamera)
+            If Not mDfpStation OrElse simulated Is Nothing Then Return Camera.grab()
+            Dim size As Size = simulated.resolution
+            Dim both As Boolean = global_properties(PropertyName.FringeShift2Direction).val = DLPProjector.FringeShift2DirectionEnum.Both.ToString()
+            Dim basePeriod As Double = CDbl(global_properties(PropertyName.FringePeriod).val_obj)
+            Dim frames As New List(Of Intensity16)
+            For direction As Integer = 0 To If(both, 1, 0)
+                Dim target As UShort() = simulated.Frame(0, 0, 0)
+                If both Then DrawCircleGrid(target, size, New Size(11, 9))
+                frames.Add(SimulatedDataFile.ToIntensity(target, size))
+                frames(frames.Count - 1).fringetype = FringeType_t.target
+                For s As Integer = 0 To 4
+                    Dim steps As Integer = CInt(global_properties(If(s = 0, "FringeSteps", "FringeSteps" & s)).val_obj)
+                    Dim period As Double = CDbl(global_properties(If(s = 0, "FringePeriod", "FringePeriod" & s)).val_obj)
+                    If steps <= 0 OrElse period <= 0 Then Continue For
+                    For k As Integer = 0 To steps - 1
+                        frames.Add(SimulatedDataFile.ToIntensity(simulated.Frame(0, 2 * Math.PI * k / steps, basePeriod / period), size))
+                        frames(frames.Count - 1).fringetype = FringeType_t.sinusoidal
+                    Next
+                Next
+            Next
+            Return frames
+        End Function
+
+        ''' <summary>Dark circles of a Layout grid over the middle 80 % of the image.</summary>
+        Private Shared Sub DrawCircleGrid(Pixels As UShort(), Size As Size, Layout As Size)
+            Dim spacing As Double = Math.Min(0.8 * Size.Width / (Layout.Width - 1), 0.8 * Size.Height / (Layout.Height - 1))
+            Dim radius As Double = spacing / 4
+            For y As Integer = 0 To Size.Height - 1
+                For x As Integer = 0 To Size.Width - 1
+                    Dim gx As Double = (x - Size.Width / 2.0) / spacing + (Layout.Width - 1) / 2.0
+                    Dim gy As Double = (y - Size.Height / 2.0) / spacing + (Layout.Height - 1) / 2.0
+                    Dim cx As Double = Math.Max(0, Math.Min(Layout.Width - 1, Math.Round(gx))), cy As Double = Math.Max(0, Math.Min(Layout.Height - 1, Math.Round(gy)))
+                    If ((gx - cx) ^ 2 + (gy - cy) ^ 2) * spacing * spacing <= radius * radius Then Pixels(y * Size.Width + x) = CUShort(Pixels(y * Size.Width + x) \ 5)
+                Next
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Data as the Z stage (the station's Misumi stage) moves it from where Engine.xml puts it:
+        ''' the heights rise by the stage's travel, seen by the projector with a sensitivity of 0.9 to
+        ''' 1.1 across the field. Data itself when the stage has not moved or the data has no heights.
+        ''' </summary>
+        Friend Shared Function OnZStage(Data As akx_phase) As akx_phase
+            Dim device As SimulatedDevice = SimulatedDevice.OfType("MisumiStage").FirstOrDefault()
+            Dim known As Object = Nothing
+            If device Is Nothing OrElse Not device.State.TryGetValue("Stage", known) Then Return Data
+            Dim result As New akx_disp(Data)
+            If result.disp Is Nothing Then Return Data
+            Dim travel As Single = DirectCast(known, VelmeRel.MotionSystems.SimulatedLinearStage).AbsolutePosition.val_as(result.disp.unit) -
+                                   New Single_w_length(device.Setting("Position", "50 mm")).val_as(result.disp.unit)
+            If travel = 0 Then Return Data
+            Dim w As Integer = result.disp.cols, h As Integer = result.disp.rows
+            For r As Integer = 0 To h - 1
+                For c As Integer = 0 To w - 1
+                    result.disp(r, c) += CSng(travel * (0.9 + 0.2 * c / Math.Max(1, w - 1)))
+                Next
+            Next
+            Return result
+        End Function
 
         Public Overrides Sub standby(Enable As Boolean)
             If Enable Then

@@ -3,7 +3,9 @@
 ' power limited by OutputLimit), read by thermocouples that follow it with a lag; thermocouple 1
 ' reads with the SimulatedThermocouple1Gain / Offset of its settings, and every reading gets the
 ' SimulatedThermocoupleRandomness when enabled. A thermocouple can be made unresponsive, which
-' raises the unresponsive-sensor warning.
+' raises the unresponsive-sensor warning; Engine.xml can make one fail once:
+' <Device Type="ThermocoupleFault" Thermocouple="2" Above="35" For="15"/> (thermocouple 2 stops
+' responding the first time the oven passes 35 °C, and responds again 15 s later; For="0": never).
 Imports System.Threading
 Imports VelmeRel.Utility
 
@@ -27,6 +29,9 @@ Namespace VelmeRel.Engine.Drivers
         Private mPower As Single()
         Private mTcCountUser As Integer
         Private mMsg As String = ""
+        Private mFault As SimulatedDevice
+        Private mFaultState As Integer ' 0 waiting, 1 failed, 2 over (or no fault)
+        Private mFaultEnd As DateTime
 
         Public Sub New(Settings As StationSettings.TemperatureControllerSettings)
             MyBase.New("Simulated temperature controller")
@@ -88,6 +93,26 @@ Namespace VelmeRel.Engine.Drivers
                 mPower(2) = If(blower, 100, 0)
                 mPower(3) = If(exhaust, exhaust_power, 0)
             End SyncLock
+            SimulateFault()
+        End Sub
+
+        ''' <summary>The Engine.xml thermocouple fault: once above its temperature the thermocouple fails, For seconds later it responds again.</summary>
+        Private Sub SimulateFault()
+            If mFaultState = 0 AndAlso mFault Is Nothing Then
+                mFault = SimulatedDevice.OfType("ThermocoupleFault").FirstOrDefault()
+                If mFault Is Nothing Then mFaultState = 2
+            End If
+            If mFaultState = 2 Then Return
+            Dim index As Integer = Integer.Parse(mFault.Setting("Thermocouple", "1")) - 1
+            Dim seconds As Double = Double.Parse(mFault.Setting("For", "0"), Globalization.CultureInfo.InvariantCulture)
+            If mFaultState = 0 AndAlso mOvenTemperature > Double.Parse(mFault.Setting("Above", "0"), Globalization.CultureInfo.InvariantCulture) Then
+                mFaultState = 1
+                mFaultEnd = DateTime.Now.AddSeconds(seconds)
+                SimulateUnresponsiveThermocouple(index, True)
+            ElseIf mFaultState = 1 AndAlso seconds > 0 AndAlso DateTime.Now >= mFaultEnd Then
+                mFaultState = 2
+                SimulateUnresponsiveThermocouple(index, False)
+            End If
         End Sub
 
         ''' <summary>The thermocouple readings (°C); NaN for an unresponsive one.</summary>
@@ -121,7 +146,9 @@ Namespace VelmeRel.Engine.Drivers
         ''' <summary>Makes thermocouple Index (0-based) stop (or resume) responding.</summary>
         Public Sub SimulateUnresponsiveThermocouple(Index As Integer, Unresponsive As Boolean)
             mUnresponsive(Index) = Unresponsive
-            SetMessage(DriverMessage.MESSAGE_t.unresponsive_temp_sensor, "Thermocouple " & mNames(Index) & " is not responding.", mUnresponsive.Any(Function(u) u))
+            Dim text As String = "Thermocouple " & mNames(Index) & " is not responding."
+            SetMessage(DriverMessage.MESSAGE_t.unresponsive_temp_sensor, text, mUnresponsive.Any(Function(u) u))
+            SetMessage(IDriver.EnableDisableReasons_t.DISABLE_FRONT_OVEN_CONFIG_THERMOCOUPLE_UNRESPONSIVE, text, mUnresponsive.Any(Function(u) u))
         End Sub
 
         Public Overrides Property blower As Boolean
@@ -202,6 +229,7 @@ Namespace VelmeRel.Engine.Drivers
         ''' <summary>The user has seen the unresponsive-thermocouple warning: it is cleared until a thermocouple fails again.</summary>
         Public Overrides Sub UnresponsiveThermocoupleWarningAcknowledge()
             SetMessage(DriverMessage.MESSAGE_t.unresponsive_temp_sensor, "", False)
+            SetMessage(IDriver.EnableDisableReasons_t.DISABLE_FRONT_OVEN_CONFIG_THERMOCOUPLE_UNRESPONSIVE, "", False)
         End Sub
 
         Public Property LoaderAuxPower As Boolean

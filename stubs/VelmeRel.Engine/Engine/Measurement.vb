@@ -18,7 +18,7 @@ Namespace VelmeRel.Engine
         Public Shared Sub Run(Processor As RecipeProcessor, ProfileAcqIndex As Integer, OnDemandIndex As Integer, Manual As Boolean)
             Dim camera As SimulatedCamera = TryCast(DriverMgr.singleton.drv_camera(), SimulatedCamera)
             Dim timestamp As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)
-            Dim frames As List(Of Intensity16) = DriverMgr.singleton.drv_camera().grab()
+            Dim frames As List(Of Intensity16) = DirectCast(DriverMgr.singleton.drv_camera_trigger(), SimulatedCameraTrigger).Grab(DriverMgr.singleton.drv_camera())
 
             ' The result is a copy of the recipe (a new Id for each measurement), whose regions get the data.
             Dim source As akx_recipe = Processor.AkxRecipe
@@ -39,7 +39,10 @@ Namespace VelmeRel.Engine
             Dim writer As New OutputWriter(analysis, path, name, values)
             writer.IntensityImages = frames
 
+            If Processor.PartTracker IsNot Nothing Then TrackParts(Processor, analysis, frames)
             Dim e As New EventResult(result, ProfileAcqIndex, frames, writer, timestamp)
+            ' The grab is done: the windows may take the camera back (live view) before the analysis.
+            EventMgr.singleton.RaiseDAQ_RESULT(e)
             EventMgr.singleton.RaiseANALYSIS_START(e)
 
             If Not Processor.SkipRecipeAnalysis Then
@@ -65,6 +68,26 @@ Namespace VelmeRel.Engine
                                                 End Sub
                 writer.Start()
             End If
+        End Sub
+
+        ''' <summary>
+        ''' Part tracking: the tracker (the part-tracking window) finds its model in its search area of
+        ''' the grabbed picture; each part found becomes a region of the tracked-parts group (measured
+        ''' with the group's gauges and filters) carrying its occurrence, relative to the search area.
+        ''' </summary>
+        Private Shared Sub TrackParts(Processor As RecipeProcessor, Analysis As AnalysisRecipe, Frames As List(Of Intensity16))
+            Dim group As Group = Analysis.GroupFromFullNameWithinRecipe(Processor.TrackedPartsGroup)
+            If group Is Nothing OrElse Frames.Count = 0 Then Return
+            Dim tracker As Object = Processor.PartTracker.PartTracker
+            Dim size As Size = Frames(0).size
+            Dim area As Rectangle = tracker.SearchAreaBounds(0).AbsoluteRectangle(size)
+            area.Intersect(New Rectangle(Point.Empty, size))
+            tracker.AssignTargetImage(New akx_phase With {.intensity = Frames}.crop(area).brightness())
+            For Each o As Object In tracker.Search().Occurrence
+                Dim bounds As RectangleF = o.Bounds
+                bounds.Offset(area.Location)
+                group.Children.Add(New ROI(CStr(o.Name), New NormalizedRectangle(bounds, size)) With {.Occurrence = o})
+            Next
         End Sub
 
         ''' <summary>The recipe measured when none is set: one region over the full field.</summary>

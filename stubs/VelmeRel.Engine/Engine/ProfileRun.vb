@@ -18,7 +18,6 @@ Namespace VelmeRel.Engine
         Private ReadOnly mManual As Boolean
         Private ReadOnly mOven As ITemperatureController
         Private ReadOnly mRecipe As akx_recipe
-        Private ReadOnly mStart As DateTime = DateTime.Now
 
         Public Sub New(Profiler As ThermalProfiler, Manual As Boolean)
             mProfiler = Profiler
@@ -76,11 +75,15 @@ Namespace VelmeRel.Engine
             mProfiler.SetState(ThermalProfiler.State_t.IDLE)
         End Sub
 
-        ''' <summary>Runs the profile's steps; False when stopped.</summary>
+        ''' <summary>
+        ''' Runs the profile's steps; False when stopped. The output steps are numbered as they come
+        ''' (the rows of the run), so a held step shifts the steps after it.
+        ''' </summary>
         Private Function RunProfile(Output As OutputProfile) As Boolean
             Dim profile As InputProfile = mRecipe.Profile
             Dim acquisitionSteps As List(Of Integer) = profile.AcquisitionSteps()
             Dim lastTemperature As Double = Reading()
+            Dim index As Integer = 0
             For Each inputStep As InputProfileStep In profile.ProcessSteps()
                 Dim target As Double = inputStep.Setpoints(0).val_as(units.temperature.celsius())
                 mProfiler.SetState(If(target >= lastTemperature, ThermalProfiler.State_t.CYCLING_HOT, ThermalProfiler.State_t.CYCLING_COLD))
@@ -88,16 +91,22 @@ Namespace VelmeRel.Engine
                 mOven.setpoint = CSng(target)
                 If Not Wait(StepSeconds) Then Return False
                 Dim isAcquisition As Boolean = acquisitionSteps.Contains(inputStep.StepIndex)
-                Record(Output, inputStep, profile, False)
-                ' An acquisition step holds the step (repeated records) until the oven is within the error band.
+                ' An acquisition step is held (repeated records at its setpoint, without its actions)
+                ' until the oven is within the error band.
                 If isAcquisition AndAlso Criteria <> ThermalProfiler.ControlCriteria_t.NONE Then
                     Dim waited As Double = 0
+                    Dim hold As New InputProfileStep With {.StepIndex = inputStep.StepIndex, .ElapsedTime = inputStep.ElapsedTime}
+                    hold.Setpoints.AddRange(inputStep.Setpoints)
                     Do While Math.Abs(Reading() - target) > ErrorBand AndAlso waited < MaximumSettleSeconds
+                        Record(Output, hold, profile, True, index)
+                        index += 1
                         If Not Wait(StepSeconds) Then Return False
                         waited += StepSeconds
-                        Record(Output, inputStep, profile, True)
                     Loop
                 End If
+                Record(Output, inputStep, profile, False, index)
+                Dim runtime As Double = index * StepSeconds
+                index += 1
                 For Each action As ProfileAction In inputStep.ProfileActions
                     Select Case action.Action
                         Case ProfileActionValue.PAUSE
@@ -108,7 +117,8 @@ Namespace VelmeRel.Engine
                     End Select
                 Next
                 If isAcquisition Then
-                    AnalysisEngine.singleton.AcquireForProfile(acquisitionSteps.IndexOf(inputStep.StepIndex))
+                    Dim nominal As ProfileAction = inputStep.ProfileActions.FirstOrDefault(Function(a) a.Action = ProfileActionValue.SET_TEMPERATURE AndAlso a.Value IsNot Nothing)
+                    Acquire(acquisitionSteps.IndexOf(inputStep.StepIndex), False, runtime, target, If(nominal Is Nothing, target, nominal.Value.val))
                     If mProfiler.AutoPauseAfterAcquisition Then mProfiler.RequestPause()
                 End If
                 If Not HoldWhilePaused() Then Return False
@@ -119,28 +129,52 @@ Namespace VelmeRel.Engine
         ''' <summary>Holds the manual setpoint until stopped, acquiring on request.</summary>
         Private Sub RunManual(Output As OutputProfile)
             Dim stepIndex As Integer = 0
+            Dim acquisitions As Integer = 0
             Do
                 Dim setpoint As Single_w_temperature = mProfiler.manual_setpoint
                 Dim target As Double = If(setpoint Is Nothing, mOven.setpoint, setpoint.val_as(units.temperature.celsius()))
                 mOven.setpoint = CSng(target)
                 mProfiler.SetState(If(target >= Reading(), ThermalProfiler.State_t.CYCLING_HOT, ThermalProfiler.State_t.CYCLING_COLD))
                 If Not Wait(StepSeconds) Then Return
-                Dim s As New InputProfileStep With {.StepIndex = stepIndex, .ElapsedTime = New Single_w_time(CSng((DateTime.Now - mStart).TotalSeconds), units.time.second())}
+                Dim s As New InputProfileStep With {.StepIndex = stepIndex}
                 s.Setpoints.Add(New Single_w_temperature(CSng(target), units.temperature.celsius()))
-                Record(Output, s, Output.Input, False)
+                Dim acquireNow As Boolean = mProfiler.TakeManualAcquisition(Math.Abs(Reading() - target) <= ErrorBand)
+                ' An acquisition is a SET_TEMPERATURE action of its step, as in a profile (the window makes its tab from it).
+                If acquireNow Then s.ProfileActions.Add(New ProfileAction(stepIndex, ProfileActionValue.SET_TEMPERATURE, New Single_w_temperature(CSng(target), units.temperature.celsius())))
+                Record(Output, s, Output.Input, False, stepIndex)
+                Dim runtime As Double = stepIndex * StepSeconds
                 stepIndex += 1
-                If mProfiler.TakeManualAcquisition(Math.Abs(Reading() - target) <= ErrorBand) Then
-                    If mRecipe IsNot Nothing Then
-                        Dim index As Integer = mRecipe.ProfileAcq.Count
-                        mRecipe.InsertManualMeasurement(New AnalysisRecipe(mRecipe.OnDemand, AnalysisRecipeBase.CopyFilter.ExactCopy), index)
-                        AnalysisEngine.singleton.AcquireForProfile(index, True)
-                    Else
-                        AnalysisEngine.singleton.AcquireForProfile(-1, True)
-                    End If
+                If acquireNow Then
+                    ' The run's n-th acquisition is the recipe's profile acquisition n.
+                    If mRecipe IsNot Nothing Then mRecipe.InsertManualMeasurement(New AnalysisRecipe(mRecipe.OnDemand, AnalysisRecipeBase.CopyFilter.ExactCopy), acquisitions)
+                    Acquire(If(mRecipe Is Nothing, -1, acquisitions), True, runtime, target, target)
+                    acquisitions += 1
                     If mProfiler.AutoPauseAfterAcquisition Then mProfiler.RequestPause()
                 End If
                 If Not HoldWhilePaused() Then Return
             Loop
+        End Sub
+
+        ''' <summary>
+        ''' Acquisition Index of the run, with the run's time and temperatures as its metadata (the
+        ''' ProfileRuntime, TemperatureReading, TemperatureSetpoint and TemperatureNominal tags of the
+        ''' file names), given to the measurement with the other metadata overrides.
+        ''' </summary>
+        Private Sub Acquire(Index As Integer, Manual As Boolean, Runtime As Double, Setpoint As Double, Nominal As Double)
+            Dim processor As RecipeProcessor = RecipeProcessor.singleton
+            Dim saved As Dictionary(Of String, String) = processor.MetadataOverrideGlobal
+            Dim ci As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
+            Dim values As New Dictionary(Of String, String)(If(saved, New Dictionary(Of String, String)))
+            values("ProfileRuntime") = Runtime.ToString(ci)
+            values("TemperatureReading") = Reading().ToString("F1", ci)
+            values("TemperatureSetpoint") = Setpoint.ToString(ci)
+            values("TemperatureNominal") = Nominal.ToString(ci)
+            processor.MetadataOverrideGlobal = values
+            Try
+                AnalysisEngine.singleton.AcquireForProfile(Index, Manual)
+            Finally
+                processor.MetadataOverrideGlobal = saved
+            End Try
         End Sub
 
         ''' <summary>The controlled temperature (thermocouple 1, or the mean of the responding ones).</summary>
@@ -152,9 +186,10 @@ Namespace VelmeRel.Engine
         End Function
 
         ''' <summary>Records a step of the run and raises PROFILE_STEP.</summary>
-        Private Sub Record(Output As OutputProfile, InputStep As InputProfileStep, Profile As InputProfile, Repeated As Boolean)
-            Dim s As New OutputProfileStep(InputStep)
-            s.ElapsedTime = New Single_w_time(CSng((DateTime.Now - mStart).TotalSeconds), units.time.second())
+        Private Sub Record(Output As OutputProfile, InputStep As InputProfileStep, Profile As InputProfile, Repeated As Boolean, StepIndex As Integer)
+            Dim s As New OutputProfileStep(InputStep) With {.StepIndex = StepIndex}
+            ' The profiler's clock: one step time per recorded step (a pause stops it).
+            s.ElapsedTime = New Single_w_time(CSng(StepIndex * StepSeconds), units.time.second())
             s.Repeated = Repeated
             For Each t As Single In mOven.temperatures()
                 s.ProcessTemperatures.Add(If(Single.IsNaN(t), New Single_w_temperature(0, units.temperature.none()), New Single_w_temperature(t, units.temperature.celsius())))

@@ -27,14 +27,37 @@ Namespace VelmeRel.Engine
             Else
                 full = Data.Phase
             End If
+            full = SimulatedCameraTrigger.OnZStage(full)
             Dim shape As NormalizedRectangleWithShape = Region.NormalizedRectangle
             Dim cropped As akx_phase = If(shape Is Nothing, New akx_phase(full), full.crop(shape))
+            If cropped.amplitude Is Nothing AndAlso cropped.intensity.Count >= 3 Then cropped.amplitude = PhaseAmplitude(cropped.intensity)
             For Each f As Filters.IFilter In Region.EffectivePhaseFilters
                 f.apply(cropped)
             Next
             Dim result As New akx_disp(cropped)
             For Each f As Filters.IFilter In Region.EffectiveDisplacementFilters
                 f.apply(result)
+            Next
+            Return result
+        End Function
+
+        ''' <summary>
+        ''' The phase amplitude (fringe modulation) of N phase-shifted frames at each pixel,
+        ''' (2/N) |Σ I_k e^(-2πik/N)|, in the camera's 12-bit units (the phase-amplitude threshold's).
+        ''' </summary>
+        Private Shared Function PhaseAmplitude(Frames As List(Of Intensity16)) As MatrixSingle
+            Dim n As Integer = Frames.Count
+            Dim result As New MatrixSingle(Frames(0).cols, Frames(0).rows)
+            For r As Integer = 0 To result.rows - 1
+                For c As Integer = 0 To result.cols - 1
+                    Dim re As Double = 0, im As Double = 0
+                    For k As Integer = 0 To n - 1
+                        Dim v As Double = Frames(k)(r, c) * 2.0 ^ (12 - Frames(k).ValidBits)
+                        re += v * Math.Cos(2 * Math.PI * k / n)
+                        im -= v * Math.Sin(2 * Math.PI * k / n)
+                    Next
+                    result(r, c) = CSng(2 / n * Math.Sqrt(re * re + im * im))
+                Next
             Next
             Return result
         End Function

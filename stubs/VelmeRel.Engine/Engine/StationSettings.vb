@@ -158,7 +158,7 @@ Namespace VelmeRel.Engine
         ''' <summary>
         ''' Every station has a fringe (grating / optics) stage and a part (sample) stage; the camera
         ''' station without settings file an oven; the DFP station a Misumi stage on COM2 (its
-        ''' calibration moves it); the TTSM-JS station its PLC on COM1, module loader on COM4 and
+        ''' calibration moves it); the TTSM-JS station its PLC on COM1, sample loader on COM5 and
         ''' scanning camera (a pylon camera); the ISM station its external inspection camera (a pylon
         ''' camera). A device type the file names is not added.
         ''' </summary>
@@ -171,7 +171,7 @@ Namespace VelmeRel.Engine
                     AddDevice("MisumiStage", "COM2")
                 Case AnalysisEngine.Equipment_t.EQUIPMENT_TTSM_JS
                     AddDevice("TtsmPlc", "COM1")
-                    AddDevice("AnimaticsStage", "COM4")
+                    AddDevice("AnimaticsStage", "COM5")
                     AddDevice("PylonCamera", "")
                 Case AnalysisEngine.Equipment_t.EQUIPMENT_IN_SITU_HIGH_TEMP_STRESS_MEASUREMENT
                     AddDevice("PylonCamera", "")

@@ -185,18 +185,21 @@ Namespace VelmeRel.Engine
             Return New Intensity16(pixels, size.Width, size.Height, False)
         End Function
 
-        ''' <summary>An overlay bitmap: restricted pixels in Color, the rest transparent.</summary>
+        ''' <summary>
+        ''' An overlay bitmap: restricted pixels in Color, the rest all but transparent in the opposite
+        ''' colour (alpha 1: a copy of the bitmap keeps that colour, so a mask of Color keeps them).
+        ''' </summary>
         Public Function UndistortMap(Color As Color) As Bitmap
             Dim size As Size = ImageSize
             Dim extents As Rectangle = UndistortExtents
-            Dim overlay As New Bitmap(Math.Max(1, size.Width), Math.Max(1, size.Height))
-            Using g As Graphics = Graphics.FromImage(overlay)
-                g.Clear(Color.FromArgb(128, Color))
-                g.CompositingMode = Drawing2D.CompositingMode.SourceCopy
-                Using clear As New SolidBrush(System.Drawing.Color.Transparent)
-                    g.FillRectangle(clear, extents)
-                End Using
-            End Using
+            Dim overlay As New Bitmap(Math.Max(1, size.Width), Math.Max(1, size.Height), Imaging.PixelFormat.Format32bppArgb)
+            Dim restricted As Color = System.Drawing.Color.FromArgb(128, Color)
+            Dim clear As Color = System.Drawing.Color.FromArgb(1, 255 - Color.R, 255 - Color.G, 255 - Color.B)
+            For y As Integer = 0 To overlay.Height - 1
+                For x As Integer = 0 To overlay.Width - 1
+                    overlay.SetPixel(x, y, If(extents.Contains(x, y), clear, restricted))
+                Next
+            Next
             Return overlay
         End Function
 

@@ -1,6 +1,6 @@
 ' Stand-in for the maker's single-axis motion systems (VelmeRel.MotionSystems stages that are not in
 ' 001, not served by any registry): a simulated linear stage between a near limit (position 0) and
-' a far limit (its travel). Moves run over time on a worker thread at the speed asked (a move never
+' a far limit (its travel). Moves run over time on a worker thread at the speed asked (a move to a position never
 ' takes more than MaximumMoveSeconds), trip the limits at the ends of travel and raise the
 ' IMotionSystem events on that thread.
 Imports System.Threading
@@ -268,7 +268,8 @@ Namespace VelmeRel.MotionSystems
         Private Function MoveBlocking(TargetUm As Double, SpeedUm As Double, ToLimit As Boolean) As Boolean
             Dim target As Double = Math.Max(0, Math.Min(mTravelUm, TargetUm))
             Dim distance As Double = Math.Abs(target - mPositionUm)
-            Dim v As Double = Math.Max(SpeedUm, distance / MaximumMoveSeconds)
+            ' A run to a limit (a jog held down) keeps its speed: how far it gets is how long it runs.
+            Dim v As Double = If(ToLimit, SpeedUm, Math.Max(SpeedUm, distance / MaximumMoveSeconds))
             Dim stepUm As Double = v * StepMilliseconds / 1000.0
             Do While Math.Abs(target - mPositionUm) > 0.0001
                 If mAbort Then Return False
