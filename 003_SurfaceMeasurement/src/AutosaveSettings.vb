@@ -758,6 +758,7 @@ Partial Public Class AutosaveSettings
     End Get
     Set(value As Velmerel.StudioControls.Metadata)
       mMetadata = value
+      If value IsNot Nothing Then cmbTestId.Text = value.TestId
     End Set
   End Property
 

@@ -371,6 +371,7 @@ Partial Public Class DfpCalibration
                 e.Cancel = True
             Catch ex As Exception
                 LogFile.info("SurfaceMeasurement", "XYCalibrationWizardPanel - DoWork - Exception: " & ex.Message & " " & ex.StackTrace)
+                Throw
             End Try
         End Sub
 

@@ -36,7 +36,7 @@ Partial Public Class DfpCalibration
         Public Sub Validate()
             ' When XY calibration is performed, none of these checks run.
             If chkPerformXyCalibration.Checked = False Then
-                If nudFovWidth.Value < 0 Then
+                If nudFovWidth.Value <= 0 Then
                     nudFovWidth.Focus()
 
                     Throw New Exception("Enter a valid 'User Defined FOV' Width greater than zero.")

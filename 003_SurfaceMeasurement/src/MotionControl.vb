@@ -143,7 +143,8 @@ Public Class MotionControl
     dgvPosition.ColumnHeadersHeightSizeMode = DataGridViewColumnHeadersHeightSizeMode.DisableResizing
     dgvPosition.RowHeadersVisible = False
     ' The width is the sum of the visible column widths plus 3: 118 + 56 + 3 = 177.
-    dgvPosition.Width = dgvPosition.Columns.GetColumnsWidth(DataGridViewElementStates.Visible) + 3
+    ' (Summed here: Mono's GetColumnsWidth returns 0.)
+    dgvPosition.Width = dgvPosition.Columns.Cast(Of DataGridViewColumn).Where(Function(c) c.Visible).Sum(Function(c) c.Width) + 3
     dgvPosition.Rows.Add(New DataGridViewRow)
     dgvPosition.Rows(0).Cells("colName").Value = "Absolute Position"
     dgvPosition.Rows(0).Cells("colPosition").Value = "n/a"
@@ -233,10 +234,11 @@ Public Class MotionControl
       dgvPosition.Columns("colPosition").HeaderText = mPositionUnit.plural_name.ToLower
       CheckIfHomed()
     End If
-    ' Travel is taken from the part-motion lead-screw length first, then fringe-motion, and
-    ' otherwise 2000 mil. This runs for every control source. The relative box spans
-    ' -travel..+travel and the absolute box spans 0..travel in the display unit.
-    If DriverMgr.singleton.drv_part_motion.global_properties.exists(IMotionDriver.PropertyName.LeadScrewLength) Then
+    ' Travel is the Misumi stage's 50 mm, else taken from the part-motion lead-screw length first,
+    ' then fringe-motion, and otherwise 2000 mil. The relative box spans -travel..+travel and the
+    ' absolute box spans 0..travel in the display unit.
+    If mMaxTravel IsNot Nothing Then
+    ElseIf DriverMgr.singleton.drv_part_motion.global_properties.exists(IMotionDriver.PropertyName.LeadScrewLength) Then
       mMaxTravel = New Single_w_length(DriverMgr.singleton.drv_part_motion.global_properties(IMotionDriver.PropertyName.LeadScrewLength).val)
     ElseIf DriverMgr.singleton.drv_fringe_motion.global_properties.exists(IMotionDriver.PropertyName.LeadScrewLength) Then
       mMaxTravel = New Single_w_length(DriverMgr.singleton.drv_fringe_motion.global_properties(IMotionDriver.PropertyName.LeadScrewLength).val)
@@ -721,11 +723,11 @@ Public Class MotionControl
       Case ControlSourceValue.PartMotion
         CurrentRelativePosition = DriverMgr.singleton.drv_part_motion.rel_pos
       Case ControlSourceValue.Misumi
-        ' The Misumi relative position is the offset minus the current position. With the offset
-        ' at 10.00 mm and the stage at 12.50 mm, it shows -2.50. Before any reset it equals the
+        ' The Misumi relative position is the current position minus the offset. With the offset
+        ' at 10.00 mm and the stage at 12.50 mm, it shows 2.50. Before any reset it equals the
         ' absolute position.
         If mMisumiAbsoluteOffset IsNot Nothing Then
-          CurrentRelativePosition = New Single_w_length(mMisumiAbsoluteOffset.val_as(units.length.millimeter) - Globals.Singleton.SingleAxisMisumi.MisumiC1.CurrentPosition, units.length.millimeter)
+          CurrentRelativePosition = New Single_w_length(Globals.Singleton.SingleAxisMisumi.MisumiC1.CurrentPosition - mMisumiAbsoluteOffset.val_as(units.length.millimeter), units.length.millimeter)
         Else
           CurrentRelativePosition = New Single_w_length(Globals.Singleton.SingleAxisMisumi.MisumiC1.CurrentPosition, units.length.millimeter)
         End If

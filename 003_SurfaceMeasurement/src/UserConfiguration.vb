@@ -174,13 +174,14 @@ Public Class UserConfiguration
         End Set
     End Property
 
-    Private mLateralResolution As frmLateralResolution.LateralResolution 'Lateral Resolution definitions
+    ''' <summary>Kept in the property set as the pixel size's text ("w x h unit"), empty when unspecified.</summary>
     Public Property LateralResolution() As frmLateralResolution.LateralResolution
         Get
-            Return mLateralResolution
+            Dim text As String = CStr(mPropertySet.Item("LateralResolution").val_obj)
+            Return If(String.IsNullOrEmpty(text), Nothing, New frmLateralResolution.LateralResolution(New SizeF_w_length(text)))
         End Get
         Set(ByVal Value As frmLateralResolution.LateralResolution)
-            mLateralResolution = Value
+            mPropertySet.Item("LateralResolution").set(If(Value Is Nothing OrElse Value.Value Is Nothing, String.Empty, Value.Value.ToString()))
         End Set
     End Property
 
@@ -1544,6 +1545,10 @@ Public Class UserConfiguration
         pitm.gui_displayname = "Delay Per Step (ms)"
         mPropertySet.add(pitm)
 
+        pitm = New property_item("LateralResolution", String.Empty)
+        pitm.gui_visible = False
+        mPropertySet.add(pitm)
+
         ' Save Image Path
         pitm = New property_item("SaveImagePath", Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\Velmerel\Surface Measurement\Results")
         pitm.gui_visible = False
@@ -2588,7 +2593,7 @@ Public Class UserConfiguration
     ''' <summary>
     ''' Only mPropertySet is written, so the in-memory lists are copied into their property items
     ''' first. Members kept outside mPropertySet are not saved, for example CurrentGrating,
-    ''' ImageFilesToSave, RtaSettings, Metadata, LateralResolution and the OnDemandAutosave values.
+    ''' ImageFilesToSave, RtaSettings, Metadata and the OnDemandAutosave values.
     ''' </summary>
     Public Sub Save(ByVal Filename As String)
         If (mProfileTableHiddenColumns.Count > 0) Then

@@ -287,12 +287,10 @@ Partial Public Class frmCamera
         ROISearchAreaLayer.Items.Remove(calLowerPlane)
         If NewMode = ModeValue.Standard Then
             If Not (myPartTrackingForm IsNot Nothing AndAlso myPartTrackingForm.PartTrackingEnabled) Then ROISearchAreaLayer.Items.Remove(myRegionOfInterest)
-            AddHandler mRecipeTool.RegionSelectionChanged, AddressOf mRecipeTool_RegionSelectionChanged
             annvwrImageDisplay.ContextMenuStrip = mRecipeTool.ContextMenuStrip
             Text = NonCalibrateModeWindowTitle
             DriverMgr.singleton.drv_camera().RegionOfInterest = mRecipeTool.Regions()
         Else
-            RemoveHandler mRecipeTool.RegionSelectionChanged, AddressOf mRecipeTool_RegionSelectionChanged
             If Not ROISearchAreaLayer.Items.Contains(myRegionOfInterest) Then ROISearchAreaLayer.Items.Add(myRegionOfInterest)
             If NewMode <> ModeValue.CalibrateDAQFringeHeight Then
                 ROISearchAreaLayer.Items.Add(calUpperPlane)

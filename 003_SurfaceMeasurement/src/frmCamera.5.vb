@@ -31,6 +31,7 @@ Partial Public Class frmCamera
         StatusStrip1.Enabled = True
         annvwrImageDisplay.Enabled = True
         Me.Cursor = Cursors.Default
+        RaiseEvent MeasurementCompleted(Me)
     End Sub
 
     Private Sub Engine_FH_CAL_COMPLETE(ByVal e As EventFHCal)
@@ -75,6 +76,7 @@ Partial Public Class frmCamera
         StatusStrip1.Enabled = True
         annvwrImageDisplay.Enabled = True
         Me.Cursor = Cursors.Default
+        RaiseEvent MeasurementCompleted(Me)
     End Sub
 
     Private Sub Engine_FH_CAL_ERROR(ByVal e As EventFHCal)
@@ -87,6 +89,7 @@ Partial Public Class frmCamera
         StatusStrip1.Enabled = True
         annvwrImageDisplay.Enabled = True
         Me.Cursor = Cursors.Default
+        RaiseEvent MeasurementCompleted(Me)
     End Sub
 
     Private Sub Engine_FH_CAL_STATUS(ByVal e As EventFHCal)

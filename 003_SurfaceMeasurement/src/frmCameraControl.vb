@@ -314,6 +314,7 @@ Public Class frmCameraControl
 
     AddHandler EventMgr.singleton.CAMERA_LIVE_OFF, AddressOf Engine_CAMERA_LIVE_OFF
     AddHandler EventMgr.singleton.CAMERA_LIVE_ON, AddressOf Engine_CAMERA_LIVE_ON
+    AddHandler EventMgr.singleton.ENGINE_STATE_CHANGED, AddressOf Engine_ENGINE_STATE_CHANGED
 
     grpHighlightPixels = New GroupBox
     ' Pixel highlighting and exposure start enabled only if the camera is already grabbing. The
@@ -382,7 +383,7 @@ Public Class frmCameraControl
     If grpGain IsNot Nothing Then
       grpGainBottom = grpGain.Bottom
     Else
-      If AnalysisEngine.singleton.Equipment = AnalysisEngine.Equipment_t.CH_Recipe Then
+      If AnalysisEngine.singleton.Equipment = AnalysisEngine.Equipment_t.CH_Recipe AndAlso chkShowRestrictedPixels IsNot Nothing Then
         grpGainBottom = chkShowRestrictedPixels.Bottom
       Else
         grpGainBottom = grpHighlightPixels.Bottom
@@ -395,6 +396,7 @@ Public Class frmCameraControl
     AddHandler nudExposure.TextChanged, AddressOf nudExposure_TextChanged
     AddHandler nudExposure.Validating, AddressOf nudExposure_Validating
     AddHandler nudExposure.KeyDown, AddressOf nudExposure_KeyDown
+    AddHandler nudExposure.GotFocus, AddressOf nudIris_GotFocus
     nudExposure.DecimalPlaces = 1
     nudExposure.Width = 57
     nudExposure.Location = New Point((grpExposure.Width / 2) - (nudExposure.Width / 2), 27)

@@ -32,7 +32,7 @@ Partial Class frmThermalProfiler
                     strParams = "Configure Thermal Profiler to use the oven radiant heaters?"
                     newSource = ThermalSource_t.Radiant
             End Select
-            If MessageBox.Show(strParams, "Thermal Mode Change Confirmation", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.No Then
+            If LaunchThermalSourceDialog() <> newSource Then
                 Exit Sub
             End If
 

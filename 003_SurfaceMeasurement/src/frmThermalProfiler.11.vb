@@ -272,8 +272,7 @@ LabelForSkip:
     End Sub
 
     Private Sub Engine_SAVE_COMPLETE_Handler(ByVal e As EventResult)
-        ' OutputWriters is indexed by ProfileAcqIndex, the same as the tabs.
-        RemoveHandler OutputWriters(e.ProfileAcqIndex).RoiOutputSaveComplete, AddressOf mOutputWriter_RoiOutputSaveComplete
+        RemoveHandler e.OutputWriter.RoiOutputSaveComplete, AddressOf mOutputWriter_RoiOutputSaveComplete
     End Sub
 
     ''' <summary>

@@ -110,7 +110,7 @@ Partial Class frmThermalProfiler
             System.IO.Directory.CreateDirectory(DirectoryPath)
         End If
 
-        If Not System.IO.File.Exists(Application.StartupPath & "\Sample.akx_profile") Then
+        If Not System.IO.File.Exists(DirectoryPath & "\Sample.akx_profile") Then
             Misc.SaveEmbeddedResourceToFile(Reflection.Assembly.GetExecutingAssembly, "SurfaceMeasurement.Sample.akx_profile", DirectoryPath & "\Sample.akx_profile")
         End If
 
@@ -127,6 +127,7 @@ Partial Class frmThermalProfiler
         tabOutputs = New TabControl
         tabOutputs.TabPages.Clear()
         tabOutputs.Dock = DockStyle.Fill
+        TabContextMenuStrip = New ContextMenuStrip
 
         Select Case AnalysisEngine.singleton.Equipment
 
@@ -456,7 +457,6 @@ Partial Class frmThermalProfiler
         MyBase.Show()
 
         'TABS CONTEXT MENU STRIP
-        TabContextMenuStrip = New ContextMenuStrip
 
         'Save Image...
         TabDisplaySaveImageToolStripMenuItem = New ToolStripMenuItem("Save Image...")

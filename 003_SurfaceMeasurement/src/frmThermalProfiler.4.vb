@@ -120,7 +120,7 @@ Partial Public Class frmThermalProfiler
             Else
                 ' The open path is remembered only when the load succeeds.
                 If LoadProfile(t(0)) Then
-                    UserConfiguration.Singleton.OpenProfilePath = t(0)
+                    UserConfiguration.Singleton.OpenProfilePath = System.IO.Path.GetDirectoryName(t(0))
                 End If
             End If
         End If
@@ -141,6 +141,7 @@ Partial Public Class frmThermalProfiler
             Dim tcColumn As DataGridViewColumn = Me.mDataGridView.Columns.Cast(Of DataGridViewColumn).Where(Function(x) CType(x.Tag, Integer) = tcNum).First
             Dim tcCurve As LineItem = ZedGraphControl1.GraphPane.CurveList.Cast(Of LineItem).Where(Function(x) x.Tag = tcNum).First
             tcColumn.HeaderText = VelmeRel.Engine.DriverMgr.singleton.drv_temperature_controller.tc_names(tcNum - 1)
+            tcColumn.Name = "col" & StringExtensions.ToCamelCase(tcColumn.HeaderText)
             tcCurve.Label.Text = VelmeRel.Engine.DriverMgr.singleton.drv_temperature_controller.tc_names(tcNum - 1)
             Me.ZedGraphControl1.Refresh()
         End If
@@ -358,7 +359,7 @@ Partial Public Class frmThermalProfiler
             Else
                 With myHighLight.Symbol
                     .Type = SymbolType.Square
-                    .Fill = New Fill(oImage, Drawing2D.WrapMode.Clamp)
+                    .Fill = New Fill(oImage, Drawing2D.WrapMode.Tile)
                     .Size = 16
                     .Border.IsVisible = False
                     .IsVisible = True

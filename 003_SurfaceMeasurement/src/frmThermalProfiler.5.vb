@@ -377,7 +377,7 @@ Partial Public Class frmThermalProfiler
 		For Index As Integer = 0 To ProfileGauges.Count - 1
 			Dim row As New DataGridViewRow
 
-			Dim Items(mDataGridView.Columns.Count - 1) As Object
+			Dim Items(dgvProfileGauges.Columns.Count - 1) As Object
 			For Each item In Items
 				Dim cellText As String = String.Empty
 			Next

@@ -305,8 +305,7 @@ Partial Class frmThermalProfiler
                     Return String.Empty
                 ElseIf myMessageBoxResponse = Windows.Forms.DialogResult.Retry Then
                     'force the user to close the dialog and restart
-                    LaunchSaveOutputProfileDialog()
-                    Return String.Empty
+                    Return LaunchSaveOutputProfileDialog()
                 End If
             End If
 
@@ -360,8 +359,7 @@ Partial Class frmThermalProfiler
                     Return String.Empty
                 ElseIf myMessageBoxResponse = Windows.Forms.DialogResult.Retry Then
                     'force the user to close the dialog and restart
-                    LaunchGraphSaveDialog()
-                    Return String.Empty
+                    Return LaunchGraphSaveDialog()
                 End If
             End If
 
@@ -525,8 +523,7 @@ Partial Class frmThermalProfiler
                     Return String.Empty
                 ElseIf myMessageBoxResponse = Windows.Forms.DialogResult.Retry Then
                     'force the user to close the dialog and restart
-                    LaunchPhaseImageSaveDialog(myFilename, Path.GetDirectoryName(myFilename))
-                    Return String.Empty
+                    Return LaunchPhaseImageSaveDialog(myFilename, Path.GetDirectoryName(myFilename))
                 End If
             End If
 
@@ -613,8 +610,7 @@ Partial Class frmThermalProfiler
                     Return String.Empty
                 ElseIf myMessageBoxResponse = Windows.Forms.DialogResult.Retry Then
                     'force the user to close the dialog and restart
-                    LaunchDisplacementImageSaveDialog(myFilename, Path.GetDirectoryName(myFilename))
-                    Return String.Empty
+                    Return LaunchDisplacementImageSaveDialog(myFilename, Path.GetDirectoryName(myFilename))
                 End If
             End If
 

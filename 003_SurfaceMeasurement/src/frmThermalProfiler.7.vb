@@ -70,7 +70,7 @@ Partial Public Class frmThermalProfiler
             ' The remembered folder is updated only when the load succeeds, so a failed load keeps
             ' the previous path.
             If LoadProfile(path) Then
-                UserConfiguration.Singleton.OpenProfilePath = path
+                UserConfiguration.Singleton.OpenProfilePath = System.IO.Path.GetDirectoryName(path)
             End If
         End If
     End Sub

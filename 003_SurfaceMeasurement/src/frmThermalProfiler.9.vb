@@ -126,8 +126,7 @@ Partial Public Class frmThermalProfiler
     Private Sub ConfigureTableColumnVisibility()
 
         For i As Integer = 0 To DriverMgr.singleton.drv_temperature_controller.tc_count_user - 1
-            ' Column names are "col" plus the camel-cased thermocouple name, so renaming a
-            ' thermocouple hides its column from this check.
+            ' Column names are "col" plus the camel-cased thermocouple name; a rename renames the column.
             Dim ColumnName As String = "col" & DriverMgr.singleton.drv_temperature_controller.tc_names(i).ToCamelCase()
 
             If mDataGridView.Columns.Contains(ColumnName) Then

@@ -251,8 +251,9 @@ Namespace VelmeRel.AtalasoftSupport
             Return mViewer.Annotations.SelectedAnnotations
         End Function
 
+        ''' <summary>A hidden tool leaves the viewer's selection to its owner (the owner's other annotations).</summary>
         Private Sub Viewer_SelectionChanged(sender As Object, e As EventArgs)
-            RaiseEvent RegionSelectionChanged(Me, SelectedAnnotations())
+            If Visible Then RaiseEvent RegionSelectionChanged(Me, SelectedAnnotations())
         End Sub
 
         ''' <summary>An arrow key nudges the selection (the window does it); the new layout goes to the recipe.</summary>

@@ -118,9 +118,11 @@ Namespace VelmeRel.PartTracking
         ''' <summary>The MIL model finder licence (dongle). The stand-in has none and always refuses.</summary>
         Public Shared ReadOnly Property ModelFinderLicensePresent As Boolean
             Get
-                Return False
+                Return mDongleFound
             End Get
         End Property
+        ''' <summary>Nothing sets it: no dongle is ever found (a test reaches the tracker from behind the check through it).</summary>
+        Private Shared mDongleFound As Boolean
 
         Public Enum ShapeValue
             Ellipse

@@ -147,8 +147,13 @@ Namespace VelmeRel.Engine.Drivers
         Public Sub SimulateUnresponsiveThermocouple(Index As Integer, Unresponsive As Boolean)
             mUnresponsive(Index) = Unresponsive
             Dim text As String = "Thermocouple " & mNames(Index) & " is not responding."
-            SetMessage(DriverMessage.MESSAGE_t.unresponsive_temp_sensor, text, mUnresponsive.Any(Function(u) u))
-            SetMessage(IDriver.EnableDisableReasons_t.DISABLE_FRONT_OVEN_CONFIG_THERMOCOUPLE_UNRESPONSIVE, text, mUnresponsive.Any(Function(u) u))
+            If mUnresponsive.Any(Function(u) u) Then
+                ' The sensor warning first, then the profile-disabling reason (that the profiler acts on) ...
+                SetMessage(DriverMessage.MESSAGE_t.unresponsive_temp_sensor, text, True)
+                SetMessage(IDriver.EnableDisableReasons_t.DISABLE_FRONT_OVEN_CONFIG_THERMOCOUPLE_UNRESPONSIVE, text, True)
+            Else
+                UnresponsiveThermocoupleWarningAcknowledge()
+            End If
         End Sub
 
         Public Overrides Property blower As Boolean
@@ -228,8 +233,9 @@ Namespace VelmeRel.Engine.Drivers
 
         ''' <summary>The user has seen the unresponsive-thermocouple warning: it is cleared until a thermocouple fails again.</summary>
         Public Overrides Sub UnresponsiveThermocoupleWarningAcknowledge()
-            SetMessage(DriverMessage.MESSAGE_t.unresponsive_temp_sensor, "", False)
+            ' ... cleared in the other order, so the last change is the one that ends the warning.
             SetMessage(IDriver.EnableDisableReasons_t.DISABLE_FRONT_OVEN_CONFIG_THERMOCOUPLE_UNRESPONSIVE, "", False)
+            SetMessage(DriverMessage.MESSAGE_t.unresponsive_temp_sensor, "", False)
         End Sub
 
         Public Property LoaderAuxPower As Boolean
