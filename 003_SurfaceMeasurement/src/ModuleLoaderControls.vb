@@ -99,6 +99,7 @@ Public Class ModuleLoaderControls
         mSingleAxisAnimatics = New MotionSystems.SingleAxisAnimatics("COM4", AnimaticsSmartMotor.BaudRateValue.BR9600, 1, AnimaticsSmartMotor.LimitInputValue.In3, mLeadscrew)
         AddHandler mSingleAxisAnimatics.LimitTripped, AddressOf Me.mSingleAxisAnimatics_LimitTripped
         AddHandler mSingleAxisAnimatics.Moved, AddressOf mSingleAxisAnimatics_Moved
+        mLoadLimit = MotionSystems.IMotionSystem.LimitValue.In3
         mPanel = New Panel()
         mPanel.Width = 190
         mPanel.BackColor = Color.LightGray
@@ -217,6 +218,7 @@ Public Class ModuleLoaderControls
             mPanel.Controls.Add(btnResetMaxDeltaEncoder)
             mPanel.Height = btnResetMaxDeltaEncoder.Bottom + 16
         End If
+        mInitialized = True
     End Sub
 #End Region
 
@@ -450,8 +452,8 @@ Public Class ModuleLoaderControls
     Public ReadOnly Property LoaderPosition() As LoaderPositionValue
         Get
             ' Ports 3 and 2 are read by number. mLoadLimit only decides which of them means Load.
-            Dim IsUntilimitTripped As Boolean = mSingleAxisAnimatics.Motor1.PortInputState(3)
-            Dim IsLoadLimitTripped As Boolean = mSingleAxisAnimatics.Motor1.PortInputState(2)
+            Dim IsUntilimitTripped As Boolean = mSingleAxisAnimatics.Motor1.PortInputState(2)
+            Dim IsLoadLimitTripped As Boolean = mSingleAxisAnimatics.Motor1.PortInputState(3)
             ' Both sensors active at once cannot be a real position, so it is reported as a
             ' hardware fault rather than mapped to a value.
             If IsUntilimitTripped And IsLoadLimitTripped Then Throw New Exception("An unexpected ModuleLoader hardware error had occurred: both limits tripped.")
@@ -718,7 +720,7 @@ Public Class ModuleLoaderControls
             Return Convert.ToInt32(nudHuntSpeed.Value)
         End Get
         Set(ByVal value As Integer)
-            If value < nudHuntSpeed.Minimum Or value > nudHuntSpeed.Maximum Then Throw New Exception("HuntSpeed allowable range is " & nudTravelSpeed.Minimum & " to " & nudTravelSpeed.Maximum)
+            If value < nudHuntSpeed.Minimum Or value > nudHuntSpeed.Maximum Then Throw New Exception("HuntSpeed allowable range is " & nudHuntSpeed.Minimum & " to " & nudHuntSpeed.Maximum)
             nudHuntSpeed.Value = value
         End Set
     End Property

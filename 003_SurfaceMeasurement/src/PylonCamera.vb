@@ -383,7 +383,7 @@ Public Class PylonCamera
             Return mRotateFlip
         End Get
         Set(value As System.Drawing.RotateFlipType)
-            If mTimer.Enabled = False Then Throw New Exception("RotateFlip cannot be modified while LiveView is running.")
+            If mTimer.Enabled = True Then Throw New Exception("RotateFlip cannot be modified while LiveView is running.")
             mRotateFlip = value
         End Set
     End Property

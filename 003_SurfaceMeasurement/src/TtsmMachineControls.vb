@@ -24,7 +24,7 @@ Public Class TtsmMachineControls
     Private mSingleAxisAnimatics As SingleAxisAnimatics
     Private mDestination As SampleLoaderPositionValue
     Private mMoving As Boolean
-    Private WithEvents ButtonPollTimer As System.Windows.Forms.Timer
+    Private WithEvents ButtonPollTimer As System.Timers.Timer
     Private LastEStopState As Boolean
     Private LastStartButtonState As Boolean
 #End Region
@@ -63,7 +63,7 @@ Public Class TtsmMachineControls
             mPanel.Controls.AddRange(New System.Windows.Forms.Control() {lblSpeed, nudSpeed})
             mPanel.Height = nudSpeed.Bottom + 16
         End If
-        ButtonPollTimer = New System.Windows.Forms.Timer With {.Interval = 100}
+        ButtonPollTimer = New System.Timers.Timer With {.Interval = 100}
     End Sub
 
     ''' <summary>
@@ -140,7 +140,8 @@ Public Class TtsmMachineControls
     End Property
 
     ''' <summary>
-    ''' While True the Start and E-Stop buttons are read every 100 ms and their changes raised.
+    ''' While True the Start and E-Stop buttons are read every 100 ms and their changes raised, each
+    ''' on a pool thread of its own: the handlers Invoke the UI, which may stay in a dialog meanwhile.
     ''' </summary>
     Public Property PollButtons() As Boolean
         Get
@@ -169,12 +170,13 @@ Public Class TtsmMachineControls
     End Sub
 
     ''' <summary>
-    ''' From an unknown position the loader seeks the unload sensor, which is reported as such.
+    ''' From an unknown position the loader seeks the unload sensor, which is reported as such. At
+    ''' the unload sensor the unload ends at once (after an acquisition the main window waits for it).
     ''' </summary>
     Public Sub Unload()
         If Not Initialized OrElse mMoving OrElse EStopButtonEngaged Then Exit Sub
         Dim Position As SampleLoaderPositionValue = SampleLoaderPosition
-        If Position = SampleLoaderPositionValue.Unload Then Exit Sub
+        If Position = SampleLoaderPositionValue.Unload Then RaiseEvent SampleLoaderMoveEnd(Me, Position) : Exit Sub
         StartMove(SampleLoaderPositionValue.Unload)
         If Position = SampleLoaderPositionValue.Unknown Then
             RaiseEvent SampleLoaderSeekingUnloadPosition(Me)
@@ -229,17 +231,17 @@ Public Class TtsmMachineControls
     ''' <summary>
     ''' An engaged E-Stop stops the loader, which then ends its move at Unknown.
     ''' </summary>
-    Private Sub ButtonPollTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles ButtonPollTimer.Tick
+    Private Sub ButtonPollTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles ButtonPollTimer.Elapsed
         Dim EStop As Boolean = EStopButtonEngaged
         If EStop <> LastEStopState Then
             LastEStopState = EStop
             If EStop AndAlso mMoving Then mSingleAxisAnimatics.AbortMotion()
-            RaiseEvent EStopButtonStateChanged(Me, EStop)
+            Utility.Misc.AsynchronousEventRaiser(EStopButtonStateChangedEvent, New Object() {Me, EStop})
         End If
         Dim Start As Boolean = mSingleAxisAnimatics.Motor1.PortInputState(StartButtonInput)
         If Start <> LastStartButtonState Then
             LastStartButtonState = Start
-            RaiseEvent StartButtonStateChanged(Me, Start)
+            Utility.Misc.AsynchronousEventRaiser(StartButtonStateChangedEvent, New Object() {Me, Start})
         End If
     End Sub
 #End Region

@@ -111,7 +111,7 @@ Public Class frmEStop
     End Function
 
     Private Sub IfrmEStop_Hide() Implements IfrmEStop.Hide
-        Me.Hide()
+        If Me.Modal Then Me.DialogResult = DialogResult.Cancel Else Me.Hide()
     End Sub
 
     Private Sub ShowEStopCondition()

@@ -73,6 +73,7 @@ Public Class frmScanningCamera
         mContextMenuStrip.Items.Add(tsmiSaveImage)
 
         tsmiCaptureLightCompensation = New System.Windows.Forms.ToolStripMenuItem("Capture Light Compensation...", Nothing, New System.EventHandler(AddressOf Me.tsmiCaptureLightCompensation_Click))
+        mContextMenuStrip.Items.Add(tsmiCaptureLightCompensation)
 
         mExposureTimeDialog = New ExposureTimeDialog()
         AddHandler mExposureTimeDialog.ExposureTimeChanged, AddressOf mExposureTimeDialog_ExposureTimeChanged
@@ -343,14 +344,15 @@ Public Class frmScanningCamera
 
         theMatrix.ValidBits = mPylonCamera.BitDepth
 
-        ' The test runs on the enum's name. Any RotateFlipType with "90" in its name takes the 270
-        ' branch and any with "270" takes the 90 branch, whatever its flip part. Only the rotation
-        ' is applied to the matrix here.
-        If mPylonCamera.RotateFlip.ToString.Contains("90") Then
+        ' The test runs on the rotation part of the value (And 3), not on the enum's name, which
+        ' Mono gives as an alias (Rotate180FlipXY for RotateNoneFlipNone). Rotate90 takes the 270
+        ' branch and Rotate270 the 90 branch, whatever the flip part. Only the rotation is applied
+        ' to the matrix here.
+        If (mPylonCamera.RotateFlip And 3) = RotateFlipType.Rotate90FlipNone Then
             theMatrix.rotate(270)
-        ElseIf mPylonCamera.RotateFlip.ToString.Contains("270") Then
+        ElseIf (mPylonCamera.RotateFlip And 3) = RotateFlipType.Rotate270FlipNone Then
             theMatrix.rotate(90)
-        ElseIf mPylonCamera.RotateFlip.ToString.Contains("180") Then
+        ElseIf (mPylonCamera.RotateFlip And 3) = RotateFlipType.Rotate180FlipNone Then
             theMatrix.rotate(180)
         End If
 

@@ -265,7 +265,7 @@ Namespace Basler.Pylon
     Public Class Camera
         Implements IDisposable
 
-        Private Const MinimumExposure As Double = 20, MaximumExposure As Double = 1000000
+        Private Const MinimumExposure As Double = 20, MaximumExposure As Double = 10000000
         Private ReadOnly mDevice As SimulatedDevice
         Private mOpen As Boolean
 

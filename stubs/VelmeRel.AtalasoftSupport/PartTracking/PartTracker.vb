@@ -173,9 +173,11 @@ Namespace VelmeRel.PartTracking
         ''' <summary>The code-reader licence. The stand-in has none: always False.</summary>
         Public ReadOnly Property CodeLicensePresent As Boolean
             Get
-                Return False
+                Return mCodeLicenseFound
             End Get
         End Property
+        ''' <summary>Nothing sets it: no code-reader licence is ever found (a test reaches the reader from behind the check through it).</summary>
+        Private Shared mCodeLicenseFound As Boolean
 
         Public ReadOnly Property ModelCount As Integer
             Get

@@ -2,7 +2,8 @@
 ' SingleAxisAnimatics and VelmeRel.MotionSystems.Animatics.AnimaticsSmartMotor, not served by any
 ' registry): a simulated linear stage driven by a simulated SmartMotor on its port (Engine.xml
 ' <Device Type="AnimaticsStage" Port="COM4" Travel="500 mm" Position="250 mm"/>), whose limit
-' switches are motor inputs (the LimitInput given for the far end, the other for the near end).
+' switches are motor inputs (the LimitInput given for the far end, the other for the near end); the
+' machine's other switches on motor inputs (a Start or E-Stop button) are pressed with SetInput.
 Imports VelmeRel.MotionSystems.Animatics
 Imports VelmeRel.PortIO
 Imports VelmeRel.Utility
@@ -190,12 +191,21 @@ Namespace VelmeRel.MotionSystems
             End Get
         End Property
 
-        ''' <summary>Whether motor input Port (2 or 3) is active: the switch at its end of travel is pressed.</summary>
+        ''' <summary>Whether motor input Port is active: for 2 and 3 the switch at its end of travel, else a switch pressed with SetInput.</summary>
         Friend Function InputActive(Port As Integer) As Boolean
             If Port = CInt(mFarInput) Then Return FarLimitTripped
             If Port = 2 OrElse Port = 3 Then Return NearLimitTripped
-            Return False
+            Dim d As VelmeRel.Engine.SimulatedDevice = Device(mPort)
+            Dim pressed As Object = Nothing
+            Return d IsNot Nothing AndAlso d.State.TryGetValue("In" & Port, pressed) AndAlso CBool(pressed)
         End Function
+
+        ''' <summary>Presses (Active) or releases the switch wired to motor input Input of the SmartMotor on Port.</summary>
+        Public Shared Sub SetInput(Port As String, Input As Integer, Active As Boolean)
+            Dim d As VelmeRel.Engine.SimulatedDevice = Device(Port)
+            If d Is Nothing Then Throw New ArgumentException("No Animatics SmartMotor is simulated on " & Port & ".")
+            d.State("In" & Input) = Active
+        End Sub
 
     End Class
 
