@@ -320,7 +320,7 @@ Partial Public Class frmMain : Inherits System.Windows.Forms.Form
                             Me.WindowToolStripMenuItem.DropDownItems.Insert(Me.WindowToolStripMenuItem.DropDownItems.IndexOf(tsmiMetadata), tsmiScanningCamera)
 
                             ' CreateDirectory does nothing if the folder already exists.
-                            Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) + "\ExamplesoftCodeScanFailures")
+                            Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) + "\VendorCodeScanFailures")
 
                             ' Regions are copied only if a recipe tool exists at this point.
                             If Not mRecipeTool Is Nothing Then
@@ -430,7 +430,7 @@ Partial Public Class frmMain : Inherits System.Windows.Forms.Form
 
         Select Case AnalysisEngine.singleton.Equipment 'To keep the background from flickering
 
-            Case AnalysisEngine.Equipment_t.EQUIPMENT_CHEETAH_1000, AnalysisEngine.Equipment_t.EQUIPMENT_CHEETAH_500
+            Case AnalysisEngine.Equipment_t.EQUIPMENT_CHEETAH_1000, AnalysisEngine.Equipment_t.EQUIPMENT_CHEETAH_500, AnalysisEngine.Equipment_t.Animated_XY, AnalysisEngine.Equipment_t.Animated_Z
 
             Case Else
                 ' A default recipe file that no longer exists is cleared in memory before the
@@ -452,8 +452,7 @@ Partial Public Class frmMain : Inherits System.Windows.Forms.Form
         End Select
 
         If AnalysisEngine.singleton.Equipment.ToString().ToLower().Contains("thermoire") Or _
-           AnalysisEngine.singleton.Equipment = AnalysisEngine.Equipment_t.EQUIPMENT_BASE Or _
-           AnalysisEngine.singleton.Equipment = AnalysisEngine.Equipment_t.EQUIPMENT_TTSM_JS Then
+           AnalysisEngine.singleton.Equipment = AnalysisEngine.Equipment_t.EQUIPMENT_BASE Then
 
             f.DelayPerPhaseStep = UserConfiguration.Singleton.DelayPerPhaseStep
 
@@ -502,7 +501,7 @@ Partial Public Class frmMain : Inherits System.Windows.Forms.Form
 
             Select Case AnalysisEngine.singleton.Equipment 'To keep the background from flickering
 
-                Case AnalysisEngine.Equipment_t.EQUIPMENT_CHEETAH_1000, AnalysisEngine.Equipment_t.EQUIPMENT_CHEETAH_500
+                Case AnalysisEngine.Equipment_t.EQUIPMENT_CHEETAH_1000, AnalysisEngine.Equipment_t.EQUIPMENT_CHEETAH_500, AnalysisEngine.Equipment_t.Animated_XY, AnalysisEngine.Equipment_t.Animated_Z
 
                 Case Else
 
@@ -514,8 +513,7 @@ Partial Public Class frmMain : Inherits System.Windows.Forms.Form
 
 
             If AnalysisEngine.singleton.Equipment.ToString().ToLower().Contains("thermoire") Or
-                AnalysisEngine.singleton.Equipment = AnalysisEngine.Equipment_t.EQUIPMENT_BASE Or
-                AnalysisEngine.singleton.Equipment = AnalysisEngine.Equipment_t.EQUIPMENT_TTSM_JS Then
+                AnalysisEngine.singleton.Equipment = AnalysisEngine.Equipment_t.EQUIPMENT_BASE Then
 
                 UserConfiguration.Singleton.DelayPerPhaseStep = f.DelayPerPhaseStep
 

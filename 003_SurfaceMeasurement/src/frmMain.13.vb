@@ -335,6 +335,7 @@ Partial Public Class frmMain
                         For index As Integer = 0 To res.Occurrence.Count - 1
                             resultOccurrence = res.Occurrence(index)
                             Dim matchingOccurrence As Occurrence = occurrences.FirstOrDefault(Function(o As Occurrence)
+                                                                                                  Return Math.Abs(o.Bounds.X - resultOccurrence.Bounds.X) <= tolerance AndAlso Math.Abs(o.Bounds.Y - resultOccurrence.Bounds.Y) <= tolerance
                                                                                                   End Function)
                             If matchingOccurrence Is Nothing Then
                                 unknownOccurrences.Add(resultOccurrence)

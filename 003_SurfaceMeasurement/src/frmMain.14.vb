@@ -35,8 +35,7 @@ Partial Public Class frmMain
 
 
     Private Sub mfrmWaferIndicator_FormClosed(sender As Object, e As FormClosedEventArgs)
-        ' Assumes the first child control is the WaferIndicator. CType throws if it is not.
-        Dim mUserControl = CType(mfrmWaferIndicator.Controls(0), WaferIndicator)
+        Dim mUserControl = mfrmWaferIndicator.WaferIndicator
         RemoveHandler mfrmWaferIndicator.WaferIndicator.SectionMouseClick, AddressOf mfrmWaferIndicator_SectionMouseClick
         RemoveHandler mfrmWaferIndicator.FormClosed, AddressOf mfrmWaferIndicator_FormClosed
         mUserControl.Dispose()

@@ -336,9 +336,9 @@ Partial Public Class frmMain
                                                      Globals.Singleton.CurrentIsmSettings.DieSize.Value.Height)
                 ' Save AKX tracking settings files
                 Recipe.AdditionalAkxTrack.Clear()
-                ' Track files are numbered in enumeration order; the third file, for example, is
-                ' stored as "IsmWaferQuadrant2akx_track".
-                Dim i As Integer = 0
+                ' Track files are numbered in enumeration order from 1, as the loader reads them; the
+                ' third file, for example, is stored as "IsmWaferQuadrant3akx_track".
+                Dim i As Integer = 1
                 For Each TrackFile As AKMFile In Globals.Singleton.CurrentIsmSettings.PartTrackingSettings
                     Recipe.AKMFile.add(TrackFile.save_to_byte_array, "IsmWaferQuadrant" & i.ToString & "akx_track")
                     i += 1

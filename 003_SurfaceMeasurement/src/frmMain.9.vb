@@ -333,7 +333,7 @@ Partial Public Class frmMain
                     Else
                         HeightToolStripMenuItem.Font = New Font(HeightToolStripMenuItem.Font, FontStyle.Regular)
                     End If
-                Case mdiChildForm.Text.ToLower.Contains("camera")
+                Case mdiChildForm.Text.ToLower.Contains("camera") AndAlso mdiChildForm IsNot Globals.Singleton.ScanningCamera
                     If mdiChildForm Is Me.ActiveMdiChild Then
                         CameraToolStripMenuItem.Font = New Font(CameraToolStripMenuItem.Font, FontStyle.Bold)
                     Else

@@ -159,10 +159,11 @@ Namespace VelmeRel.Engine
         ''' Every station has a fringe (grating / optics) stage and a part (sample) stage; the camera
         ''' station without settings file an oven; the DFP station a Misumi stage on COM2 (its
         ''' calibration moves it); the TTSM-JS station its PLC on COM1, sample loader on COM5 and
-        ''' scanning camera (a pylon camera); the ISM station its external inspection camera (a pylon
-        ''' camera). A device type the file names is not added.
+        ''' scanning camera (a pylon camera); the ISM station its PLC on COM1, its grating at the top
+        ''' and its external inspection camera (a pylon camera). A device type the file names is not added.
         ''' </summary>
         Private Sub AddDefaultDevices()
+            If Equipment = AnalysisEngine.Equipment_t.ISM AndAlso Not Stages.ContainsKey("fringe") Then Stages("fringe") = New StageSettings With {.Name = "fringe", .Position = New Single_w_length(0, units.length.mil)}
             For Each name As String In {"fringe", "part"}
                 If Not Stages.ContainsKey(name) Then Stages(name) = New StageSettings With {.Name = name}
             Next
@@ -174,6 +175,7 @@ Namespace VelmeRel.Engine
                     AddDevice("AnimaticsStage", "COM5")
                     AddDevice("PylonCamera", "")
                 Case AnalysisEngine.Equipment_t.EQUIPMENT_IN_SITU_HIGH_TEMP_STRESS_MEASUREMENT
+                    AddDevice("IsmPlc", "COM1")
                     AddDevice("PylonCamera", "")
             End Select
         End Sub
