@@ -1208,7 +1208,7 @@ Partial Public Class AutosaveSettings
     If mTestIdVisible Then
       pairs.Add("TestId", cmbTestId.Text)
     End If
-    pairs.Add("OperatorId", UserConfiguration.Singleton.Metadata.TestId)
+    pairs.Add("OperatorId", UserConfiguration.Singleton.Metadata.OperatorId)
     If mThermalProfilerSupport Then
       timestampkey = "ProfileStartTimestamp"
     Else

@@ -162,7 +162,7 @@ Partial Public Class frmMain
 
     End Sub
     Private Sub HomeDialog_AbortHomeClick(ByVal sender As Object, ByVal e As System.EventArgs)
-        HomeDialog.Hide()
+        HomeDialog.Close()
         AbortHome()
     End Sub
     ''' <summary>
@@ -201,9 +201,10 @@ Partial Public Class frmMain
             End If
         End If
         ' A visible dialog means homing was started from the running program, so only the dialog
-        ' is hidden. Otherwise this is startup, and closing the splash reveals the main window.
+        ' is closed (Close ends its ShowDialog and enables the owner again, which Hide does not
+        ' under Mono). Otherwise this is startup, and closing the splash reveals the main window.
         If HomeDialog.Visible Then
-            HomeDialog.Hide()
+            HomeDialog.Close()
         Else
             CloseSplash()
         End If
@@ -312,9 +313,9 @@ Partial Public Class frmMain
 
         ' Controllers of the exact base LensControl type are skipped; derived types pass the
         ' check. Presets, and the current preset when there is one, go into the configuration
-        ' entry for the ProjectorLens location. Otherwise the previous LastState is kept.
+        ' entry for the CameraLens location. Otherwise the previous LastState is kept.
         If Not Globals.Singleton().CameraLensControl Is Nothing AndAlso Not Globals.Singleton().CameraLensControl.GetType() Is GetType(VelmeRel.LensController.LensControl) Then
-            Dim lController As VelmeRel.LensController.LensControllerProperties = Globals.Singleton().LensControllerConfiguration.OwnerController(VelmeRel.LensController.LensControllerProperties.LensLocation.ProjectorLens)
+            Dim lController As VelmeRel.LensController.LensControllerProperties = Globals.Singleton().LensControllerConfiguration.OwnerController(VelmeRel.LensController.LensControllerProperties.LensLocation.CameraLens)
             lController.Presets = Globals.Singleton().CameraLensControl.Presets
             Dim myLensState As VelmeRel.LensController.PresetManager.Preset
             myLensState = Globals.Singleton().CameraLensControl.CurrentPreset

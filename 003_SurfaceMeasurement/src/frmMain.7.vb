@@ -189,9 +189,9 @@ Partial Public Class frmMain
         ' not re-enabled there.
         EnableMainMenu(False)
 
-        ' COP mode loads no simulated file. The other simulation modes take the next file from the
-        ' source folder and only warn when none can be loaded.
-        If (mySimulationSettings IsNot Nothing) AndAlso (mySimulationSettings.Mode <> frmSimulationSettings.ModeValue.Folder) Then
+        ' Single-file mode loads no new simulated file. Folder mode takes the next file from the
+        ' source folder and only warns when none can be loaded.
+        If (mySimulationSettings IsNot Nothing) AndAlso (mySimulationSettings.Mode <> frmSimulationSettings.ModeValue.SingleFile) Then
             Dim ImageFile As String = mySimulationSettings.NextSourceFile
             If String.IsNullOrWhiteSpace(ImageFile) Then
                 MessageBox.Show("A new source file could not be loaded from the current 'Camera Source Folder'.", "Acquisition Warning", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)

@@ -108,8 +108,9 @@ LayOutControls:
         }
         cmbPositionUnits.Items.Add(Misc.ApplicationZunits.mm)
         cmbPositionUnits.Items.Add(Misc.ApplicationZunits.um)
+        cmbPositionUnits.Items.Add(Misc.ApplicationZunits.Mils)
         ' The index stands for the enum value, and PositionUnits casts SelectedIndex back. Items
-        ' must stay in enum order: mm at 0, um at 1.
+        ' must stay in enum order: mm at 0, um at 1, Mils (the stations' default) at 2.
         cmbPositionUnits.SelectedIndex = CInt(Misc.ApplicationZunits.um)
         ' An AutoSize caption sits at a different height than a fixed-width one, so the combo
         ' offset differs to keep them level.

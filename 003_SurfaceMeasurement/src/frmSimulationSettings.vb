@@ -630,7 +630,7 @@ Public Class frmSimulationSettings
             cmbCameraSourceFolder.SelectedIndex = 0
 
             'Update the selected index tracker
-            PreviousSourceFolderIndex = cmbCameraSourceFile.SelectedIndex
+            PreviousSourceFolderIndex = cmbCameraSourceFolder.SelectedIndex
 
             'Set the tooltip to the full path Folder name
             myToolTip.SetToolTip(cmbCameraSourceFolder, mSourceFolder)

@@ -25,10 +25,10 @@ Namespace VelmeRel.Recipe
             Next
         End Sub
 
-        ''' <summary>Sets Key of Section to Value's text (invariant culture), creating the section when needed.</summary>
+        ''' <summary>Sets Key of Section to Value's text (invariant culture; an enum as its number), creating the section when needed.</summary>
         Public Sub SetValue(Section As String, Key As String, Value As Object)
             If Not ContainsKey(Section) Then Add(Section, New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase))
-            Me(Section)(Key) = If(Value Is Nothing, "", Convert.ToString(Value, Globalization.CultureInfo.InvariantCulture))
+            Me(Section)(Key) = If(Value Is Nothing, "", Convert.ToString(If(TypeOf Value Is [Enum], Convert.ToInt64(Value), Value), Globalization.CultureInfo.InvariantCulture))
         End Sub
 
         Public Function ContainsChildKey(Section As String, Key As String) As Boolean
