@@ -142,6 +142,8 @@ Public Class frmDICcameras
             AddHandler Me.annvwrLeftCamera.MouseDown, AddressOf Me.annvwr_MouseDown
             AddHandler Me.annvwrLeftCamera.KeyDown, AddressOf Me.annvwr_KeyDown
             AddHandler Me.annvwrLeftCamera.ZoomChanged, AddressOf Me.annvwrLeftCamera_ZoomChanged
+            AddHandler Me.annvwrLeftCamera.ScrollChanged, AddressOf Me.annvwrLeftCamera_ScrollChanged
+            AddHandler Me.annvwrLeftCamera.Scrolling, AddressOf Me.annvwrLeftCamera_Scrolling
             Me.annvwrLeftCamera.BackColor = Color.Chartreuse
             Me.annvwrLeftCamera.Dock = DockStyle.Fill
 
@@ -150,6 +152,8 @@ Public Class frmDICcameras
             AddHandler Me.annvwrRightCamera.MouseDown, AddressOf Me.annvwr_MouseDown
             AddHandler Me.annvwrRightCamera.KeyDown, AddressOf Me.annvwr_KeyDown
             AddHandler Me.annvwrRightCamera.ZoomChanged, AddressOf Me.annvwrRightCamera_ZoomChanged
+            AddHandler Me.annvwrRightCamera.ScrollChanged, AddressOf Me.annvwrRightCamera_ScrollChanged
+            AddHandler Me.annvwrRightCamera.Scrolling, AddressOf Me.annvwrRightCamera_Scrolling
             Me.annvwrRightCamera.BackColor = Color.Chartreuse
             Me.annvwrRightCamera.Dock = DockStyle.Fill
         End If
@@ -160,6 +164,8 @@ Public Class frmDICcameras
             AddHandler Me.annvwrFrontCamera.MouseDown, AddressOf Me.annvwr_MouseDown
             AddHandler Me.annvwrFrontCamera.KeyDown, AddressOf Me.annvwr_KeyDown
             AddHandler Me.annvwrFrontCamera.ZoomChanged, AddressOf Me.annvwrFrontCamera_ZoomChanged
+            AddHandler Me.annvwrFrontCamera.ScrollChanged, AddressOf Me.annvwrFrontCamera_ScrollChanged
+            AddHandler Me.annvwrFrontCamera.Scrolling, AddressOf Me.annvwrFrontCamera_Scrolling
             Me.annvwrFrontCamera.BackColor = Color.Chartreuse
             Me.annvwrFrontCamera.Dock = DockStyle.Fill
 
@@ -168,6 +174,8 @@ Public Class frmDICcameras
             AddHandler Me.annvwrBackCamera.MouseDown, AddressOf Me.annvwr_MouseDown
             AddHandler Me.annvwrBackCamera.KeyDown, AddressOf Me.annvwr_KeyDown
             AddHandler Me.annvwrBackCamera.ZoomChanged, AddressOf Me.annvwrBackCamera_ZoomChanged
+            AddHandler Me.annvwrBackCamera.ScrollChanged, AddressOf Me.annvwrBackCamera_ScrollChanged
+            AddHandler Me.annvwrBackCamera.Scrolling, AddressOf Me.annvwrBackCamera_Scrolling
             Me.annvwrBackCamera.BackColor = Color.Chartreuse
             Me.annvwrBackCamera.Dock = DockStyle.Fill
         End If
@@ -545,8 +553,8 @@ Public Class frmDICcameras
                     Me.annvwrBackCamera.Controls.Remove(Me.lblBackLiveViewSuspended)
                 End If
 
-                ' This AddHandler does not check for an existing subscription. The one made by
-                ' SubscribeToEngineEvents is removed only by a prior True call.
+                ' Removed first, so an activation without a prior True call does not subscribe twice.
+                RemoveHandler EventMgr.singleton().CAMERA_IMAGE, AddressOf Me.Engine_CAMERA_IMAGE
                 AddHandler EventMgr.singleton().CAMERA_IMAGE, AddressOf Me.Engine_CAMERA_IMAGE
             End If
         End If

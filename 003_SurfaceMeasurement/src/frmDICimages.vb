@@ -90,7 +90,7 @@ Public Class frmDICimages
             ctxmnuRightAnnotateViewer = New ContextMenuStrip()
             tsmiRightSaveImages = New ToolStripMenuItem("Save Images...", Nothing, AddressOf SaveImagesContextMenuItem_Click)
             tsmiRightSaveImages.Font = New Font(tsmiRightSaveImages.Font, FontStyle.Bold)
-            annvwrRight.ContextMenuStrip = ctxmnuLeftAnnotateViewer
+            annvwrRight.ContextMenuStrip = ctxmnuRightAnnotateViewer
             ctxmnuRightAnnotateViewer.Items.Add(tsmiRightSaveImages)
 
             ' Range is max minus min, followed by max and min. For max 4000 and min 120 this reads
@@ -320,8 +320,10 @@ Public Class frmDICimages
             AddHandler mLeftZoomTool.ViewerZoomed, AddressOf mLeftZoomTool_ViewerZoomed
 
             mRightZoomTool = New ZoomTool2()
-            mRightZoomTool.Viewer = annvwrLeft 'IMPORTANT: LeftAnnotateViewer is intentionally set here. Don't make a copy/miss paste bad line of code
+            mRightZoomTool.Viewer = annvwrRight
             AddHandler mRightZoomTool.ViewerZoomed, AddressOf mRightZoomTool_ViewerZoomed
+            ctxmnuLeftAnnotateViewer.Items.Add(mLeftZoomTool.ContextMenuStripItem)
+            ctxmnuRightAnnotateViewer.Items.Add(mRightZoomTool.ContextMenuStripItem)
 
         End If
 
@@ -334,6 +336,8 @@ Public Class frmDICimages
             mBackZoomTool = New ZoomTool2()
             mBackZoomTool.Viewer = annvwrBack
             AddHandler mBackZoomTool.ViewerZoomed, AddressOf mBackZoomTool_ViewerZoomed
+            ctxmnuFrontAnnotateViewer.Items.Add(mFrontZoomTool.ContextMenuStripItem)
+            ctxmnuBackAnnotateViewer.Items.Add(mBackZoomTool.ContextMenuStripItem)
 
         End If
 
@@ -402,7 +406,7 @@ Public Class frmDICimages
     ''' All four context items share this handler. It saves every loaded pair, not only the pair
     ''' that was clicked.
     ''' </summary>
-    Private Sub SaveImagesContextMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub SaveImagesContextMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles SaveImagePairToolStripMenuItem.Click
         Dim dlgSaveImages = New SaveImagesDialog()
 
         dlgSaveImages.CameraGrouping = DriverMgr.singleton.drv_camera.DICCameraGroup
@@ -415,6 +419,7 @@ Public Class frmDICimages
             SaveImages(dlgSaveImages.BaseFilename, dlgSaveImages.DestinationFolder)
             Me.Text = Me.Text.Replace("*", String.Empty)
         End If
+        dlgSaveImages.Dispose()
     End Sub
 
     ''' <summary>
@@ -550,32 +555,33 @@ Public Class frmDICimages
 
     ''' <summary>
     ''' These four handlers copy a zoom onto the partner viewer. ZoomTool2 sends (-1, -1) when it
-    ''' zooms without a cursor point, and a position with a negative coordinate is not copied.
+    ''' zooms without a cursor point, and that position is not copied (scrolled positions are
+    ''' negative).
     ''' </summary>
     Private Sub mLeftZoomTool_ViewerZoomed(ByVal sender As Object, ByVal Zoom As Single, ByVal ScrollPosition As Point)
         annvwrRight.Zoom = Zoom
-        If ScrollPosition.X > -1 And ScrollPosition.Y > -1 Then
+        If ScrollPosition <> New Point(-1, -1) Then
             annvwrRight.ScrollPosition = ScrollPosition
         End If
     End Sub
 
     Private Sub mRightZoomTool_ViewerZoomed(ByVal sender As Object, ByVal Zoom As Single, ByVal ScrollPosition As Point)
         annvwrLeft.Zoom = Zoom
-        If ScrollPosition.X > -1 And ScrollPosition.Y > -1 Then
+        If ScrollPosition <> New Point(-1, -1) Then
             annvwrLeft.ScrollPosition = ScrollPosition
         End If
     End Sub
 
     Private Sub mFrontZoomTool_ViewerZoomed(ByVal sender As Object, ByVal Zoom As Single, ByVal ScrollPosition As Point)
         annvwrBack.Zoom = Zoom
-        If ScrollPosition.X > -1 And ScrollPosition.Y > -1 Then
+        If ScrollPosition <> New Point(-1, -1) Then
             annvwrBack.ScrollPosition = ScrollPosition
         End If
     End Sub
 
     Private Sub mBackZoomTool_ViewerZoomed(ByVal sender As Object, ByVal Zoom As Single, ByVal ScrollPosition As Point)
         annvwrFront.Zoom = Zoom
-        If ScrollPosition.X > -1 And ScrollPosition.Y > -1 Then
+        If ScrollPosition <> New Point(-1, -1) Then
             annvwrFront.ScrollPosition = ScrollPosition
         End If
     End Sub

@@ -456,6 +456,8 @@ Partial Public Class frmDicCameraConfiguration
         FrontController.Location = VelmeRel.LensController.LensControllerProperties.LensLocation.Back
         BackController.Location = VelmeRel.LensController.LensControllerProperties.LensLocation.Front
 
+        Configuration.Save()
+
         Dim Details As String
         Details = Me.Details(Configuration, mCurrentCameraLayout)
 

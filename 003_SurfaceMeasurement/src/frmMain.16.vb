@@ -215,12 +215,10 @@ Partial Public Class frmMain
         ' Window
         tsmiMetadata = New ToolStripMenuItem("Metadata", Nothing, AddressOf tsmiMetadata_Click)
         WindowToolStripMenuItem.DropDownItems.Add(tsmiMetadata)
-        If RecipeStation Then
-            tsmiGaugeResultSummary = New ToolStripMenuItem("Gauge Result Summary", Nothing, AddressOf tsmiGaugeResultSummary_Click)
-            tsmiGaugeResultSummary.Enabled = False
-            tsmiGaugeResultSummary.Visible = False
-            WindowToolStripMenuItem.DropDownItems.Add(tsmiGaugeResultSummary)
-        End If
+        tsmiGaugeResultSummary = New ToolStripMenuItem("Gauge Result Summary", Nothing, AddressOf tsmiGaugeResultSummary_Click)
+        tsmiGaugeResultSummary.Enabled = False
+        tsmiGaugeResultSummary.Visible = False
+        WindowToolStripMenuItem.DropDownItems.Add(tsmiGaugeResultSummary)
         If Not DIC And Not DFP Then
             tsmiSimulatedCameraSettings = New ToolStripMenuItem("Simulated Camera Settings", Nothing, AddressOf tsmiSimulatedCameraSettings_Click)
             WindowToolStripMenuItem.DropDownItems.Add(tsmiSimulatedCameraSettings)

@@ -83,7 +83,7 @@ Namespace VelmeRel.Engine.Drivers
                     global_properties.RawItem(PropertyName.ROI.ToString()).set(file.RoiText)
                     global_properties.RawItem(PropertyName.FringeValue.ToString()).set(file.FringeValue)
                     global_properties.RawItem(PropertyName.PhaseAmplitudeThreshold.ToString()).set(file.PhaseAmplitudeThreshold)
-                    CurrentData = file
+                    CurrentData = If(mCameraCount = 1, file, Nothing)
                 Else
                     size = If(mForcedResolution.IsEmpty, New Size(640, 480), mForcedResolution)
                     For i As Integer = 0 To mCameraCount - 1
@@ -128,7 +128,7 @@ Namespace VelmeRel.Engine.Drivers
             End Get
         End Property
 
-        ''' <summary>The data file the frames come from (Nothing: the flat-part fringes).</summary>
+        ''' <summary>The data file the frames come from (Nothing: the flat-part fringes, or a DIC group, measured from its frames).</summary>
         Friend Property CurrentData As SimulatedDataFile
 
 #End Region
