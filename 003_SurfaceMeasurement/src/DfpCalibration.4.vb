@@ -244,7 +244,7 @@ Partial Public Class DfpCalibration
 					mMotionSystemInitialPosition = New Single_w_length(Globals.Singleton.SingleAxisMisumi.MisumiC1.CurrentPosition, length.millimeter)
 					' The sample height is rounded to two decimals through text. For example,
 					' 12.3456 mm becomes "12.35" and then 12.35.
-					config.Add(AcquisitionInfo.PropertyName.SampleHeight, New Single_w_length(CSng(Globals.Singleton.SingleAxisMisumi.MisumiC1.CurrentPosition.ToString("F2")), length.millimeter).ToString)
+					config.Add(AcquisitionInfo.PropertyName.SampleHeight.ToString(), New Single_w_length(CSng(Globals.Singleton.SingleAxisMisumi.MisumiC1.CurrentPosition.ToString("F2")), length.millimeter).ToString)
 					RecipeProcessor.singleton.MetadataOverrideGlobal = config
 			End Select
 

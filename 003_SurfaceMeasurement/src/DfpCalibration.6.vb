@@ -644,6 +644,10 @@ Partial Public Class DfpCalibration
             nudAlignmentGridVerticalOffset = New NumericUpDown With {.Minimum = -1000, .Maximum = 1000, .Width = 70, .Location = New Point(190, 176)}
             mPanel.Controls.AddRange({lblInfo, lblMotionSettleTime, nudMotionSettleTime, lblGain, nudGain, tbarGain, lblExposure, nudExposure, tbarExposure,
                                       chkFullZoom, lblAlignmentGridVerticalOffset, nudAlignmentGridVerticalOffset})
+            ' The gain is offered where the camera control window offers it (with the internal licence).
+            For Each GainControl As Control In New Control() {lblGain, nudGain, tbarGain}
+                GainControl.Visible = VelmeRel.License.LicenseCheck.VelmeRel_Internal_License()
+            Next
             ' The track bars stay behind the controls they overlap.
             tbarGain.SendToBack()
             tbarExposure.SendToBack()

@@ -918,6 +918,7 @@ Public Class frmCameraControl
     End Get
     Set(value As Boolean)
       chkSaturated.Checked = value
+      DriverMgr.singleton.drv_camera.ShowSaturatedPixels = value
     End Set
   End Property
   Public Property ColorDarkPixels() As Boolean
@@ -926,6 +927,7 @@ Public Class frmCameraControl
     End Get
     Set(value As Boolean)
       chkDark.Checked = value
+      DriverMgr.singleton.drv_camera.ShowDarkPixels = value
     End Set
   End Property
 

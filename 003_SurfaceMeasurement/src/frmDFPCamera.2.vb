@@ -153,7 +153,7 @@ Partial Public Class frmDFPCamera
             annvwrImageDisplay.AutoZoom = Atalasoft.Imaging.WinControls.AutoZoomMode.BestFitShrinkOnly
             annvwrImageDisplay.AutoZoom = Atalasoft.Imaging.WinControls.AutoZoomMode.None
         End If
-        tsslZoom.Text = "Zoom: " & 25100.ToString() & "%"
+        tsslZoom.Text = "Zoom: " & CInt(annvwrImageDisplay.Zoom * 100).ToString() & "%"
     End Sub
 
     Private Sub mRecipeTool_RegionSelectionChanged(ByVal sender As Object, ByVal SelectedAnnotations() As Atalasoft.Annotate.UI.AnnotationUI)

@@ -100,7 +100,7 @@ Partial Public Class frmDFPCamera
       Me.Focus()
     End If
     If e.Button = Windows.Forms.MouseButtons.Middle Then
-      If annvwrImageDisplay.VerticalScrollbarVisible = False And
+      If annvwrImageDisplay.HorizontalScrollbarVisible = False And
           annvwrImageDisplay.VerticalScrollbarVisible = False Then
         Exit Sub
       End If

@@ -191,8 +191,10 @@ Namespace DesignTimeWizard
             If form Is Nothing Then Return
             mClosing = True
             Try
+                ' A modal host closes by its result (under Mono a second Close of a dialog shown again
+                ' reaches its owner).
                 form.DialogResult = Result
-                form.Close()
+                If Not form.Modal Then form.Close()
             Finally
                 mClosing = False
             End Try

@@ -97,11 +97,10 @@ Namespace VelmeRel.Algorithms
             Return result
         End Function
 
-        ''' <summary>A copy of the part inside Area (pixels).</summary>
+        ''' <summary>Crops the data to the part inside Area (pixels), in place as its callers use it; returns it.</summary>
         Public Overridable Function crop(Area As Rectangle) As akx_phase
-            Dim result As akx_phase = DirectCast(MemberwiseClone(), akx_phase)
-            CropInto(result, Area)
-            Return result
+            CropInto(Me, Area)
+            Return Me
         End Function
 
         ''' <summary>
@@ -118,7 +117,7 @@ Namespace VelmeRel.Algorithms
                 area = Rectangle.Round(RectangleF.FromLTRB(CSng(r.X + r.Width / 2 - half), CSng(r.Y + r.Height / 2 - half), CSng(r.X + r.Width / 2 + half), CSng(r.Y + r.Height / 2 + half)))
             End If
             area.Intersect(New Rectangle(Point.Empty, full))
-            Dim result As akx_phase = crop(area)
+            Dim result As akx_phase = DirectCast(MemberwiseClone(), akx_phase).crop(area)
             Dim inside As Func(Of Integer, Integer, Boolean) = Region.Contains(full)
             For Each grid As MatrixSingle In result.DataGrids()
                 For row As Integer = 0 To grid.rows - 1
@@ -218,10 +217,10 @@ Namespace VelmeRel.Algorithms
             ReadEntries(New AKMFile(Filename))
         End Sub
 
-        ''' <summary>A file holding the height map Heights only.</summary>
+        ''' <summary>A file holding the height map Heights only (with its metadata).</summary>
         Public Sub New(Heights As Displacement)
             disp = Heights
-            If Heights IsNot Nothing Then lres = Heights.lres
+            If Heights IsNot Nothing Then lres = Heights.lres : metadata = New AcquisitionInfo(Heights.metadata)
         End Sub
 
         ''' <summary>The displacement of measured data: a copy of an akx_disp, or an akx_phase with its heights.</summary>
@@ -251,10 +250,9 @@ Namespace VelmeRel.Algorithms
         End Function
 
         Public Overrides Function crop(Area As Rectangle) As akx_phase
-            Dim result As akx_disp = DirectCast(MemberwiseClone(), akx_disp)
-            CropInto(result, Area)
-            result.disp = If(disp Is Nothing, Nothing, DirectCast(disp.crop(Area), Displacement))
-            Return result
+            CropInto(Me, Area)
+            disp = If(disp Is Nothing, Nothing, DirectCast(disp.crop(Area), Displacement))
+            Return Me
         End Function
 
         Protected Overrides Sub WriteEntries(File As AKMFile, Options As AKMSaveOptions)

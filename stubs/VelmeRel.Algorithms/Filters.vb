@@ -150,6 +150,12 @@ Namespace VelmeRel.Algorithms.Filters
             Dim h As Integer = Math.Max(1, KernelSize) \ 2
             Dim sigma As Double = Math.Max(0.5, KernelSize / 6.0)
             Dim source As New MatrixSingle(Grid)
+            Dim kernel(2 * h, 2 * h) As Double
+            For y As Integer = -h To h
+                For x As Integer = -h To h
+                    kernel(y + h, x + h) = Math.Exp(-(y * y + x * x) / (2 * sigma * sigma))
+                Next
+            Next
             For r As Integer = 0 To Grid.rows - 1
                 For c As Integer = 0 To Grid.cols - 1
                     If Single.IsNaN(source(r, c)) Then Continue For
@@ -157,7 +163,7 @@ Namespace VelmeRel.Algorithms.Filters
                     For y As Integer = Math.Max(0, r - h) To Math.Min(Grid.rows - 1, r + h)
                         For x As Integer = Math.Max(0, c - h) To Math.Min(Grid.cols - 1, c + h)
                             If Single.IsNaN(source(y, x)) Then Continue For
-                            Dim w As Double = Math.Exp(-((y - r) ^ 2 + (x - c) ^ 2) / (2 * sigma * sigma))
+                            Dim w As Double = kernel(y - r + h, x - c + h)
                             sum += w * source(y, x)
                             weight += w
                         Next
@@ -396,13 +402,16 @@ Namespace VelmeRel.Algorithms.Filters
 
         Protected Overrides Sub ApplyGrid(Grid As MatrixSingle, File As akx_phase)
             If VolCalib Is Nothing OrElse VolCalib.coefficients Is Nothing Then Throw New InvalidOperationException("The volumetric calibration has no coefficients.")
+            ' The coefficients are per camera pixel: a region's data is offset by where it lies (its ROI).
+            Dim at As Point = If(File IsNot Nothing AndAlso File.ROI.HasValue, File.ROI.Value.Location, Point.Empty)
             For r As Integer = 0 To Grid.rows - 1
                 For c As Integer = 0 To Grid.cols - 1
                     Dim d As Single = Grid(r, c)
-                    If UsesDomain AndAlso VolCalib.domain_min IsNot Nothing AndAlso VolCalib.domain_max IsNot Nothing AndAlso r < VolCalib.domain_min.rows AndAlso c < VolCalib.domain_min.cols Then
-                        If d < VolCalib.domain_min(r, c) OrElse d > VolCalib.domain_max(r, c) Then Grid(r, c) = Single.NaN : Continue For
+                    Dim fr As Integer = r + at.Y, fc As Integer = c + at.X
+                    If UsesDomain AndAlso VolCalib.domain_min IsNot Nothing AndAlso VolCalib.domain_max IsNot Nothing AndAlso fr < VolCalib.domain_min.rows AndAlso fc < VolCalib.domain_min.cols Then
+                        If d < VolCalib.domain_min(fr, fc) OrElse d > VolCalib.domain_max(fr, fc) Then Grid(r, c) = Single.NaN : Continue For
                     End If
-                    Grid(r, c) = VolCalib.height(r, c, d)
+                    Grid(r, c) = VolCalib.height(fr, fc, d)
                 Next
             Next
             Dim target As Displacement = TryCast(Grid, Displacement)

@@ -226,7 +226,7 @@ Namespace VelmeRel.Algorithms
             Dim heights As Double() = StageHeights.Select(Function(h) CDbl(h.val_as(unit))).ToArray()
             Dim result(Order) As Displacement
             For i As Integer = 0 To Order
-                result(i) = New Displacement(size.Width, size.Height, unit) With {.lres = Measurements(0).lres}
+                result(i) = New Displacement(size.Width, size.Height, unit) With {.lres = Measurements(0).lres, .metadata = New AcquisitionInfo(Measurements(0).metadata)}
             Next
             DomainMin = New Displacement(size.Width, size.Height, unit) With {.lres = Measurements(0).lres}
             DomainMax = New Displacement(size.Width, size.Height, unit) With {.lres = Measurements(0).lres}

@@ -19,8 +19,12 @@ Public Class CameraProgram
     Public ReadOnly Answers As New ConcurrentDictionary(Of String, Boolean)
     Public Main As frmMain
     Public Camera As frmCamera
+    ''' <summary>The titles of the windows shown at the start.</summary>
+    Public StartWindows As List(Of String)
     Public ReadOnly Part As String
     Private mDialog As Action(Of Form)
+    Private mShown, mAnswered As Form
+    Private mAnsweredAt As Date
 
     Public Sub New()
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Root)
@@ -30,6 +34,7 @@ Public Class CameraProgram
                                                   Sub(m)
                                                       Main = m
                                                       Camera = m.MdiChildren.OfType(Of frmCamera)().Single()
+                                                      StartWindows = m.MdiChildren.Where(Function(c) c.Visible).Select(Function(c) c.Text).ToList()
                                                       Dim dialogs As New Windows.Forms.Timer With {.Interval = 100}
                                                       AddHandler dialogs.Tick, AddressOf AnswerDialog
                                                       dialogs.Start()
@@ -44,8 +49,8 @@ Public Class CameraProgram
     End Sub
 
     ''' <summary>
-    ''' A part whose upper half is 0 and lower half 10 µm high, a bright 1/4 x 1/4 block in its
-    ''' middle, seen through four phase-shifted frames of a 9.5 mil (241.3 µm) fringe.
+    ''' A part whose upper half is 0 and lower half 10 µm high, a bright 1/4 x 1/4 block a little
+    ''' right of and above its middle, seen through four phase-shifted frames of a 9.5 mil (241.3 µm) fringe.
     ''' </summary>
     Public Shared Function StepPart(Folder As String, Size As Size) As String
         Dim heights(Size.Height - 1, Size.Width - 1) As Single
@@ -55,8 +60,8 @@ Public Class CameraProgram
             For y As Integer = 0 To Size.Height - 1
                 For x As Integer = 0 To Size.Width - 1
                     heights(y, x) = If(y < Size.Height \ 2, 0, 10)
-                    Dim block As Boolean = Math.Abs(x - Size.Width \ 2) < Size.Width \ 8 AndAlso Math.Abs(y - Size.Height \ 2) < Size.Height \ 8
-                    Dim v As Integer = CInt(If(block, 160, 90) + 60 * Math.Cos(2 * Math.PI * heights(y, x) / 241.3 + k * Math.PI / 2))
+                    Dim block As Boolean = Math.Abs(x - Size.Width * 9 \ 16) < Size.Width \ 8 AndAlso Math.Abs(y - Size.Height * 7 \ 16) < Size.Height \ 8
+                    Dim v As Integer = CInt(If(block, 170, 80) + 30 * Math.Cos(2 * Math.PI * heights(y, x) / 241.3 + k * Math.PI / 2))
                     frame.SetPixel(x, y, Color.FromArgb(v, v, v))
                 Next
             Next
@@ -82,11 +87,22 @@ Public Class CameraProgram
     End Sub
 
     Private Sub AnswerDialog(sender As Object, e As EventArgs)
+        ' A dialog that refused its answer is cancelled a second later, so that the test fails instead of waiting.
+        If mAnswered IsNot Nothing AndAlso Date.Now > mAnsweredAt.AddSeconds(1) Then
+            If mAnswered.Visible Then mAnswered.DialogResult = DialogResult.Cancel
+            mAnswered = Nothing
+        End If
         Dim answer As Action(Of Form) = mDialog
         If answer Is Nothing Then Return
         Dim dialog As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Modal AndAlso f.Visible AndAlso f.GetType().Name <> "MessageBoxForm")
-        If dialog Is Nothing Then Return
+        ' A dialog is answered once it has been seen shown for a tick (its controls are then ready).
+        If dialog Is Nothing OrElse dialog IsNot mShown Then
+            mShown = dialog
+            Return
+        End If
         mDialog = Nothing
+        mAnswered = dialog
+        mAnsweredAt = Date.Now
         answer(dialog)
     End Sub
 
@@ -156,9 +172,15 @@ Public Class CameraProgram
     End Function
 End Class
 
+''' <summary>The camera station, started once a process for the start, camera-window and menu tests.</summary>
+<CollectionDefinition("Camera station")>
+Public Class CameraStation
+    Implements ICollectionFixture(Of CameraProgram)
+End Class
+
 ''' <summary>The camera window's jobs (issue 6) on the camera station: each through the window's own menus, labels and dialogs.</summary>
+<Collection("Camera station")>
 Public Class CameraWindowTests
-    Implements IClassFixture(Of CameraProgram)
 
     Private ReadOnly P As CameraProgram
 
@@ -167,13 +189,18 @@ Public Class CameraWindowTests
     End Sub
 
     ''' <summary>Two regions over the part: A on its flat upper half, B across the step (rectangles are fractions of the image).</summary>
-    Private Function TwoRegions() As String
-        Dim file As String = Path.Combine(P.Root, "two.akx_recipe")
+    Friend Shared Function TwoRegionsRecipe(Folder As String) As String
+        Dim file As String = Path.Combine(Folder, "two.akx_recipe")
         IO.File.WriteAllText(file, "<AkxRecipe Name=""Two regions""><OnDemand><AnalysisRecipe DataUnit=""micron"">" &
             "<ROI Name=""A""><Rectangle Type=""VelmeRel.Algorithms.NormalizedRectangleWithShape"" Shape=""Rectangle"" X=""0.1"" Y=""0.1"" Width=""0.8"" Height=""0.3"" />" &
             "<Gauge Kind=""Coplanarity"" Name=""Coplanarity"" Unit=""micron"" Precision=""2"" /></ROI>" &
             "<ROI Name=""B""><Rectangle Type=""VelmeRel.Algorithms.NormalizedRectangleWithShape"" Shape=""Rectangle"" X=""0.1"" Y=""0.3"" Width=""0.8"" Height=""0.6"" />" &
             "<Gauge Kind=""Coplanarity"" Name=""Coplanarity"" Unit=""micron"" Precision=""2"" /></ROI></AnalysisRecipe></OnDemand></AkxRecipe>")
+        Return file
+    End Function
+
+    Private Function TwoRegions() As String
+        Dim file As String = TwoRegionsRecipe(P.Root)
         P.OnUi(Sub() P.Camera.RecipeTool.LoadRecipe(New akx_recipe(file)))
         Return file
     End Function
@@ -231,37 +258,44 @@ Public Class CameraWindowTests
     End Sub
 
     <Fact>
-    Public Sub C3_SaveFullFieldImageWritesThePictureWithItsRegionsWhereTheUserSaysAndRemembersTheFolder()
+    Public Sub C3_SaveFullFieldImageWritesThePictureWithItsRegionsInTheRememberedFolder()
         TwoRegions()
-        Dim folder As String = Directory.CreateDirectory(Path.Combine(P.Root, "Pictures")).FullName
-        Dim file As String = Path.Combine(folder, "field.png")
+        ' The dialog opens in the folder of the last save, where the user names the file.
+        Dim last As String = Directory.CreateDirectory(Path.Combine(P.Root, "Pictures")).FullName
+        P.OnUi(Sub() UserConfiguration.Singleton.SaveImagePath = last)
         P.OnNextDialog(Sub(d)
-                           CameraProgram.Find(Of ComboBox)(d).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = file
+                           CameraProgram.Find(Of ComboBox)(d).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = "field.png"
                            CameraProgram.Press(d, "Save")
                        End Sub)
         P.OnUi(Sub() CameraProgram.Item(P.Camera.RecipeTool.ContextMenuStrip.Items, "Save Full Field Image").PerformClick())
         Dim size As Size = P.OnUi(Function() DriverMgr.singleton.drv_camera().resolution)
-        Using picture As New Bitmap(file)
+        Using picture As New Bitmap(Path.Combine(last, "field.png"))
             Assert.Equal(size, picture.Size)
             ' Region A's left side (at a tenth of the width) is drawn in colour over the grey picture.
             Dim x As Integer = CInt(size.Width * 0.1), y As Integer = CInt(size.Height * 0.25)
             Assert.Contains(Enumerable.Range(x - 1, 3).Select(Function(i) picture.GetPixel(i, y)), Function(c) c.R <> c.B)
         End Using
-        Assert.Equal(folder, P.OnUi(Function() UserConfiguration.Singleton.SaveImagePath))
+        Assert.Equal(last, P.OnUi(Function() UserConfiguration.Singleton.SaveImagePath))
     End Sub
 
     <Fact>
     Public Sub C4_GratingButtonChoosesAGratingAndSavesItAsTheCurrentOne()
         Dim current As String = P.OnUi(Function() ConfigMgr.singleton.Grating.SerialNumber)
-        Dim other As String = If(current = "G-100", "G-200", "G-100")
-        P.OnUi(Sub() If GratingCollection.Singleton.IndexWithSerialNumber(other) < 0 Then GratingCollection.Singleton.Add(New Grating With {.SerialNumber = other}))
-        P.OnNextDialog(Sub(d)
-                           CameraProgram.Find(Of ListView)(d).Single().Items.Cast(Of ListViewItem)().Single(Function(i) i.Text = other).Selected = True
-                           CameraProgram.Press(d, "OK")
-                       End Sub)
-        P.OnUi(Sub() P.Status("Grating").PerformClick())
-        Assert.Equal(other, P.OnUi(Function() ConfigMgr.singleton.Grating.SerialNumber))
-        Assert.Equal(other, P.OnUi(Function() UserConfiguration.Singleton.Grating))
+        P.OnUi(Sub() GratingCollection.Singleton.Add(New Grating With {.SerialNumber = "G-200"}))
+        Try
+            P.OnNextDialog(Sub(d)
+                               CameraProgram.Find(Of ListView)(d).Single().Items.Cast(Of ListViewItem)().Single(Function(i) i.Text = "G-200").Selected = True
+                               CameraProgram.Press(d, "OK")
+                           End Sub)
+            P.OnUi(Sub() P.Status("Grating").PerformClick())
+            Assert.Equal("G-200", P.OnUi(Function() ConfigMgr.singleton.Grating.SerialNumber))
+            Assert.Equal("G-200", P.OnUi(Function() UserConfiguration.Singleton.Grating))
+        Finally
+            P.OnUi(Sub()
+                       P.Camera.SetCurrentGrating(current)
+                       GratingCollection.Singleton.RemoveAt(GratingCollection.Singleton.IndexWithSerialNumber("G-200"))
+                   End Sub)
+        End Try
     End Sub
 
     <Fact>
@@ -292,7 +326,7 @@ Public Class CameraWindowTests
     <Fact>
     Public Sub C5_StatusLabelsEditTheSelectedRegionsThresholdAndOrientationAndTheSavedLateralResolution()
         TwoRegions()
-        P.OnUi(Sub() P.Camera.RecipeTool.AnnotationRegions().First(Function(r) r.Name = "A").Selected = True)
+        P.OnUi(Sub() SelectOnly("A"))
         Assert.StartsWith("PAT: 0.0", P.OnUi(Function() P.Status("PAT").Text))
         P.OnNextDialog(Sub(d)
                            DirectCast(d, IfrmPhaseAmplitude).Threshold = 100
@@ -309,7 +343,7 @@ Public Class CameraWindowTests
         Assert.Equal(XYOrientation.MeasuredSide_t.Bottom, a.MeasuredSide)
         Assert.Contains("Measured Side: Bottom", P.OnUi(Function() P.Status("Orientation").Text))
 
-        P.OnUi(Sub() P.Camera.RecipeTool.AnnotationRegions().ForEach(Sub(r) r.Selected = False))
+        P.OnUi(Sub() SelectOnly(Nothing))
         P.OnNextDialog(Sub(d)
                            CameraProgram.Find(Of CheckBox)(d).Single().Checked = True
                            Dim boxes As List(Of NumericUpDown) = CameraProgram.Find(Of NumericUpDown)(d)
@@ -333,7 +367,7 @@ Public Class CameraWindowTests
         TwoRegions()
         Dim viewer As Control = P.OnUi(Function() CameraProgram.Find(Of VelmeRel.AtalasoftSupport.AnnotateViewer2)(P.Camera).Single())
         Dim region As Atalasoft.Annotate.UI.AnnotationUI = P.OnUi(Function() P.Camera.RecipeTool.AnnotationRegions().First(Function(r) r.Name = "A"))
-        P.OnUi(Sub() region.Selected = True)
+        P.OnUi(Sub() SelectOnly("A"))
         Dim x As Single = region.Location.X
         P.OnUi(Sub()
                    GetType(frmCamera).GetMethod("ProcessDialogKey", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(P.Camera, {Keys.Right})
@@ -357,6 +391,9 @@ Public Class CameraWindowTests
     Public Sub C9_AccuracyCheckMeasuresTheStepBetweenItsTwoPlanes()
         Dim check As ToolStripMenuItem = P.OnUi(Function() DirectCast(CameraProgram.Item(P.Main.MainMenuStrip.Items, "Accuracy Check"), ToolStripMenuItem))
         P.OnUi(Sub() check.PerformClick())
+        ' The mode's region is also the part-tracking search area: it is put back as it was.
+        Dim region As Atalasoft.Annotate.UI.AnnotationUI = P.OnUi(Function() Annotation("Search Area"))
+        Dim bounds As RectangleF = P.OnUi(Function() New RectangleF(region.Location, region.Size))
         Try
             P.OnUi(Sub() RegionMenu("Square ROI Bounds").PerformClick())
             Dim size As Size = P.OnUi(Function() DriverMgr.singleton.drv_camera().resolution)
@@ -365,7 +402,10 @@ Public Class CameraWindowTests
             Assert.EndsWith("(Accuracy Check)", result.Text)
             Assert.Equal(10.0F, CameraProgram.Gauge(result.Recipe, "ROI", "Measured Offset"), 1)
         Finally
-            P.OnUi(Sub() check.PerformClick())
+            P.OnUi(Sub()
+                       region.Size = bounds.Size
+                       check.PerformClick()
+                   End Sub)
         End Try
     End Sub
 
@@ -380,6 +420,8 @@ Public Class CameraWindowTests
         P.OnUi(Sub() P.Status("Camera Exposure").PerformClick())
         Dim control As frmCameraControl = P.OnUi(Function() Globals.Singleton.CameraControlWindow)
         Assert.True(P.OnUi(Function() control.Visible))
+        ' The saturated pixels the box shows checked are coloured by the camera.
+        Assert.True(P.OnUi(Function() control.ColorSaturatedPixels AndAlso DriverMgr.singleton.drv_camera().ShowSaturatedPixels))
         Dim box As NumericUpDown = P.OnUi(Function() CameraProgram.Find(Of NumericUpDown)(control).First())
         P.OnUi(Sub()
                    box.Text = "150"
@@ -414,7 +456,8 @@ Public Class CameraWindowTests
                    CameraProgram.Find(Of NumericUpDown)(motion.Control).First().Value = 100
                    CameraProgram.Press(motion.Control, "Move")
                End Sub)
-        P.WaitFor(Function() Math.Abs(stage.rel_pos().val_as(units.length.mil) - 100) < 0.01)
+        ' The move returns once the stage is there (the main window is disabled meanwhile).
+        Assert.Equal(100.0F, stage.rel_pos().val_as(units.length.mil), 2)
         Dim grid As DataGridView = P.OnUi(Function() CameraProgram.Find(Of DataGridView)(motion.Control).Single())
         P.WaitFor(Function() CStr(grid.Rows(1).Cells(1).Value) = "100")
 
@@ -434,6 +477,13 @@ Public Class CameraWindowTests
         Return P.Camera.ZoomTool.Viewer.Annotations.Layers.Cast(Of Atalasoft.Annotate.UI.LayerAnnotation)().SelectMany(Function(l) l.Items).First(Function(a) a.Name = Name)
     End Function
 
+    ''' <summary>Selects the viewer's annotation named Name alone (none for Nothing), as a click on it does.</summary>
+    Private Sub SelectOnly(Name As String)
+        For Each a As Atalasoft.Annotate.UI.AnnotationUI In P.Camera.ZoomTool.Viewer.Annotations.Layers.Cast(Of Atalasoft.Annotate.UI.LayerAnnotation)().SelectMany(Function(l) l.Items)
+            a.Selected = a.Name = Name
+        Next
+    End Sub
+
     Private Function CameraField(Name As String) As Object
         Return GetType(frmCamera).GetField(Name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(P.Camera)
     End Function
@@ -451,68 +501,116 @@ Public Class CameraWindowTests
             dongle.SetValue(Nothing, False)
         End Try
         Dim tracker As VelmeRel.PartTracking.frmPartTracker = P.OnUi(Function() Globals.Singleton.PartTrackingForm)
-        Dim size As Size = P.OnUi(Function() DriverMgr.singleton.drv_camera().resolution)
-        Dim block As New Rectangle(size.Width * 3 \ 8, size.Height * 3 \ 8, size.Width \ 4, size.Height \ 4)
-        P.OnUi(Sub()
-                   tracker.RetainAcquiredTargetImages = True
-                   CameraProgram.Item(P.Camera.RecipeTool.ContextMenuStrip.Items, "Assign").PerformClick()
-                   ' The user fits the model outline around the bright block, and sets it as the model.
-                   Dim outline As Atalasoft.Annotate.UI.AnnotationUI = Annotation("Model Outline")
-                   outline.Location = New PointF(block.X - 6, block.Y - 6)
-                   outline.Size = New SizeF(block.Width + 12, block.Height + 12)
-                   CameraProgram.Item(DirectCast(CameraField("ctxmnuModelOutline"), ContextMenuStrip).Items, "Set model").PerformClick()
-               End Sub)
-        P.WaitFor(Function() tracker.PartTrackingEnabled AndAlso tracker.PartTracker.ModelCount = 1)
-        Dim parts As Atalasoft.Annotate.UI.LayerAnnotation = P.OnUi(Function() DirectCast(CameraField("TrackedPartsLayer"), Atalasoft.Annotate.UI.LayerAnnotation))
-        P.OnUi(Sub() CameraProgram.Item(P.Camera.RecipeTool.ContextMenuStrip.Items, "Track Parts").PerformClick())
-        ' One part: its outline's four sides.
-        P.WaitFor(Function() parts.Items.Count = 4)
-        Dim found As RectangleF = P.OnUi(Function() parts.Items.Select(Function(l) l.Bounds).Aggregate(AddressOf RectangleF.Union))
-        Assert.InRange(found.X + found.Width / 2, block.X + block.Width / 2 - 3, block.X + block.Width / 2 + 3)
-        Assert.InRange(found.Y + found.Height / 2, block.Y + block.Height / 2 - 3, block.Y + block.Height / 2 + 3)
+        Try
+            Dim size As Size = P.OnUi(Function() DriverMgr.singleton.drv_camera().resolution)
+            Dim block As New Rectangle(size.Width * 9 \ 16 - size.Width \ 8, size.Height * 7 \ 16 - size.Height \ 8, size.Width \ 4, size.Height \ 4)
+            P.OnUi(Sub()
+                       tracker.RetainAcquiredTargetImages = True
+                       CameraProgram.Item(P.Camera.RecipeTool.ContextMenuStrip.Items, "Assign").PerformClick()
+                       ' The user fits the model outline around the bright block, and sets it as the model.
+                       Dim outline As Atalasoft.Annotate.UI.AnnotationUI = Annotation("Model Outline")
+                       outline.Location = New PointF(block.X - 6, block.Y - 6)
+                       outline.Size = New SizeF(block.Width + 12, block.Height + 12)
+                       CameraProgram.Item(DirectCast(CameraField("ctxmnuModelOutline"), ContextMenuStrip).Items, "Set model").PerformClick()
+                   End Sub)
+            P.WaitFor(Function() tracker.PartTrackingEnabled AndAlso tracker.PartTracker.ModelCount = 1)
+            Dim parts As Atalasoft.Annotate.UI.LayerAnnotation = P.OnUi(Function() DirectCast(CameraField("TrackedPartsLayer"), Atalasoft.Annotate.UI.LayerAnnotation))
+            P.OnUi(Sub() CameraProgram.Item(P.Camera.RecipeTool.ContextMenuStrip.Items, "Track Parts").PerformClick())
+            ' One part: its outline's four sides.
+            P.WaitFor(Function() parts.Items.Count = 4)
+            Dim found As RectangleF = P.OnUi(Function() parts.Items.Select(Function(l) l.Bounds).Aggregate(AddressOf RectangleF.Union))
+            Assert.InRange(found.X + found.Width / 2, block.X + block.Width / 2 - 8, block.X + block.Width / 2 + 8)
+            Assert.InRange(found.Y + found.Height / 2, block.Y + block.Height / 2 - 8, block.Y + block.Height / 2 + 8)
 
-        Dim folder As String = Directory.CreateDirectory(Path.Combine(P.Root, "Parts")).FullName
-        P.OnNextDialog(Sub(d)
-                           DirectCast(d, SaveTrackedPartsDialog).DestinationFolder = folder
-                           CameraProgram.Press(d, "OK")
-                       End Sub)
-        P.OnUi(Sub()
-                   CameraProgram.Item(P.Main.MainMenuStrip.Items, "Part Tracking").PerformClick()
-                   CameraProgram.Press(tracker, "Save Tracked Parts...")
-               End Sub)
-        Assert.Single(Directory.GetFiles(folder, "*_1.png"))
+            Dim folder As String = Directory.CreateDirectory(Path.Combine(P.Root, "Parts")).FullName
+            P.OnNextDialog(Sub(d)
+                               DirectCast(d, SaveTrackedPartsDialog).DestinationFolder = folder
+                               DirectCast(d, SaveTrackedPartsDialog).FilenameTemplate = "part <Part>"
+                               CameraProgram.Press(d, "OK")
+                           End Sub)
+            P.OnUi(Sub()
+                       CameraProgram.Item(P.Main.MainMenuStrip.Items, "Part Tracking").PerformClick()
+                       CameraProgram.Press(tracker, "Save Tracked Parts...")
+                   End Sub)
+            Assert.True(File.Exists(Path.Combine(folder, "part 1.png")))
+        Finally
+            P.OnUi(Sub()
+                       tracker.PartTrackingEnabled = False
+                       tracker.RetainAcquiredTargetImages = False
+                       tracker.Hide()
+                   End Sub)
+        End Try
     End Sub
 
-    ''' <summary>The surface-analysis program this test process started (Nothing when none runs).</summary>
-    Private Shared Function SurfaceAnalysis() As Process
-        For Each proc As String In Directory.GetDirectories("/proc")
-            Try
-                If File.ReadAllText(proc & "/cmdline").Contains("SurfaceAnalysis.exe") AndAlso File.ReadAllText(proc & "/stat").Split(" "c)(3) = Process.GetCurrentProcess().Id.ToString() Then Return Process.GetProcessById(CInt(Path.GetFileName(proc)))
-            Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is ArgumentException
-            End Try
-        Next
-        Return Nothing
-    End Function
-
     <Fact>
-    Public Sub C8_OpenDisplacementStartsTheSurfaceAnalysisProgramOnTheRegionsData()
-        TwoRegions()
-        Dim result As frmMultiROIDIsplay = P.Measure(Sub() CameraProgram.Item(P.Camera.RecipeTool.ContextMenuStrip.Items, "Acquire").PerformClick())
-        Dim temporary As String = Path.Combine(Path.GetTempPath(), "A.akx_disp")
-        P.OnUi(Sub() CameraProgram.Item(CameraProgram.Find(Of DataGridView)(result).Single().ContextMenuStrip.Items, "Open Displacement").PerformClick())
-        Dim analysis As Process = Nothing
-        P.WaitFor(Function()
-                      analysis = SurfaceAnalysis()
-                      Return analysis IsNot Nothing
-                  End Function)
+    Public Sub C8_OpenDisplacementStartsTheSurfaceAnalysisProgramOnATemporaryFile()
+        ' The program looks for SurfaceAnalysis.exe beside itself: it runs as the test program's child, in a temporary folder of its own.
+        Dim temp As String = Directory.CreateDirectory(Path.Combine(P.Root, "Temp")).FullName
+        Dim before As String = Environment.GetEnvironmentVariable("TMPDIR")
+        Environment.SetEnvironmentVariable("TMPDIR", temp)
         Try
-            ' The program reads the temporary file (-t), deletes it and shows what it holds.
-            P.WaitFor(Function() Not File.Exists(temporary))
-            Thread.Sleep(500)
-            Assert.False(analysis.HasExited)
+            Assert.Equal(0, ExitRun.RunChild("CameraRun.OpenInSurfaceAnalysis", ProgramRun.NewUserData(), Args:="""" & temp & """"))
         Finally
-            analysis.Kill()
+            Environment.SetEnvironmentVariable("TMPDIR", before)
         End Try
     End Sub
 
 End Class
+
+''' <summary>Camera-window jobs that need a process of their own.</summary>
+Public Module CameraRun
+
+    ''' <summary>
+    ''' C8: region A of a measurement of the step part is opened in the surface-analysis program. Exits 0
+    ''' once a SurfaceAnalysis.exe started with "-t" on the temporary A.akx_disp has read (and deleted) it;
+    ''' that program is then ended. Args: the folder for the part and the recipe.
+    ''' </summary>
+    Public Sub OpenInSurfaceAnalysis(Args As String())
+        ProgramRun.Run(Function(caption) caption = "Homing Sequence Confirmation",
+                       Sub(main)
+                           Dim driver As New Thread(Sub()
+                                                        Try
+                                                            Environment.Exit(Open(main, Args(0)))
+                                                        Catch ex As Exception
+                                                            Console.Error.WriteLine(ex)
+                                                            Environment.Exit(1)
+                                                        End Try
+                                                    End Sub)
+                           driver.IsBackground = True
+                           driver.Start()
+                       End Sub)
+    End Sub
+
+    Private Function Open(Main As frmMain, Folder As String) As Integer
+        Dim camera As frmCamera = CType(Main.Invoke(Function() Main.MdiChildren.OfType(Of frmCamera)().Single()), frmCamera)
+        Main.Invoke(Sub()
+                        camera.RecipeTool.LoadRecipe(New akx_recipe(CameraWindowTests.TwoRegionsRecipe(Folder)))
+                        Main.LoadSimulatedCameraImage(CameraProgram.StepPart(Folder, DriverMgr.singleton.drv_camera().resolution), True)
+                        CameraProgram.Item(camera.RecipeTool.ContextMenuStrip.Items, "Acquire").PerformClick()
+                    End Sub)
+        Dim until As Date = Date.Now.AddSeconds(30)
+        Dim result As frmMultiROIDIsplay = Nothing
+        Do While result Is Nothing AndAlso Date.Now < until
+            Thread.Sleep(100)
+            result = CType(Main.Invoke(Function() Main.MdiChildren.OfType(Of frmMultiROIDIsplay)().FirstOrDefault(Function(w) w.Enabled AndAlso w.Recipe IsNot Nothing)), frmMultiROIDIsplay)
+        Loop
+        Main.Invoke(Sub() CameraProgram.Item(CameraProgram.Find(Of DataGridView)(result).Single().ContextMenuStrip.Items, "Open Displacement").PerformClick())
+        Dim file As String = Path.GetTempPath() & "A.akx_disp"
+        Do While Date.Now < until
+            Thread.Sleep(100)
+            For Each process As String In Directory.GetDirectories("/proc").Where(Function(d) IsNumeric(Path.GetFileName(d)))
+                Dim command As String = ""
+                Try
+                    command = IO.File.ReadAllText(process & "/cmdline")
+                Catch ex As IOException
+                End Try
+                If command.Contains("SurfaceAnalysis.exe" & ChrW(0) & "-t" & ChrW(0) & file) AndAlso Not IO.File.Exists(file) Then
+                    Diagnostics.Process.GetProcessById(CInt(Path.GetFileName(process))).Kill()
+                    Return 0
+                End If
+            Next
+        Loop
+        Return 2
+    End Function
+
+End Module

@@ -1,37 +1,11 @@
 Imports System.IO
-Imports System.Threading
 Imports VelmeRel.Engine
 
-''' <summary>The camera station started once (Engine.xml shipped with the program) for the tests of its start.</summary>
-Public Class StartedProgram
-    Public ReadOnly Root As String = ProgramRun.NewUserData()
-    Public Main As frmMain
-
-    Public Sub New()
-        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Root)
-        Dim started As New ManualResetEventSlim()
-        Dim ui As New Thread(Sub() ProgramRun.Run(Function(caption) caption = "Homing Sequence Confirmation", Sub(m)
-                                                                                                                 Main = m
-                                                                                                                 started.Set()
-                                                                                                             End Sub))
-        ui.IsBackground = True
-        ui.SetApartmentState(ApartmentState.STA)
-        ui.Start()
-        started.Wait(TimeSpan.FromMinutes(2))
-    End Sub
-
-    ''' <summary>Runs F on the program's UI thread.</summary>
-    Public Function OnUi(Of T)(F As Func(Of T)) As T
-        Return CType(Main.Invoke(F), T)
-    End Function
-End Class
-
+<Collection("Camera station")>
 Public Class StartTests
-    Implements IClassFixture(Of StartedProgram)
+    Private ReadOnly Program As CameraProgram
 
-    Private ReadOnly Program As StartedProgram
-
-    Public Sub New(Program As StartedProgram)
+    Public Sub New(Program As CameraProgram)
         Me.Program = Program
     End Sub
 
@@ -46,8 +20,8 @@ Public Class StartTests
         Assert.Contains("***** Machine Startup *****", log)
         Assert.Contains("Screen Resolution: ", log)
         Assert.True(File.Exists(folder & "\UserConfiguration.xml"))
-        Assert.Equal("G-100", GratingCollection.Singleton.Single().SerialNumber)
-        Dim windows As List(Of String) = Program.OnUi(Function() Program.Main.MdiChildren.Where(Function(c) c.Visible).Select(Function(c) c.Text).ToList())
+        Assert.Contains(GratingCollection.Singleton, Function(g) g.SerialNumber = "G-100")
+        Dim windows As List(Of String) = Program.StartWindows
         Assert.Contains(windows, Function(title) title.ToLower().Contains("camera"))
         Assert.Contains(windows, Function(title) title.EndsWith(" Height"))
     End Sub

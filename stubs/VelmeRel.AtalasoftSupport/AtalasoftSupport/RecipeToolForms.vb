@@ -177,6 +177,8 @@ Namespace VelmeRel.AtalasoftSupport
             Public Sub New()
                 Text = "Gauge Result Summary"
                 ClientSize = New Size(600, 300)
+                ' A tool window: Close All Windows leaves it (under Mono a Close before it was ever shown would dispose it).
+                FormBorderStyle = FormBorderStyle.SizableToolWindow
                 grid.Columns.Add("Acquisition", "#")
                 grid.Columns.Add("Time", "Time")
                 Dim tools As New ToolStrip()

@@ -127,7 +127,6 @@ Namespace VelmeRel.PartTracking
         Public Sub UpdateSettings()
             PartTracker.MinimumScore = CSng(nudScore.Value)
             If PartTracker.ModelCount > 0 Then PartTracker.NumberOfInstances(0) = CInt(nudInstances.Value)
-            If PartTracker.SearchArea(0) IsNot Nothing Then PartTracker.SearchArea(0).Enabled = chkSearchArea.Checked
         End Sub
 
         Public Sub SetImageModel(Model As Byte(,))
@@ -179,6 +178,8 @@ Namespace VelmeRel.PartTracking
                 PartTracker.SearchArea(0) = New PartTracker.SearchAreaSettings(New NormalizedRectangleWithShape(
                     New NormalizedRectangle(New RectangleF(0.25, 0.25, 0.5, 0.5), New Size(1, 1)), Utility.Shape.Rectangle))
             End If
+            ' The box turns the search area on and off; one set by the camera window stays as it is set.
+            If PartTracker.SearchArea(0) IsNot Nothing Then PartTracker.SearchArea(0).Enabled = chkSearchArea.Checked
             UpdateSettings()
             If PartTracker.SearchArea(0) IsNot Nothing Then RaiseEvent SearchAreaChanged(Me, PartTracker.SearchArea(0).Bounds)
         End Sub

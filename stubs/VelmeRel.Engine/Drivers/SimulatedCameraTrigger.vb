@@ -30,6 +30,16 @@ Namespace VelmeRel.Engine.Drivers
         Public Sub New(Settings As StationSettings)
             MyBase.New("Simulated camera trigger")
             mDfpStation = Settings.Equipment.ToString().ToLowerInvariant().Contains("dfp")
+            ' The irises of the DFP lenses go into the metadata of every measurement (0: no lens controller).
+            ' The projector's rotary mount <Device Type="MimeliaRotaryStage" Port="COM5" Serial="4242"/>
+            ' is a Mimelia X-RST120AK-03 on its port (COM5 and up: the Mimelia search skips COM1 to COM4).
+            If mDfpStation Then
+                For Each d As StationSettings.DeviceSettings In Settings.DevicesOfType("MimeliaRotaryStage")
+                    VelmeRel.PortIO.SimulatedPorts.Attach(d.Attribute("Port"), Mimelia.Motion.Simulation.SimulatedDevice.RotaryStage(Long.Parse(d.Attribute("Serial", "1"))))
+                Next
+                ConfigMgr.singleton.acquisition_info.define(AcquisitionInfo.PropertyName.CameraLensIris.ToString(), "0")
+                ConfigMgr.singleton.acquisition_info.define(AcquisitionInfo.PropertyName.DfpProjectorLensIris.ToString(), "0")
+            End If
             Dim p As DriverProperties = global_properties
             p.define(PropertyName.ExposureTime.ToString(), 10000)
             p.define(PropertyName.PatternColor.ToString(), DLPProjector.PatternColorEnum.TO_DRV_COLOR_WHITE.ToString())
@@ -47,7 +57,7 @@ Namespace VelmeRel.Engine.Drivers
             p.define(PropertyName.FringePeriod4.ToString(), 0)
             p.define(PropertyName.FringeShape.ToString(), DLPProjector.FringeShapeEnum.Sinusoidal.ToString())
             p.define(PropertyName.UnwrappingMethod.ToString(), DLPProjector.UnwrappingMethodEnum.MultiFrequency.ToString())
-            p.define(PropertyName.StandbyDelay.ToString(), 900)
+            p.define(PropertyName.StandbyDelay.ToString(), 10)
             p.define(PropertyName.VerticalLines.ToString(), 0)
             p.define(PropertyName.HorizontalLines.ToString(), 0)
             p.define(PropertyName.LineWidth.ToString(), 2)
@@ -172,23 +182,27 @@ Namespace VelmeRel.Engine.Drivers
         End Sub
 
         ''' <summary>
-        ''' Data as the Z stage (the station's Misumi stage) moves it from where Engine.xml puts it:
-        ''' the heights rise by the stage's travel, seen by the projector with a sensitivity of 0.9 to
-        ''' 1.1 across the field. Data itself when the stage has not moved or the data has no heights.
+        ''' Data as the projector sees it on a station with a Z stage (the Misumi stage of the DFP
+        ''' station): the heights raised by the stage's travel from where Engine.xml puts it, seen at a
+        ''' sensitivity that falls from 1.05 in the middle to 0.95 in the corners (what the Z calibration
+        ''' takes out). Data itself elsewhere or when it has no heights.
         ''' </summary>
         Friend Shared Function OnZStage(Data As akx_phase) As akx_phase
             Dim device As SimulatedDevice = SimulatedDevice.OfType("MisumiStage").FirstOrDefault()
-            Dim known As Object = Nothing
-            If device Is Nothing OrElse Not device.State.TryGetValue("Stage", known) Then Return Data
+            If device Is Nothing Then Return Data
             Dim result As New akx_disp(Data)
             If result.disp Is Nothing Then Return Data
-            Dim travel As Single = DirectCast(known, VelmeRel.MotionSystems.SimulatedLinearStage).AbsolutePosition.val_as(result.disp.unit) -
-                                   New Single_w_length(device.Setting("Position", "50 mm")).val_as(result.disp.unit)
-            If travel = 0 Then Return Data
+            Dim travel As Single = 0
+            Dim known As Object = Nothing
+            If device.State.TryGetValue("Stage", known) Then
+                travel = DirectCast(known, VelmeRel.MotionSystems.SimulatedLinearStage).AbsolutePosition.val_as(result.disp.unit) -
+                         New Single_w_length(device.Setting("Position", "50 mm")).val_as(result.disp.unit)
+            End If
             Dim w As Integer = result.disp.cols, h As Integer = result.disp.rows
             For r As Integer = 0 To h - 1
                 For c As Integer = 0 To w - 1
-                    result.disp(r, c) += CSng(travel * (0.9 + 0.2 * c / Math.Max(1, w - 1)))
+                    Dim x As Double = 2.0 * c / Math.Max(1, w - 1) - 1, y As Double = 2.0 * r / Math.Max(1, h - 1) - 1
+                    result.disp(r, c) = CSng((result.disp(r, c) + travel) * (1.05 - 0.05 * (x * x + y * y)))
                 Next
             Next
             Return result

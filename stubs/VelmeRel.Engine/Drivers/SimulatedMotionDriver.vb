@@ -65,7 +65,7 @@ Namespace VelmeRel.Engine.Drivers
         End Function
 
         Public Overrides Sub abs_pos(Position As Single_w_length, Speed As Single_w_length)
-            mStage.MoveTo(Position, Speed)
+            Wait(Sub() mStage.MoveTo(Position, Speed))
         End Sub
 
         Public Overrides Function rel_pos() As Single_w_length
@@ -77,11 +77,21 @@ Namespace VelmeRel.Engine.Drivers
         End Sub
 
         Public Overrides Sub move_farther(Distance As Single_w_length, Speed As Single_w_length)
-            mStage.MoveFarther(Distance, Speed)
+            Wait(Sub() mStage.MoveFarther(Distance, Speed))
         End Sub
 
         Public Overrides Sub move_nearer(Distance As Single_w_length, Speed As Single_w_length)
-            mStage.MoveNearer(Distance, Speed)
+            Wait(Sub() mStage.MoveNearer(Distance, Speed))
+        End Sub
+
+        ''' <summary>The engine's moves return once the stage is there (the callers measure or unload next).</summary>
+        Private Sub Wait(Move As Action)
+            mStage.AsynchronousMotion = False
+            Try
+                Move()
+            Finally
+                mStage.AsynchronousMotion = True
+            End Try
         End Sub
 
         Public Overrides Sub start_jog_farther(Speed As Single_w_length)

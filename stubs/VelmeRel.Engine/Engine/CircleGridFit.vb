@@ -1,5 +1,5 @@
 ' Stand-in support for the XY calibration of the maker's analysis engine (not served by any
-' registry): finds the circles of a circle-grid target in camera images (threshold at the mean,
+' registry): finds the circles of a circle-grid target in camera images (threshold at the local mean,
 ' connected regions, centroids), orders them into the grid and fits the ideal grid to them: the
 ' centre (CX, CY), the spacing in pixels (FX, FY) and the radial distortion K1.
 Imports VelmeRel.Algorithms
@@ -46,12 +46,16 @@ Namespace VelmeRel.Engine
             Return result
         End Function
 
-        ''' <summary>The circle centres ordered row by row, or Nothing when the count does not match the layout.</summary>
+        ''' <summary>
+        ''' The circle centres ordered row by row, or Nothing when the count does not match the layout.
+        ''' A circle pixel is a quarter darker (or brighter) than the mean around it, so an unevenly lit
+        ''' target is read as well as an even one.
+        ''' </summary>
         Private Shared Function FindGrid(Pixels As UShort(), Size As Size, Layout As Size) As List(Of PointF)
-            Dim mean As Double = Pixels.Average(Function(p) CDbl(p))
+            Dim mean As Double() = LocalMean(Pixels, Size, Math.Max(4, Math.Min(Size.Width, Size.Height) \ 12))
             Dim expected As Integer = Layout.Width * Layout.Height
             For Each dark As Boolean In {True, False}
-                Dim centres As List(Of PointF) = Regions(Pixels, Size, Function(v) If(dark, v < mean, v > mean))
+                Dim centres As List(Of PointF) = Regions(Pixels, Size, Function(v, i) If(dark, v < 0.75 * mean(i), v > 1.25 * mean(i)))
                 If centres.Count <> expected Then Continue For
                 Dim rows As List(Of PointF) = centres.OrderBy(Function(p) p.Y).ToList()
                 Dim ordered As New List(Of PointF)
@@ -63,14 +67,34 @@ Namespace VelmeRel.Engine
             Return Nothing
         End Function
 
+        ''' <summary>The mean of each pixel's square of half side Radius (cut at the borders).</summary>
+        Private Shared Function LocalMean(Pixels As UShort(), Size As Size, Radius As Integer) As Double()
+            Dim w As Integer = Size.Width, h As Integer = Size.Height
+            Dim sums((w + 1) * (h + 1) - 1) As Double
+            For y As Integer = 0 To h - 1
+                For x As Integer = 0 To w - 1
+                    sums((y + 1) * (w + 1) + x + 1) = Pixels(y * w + x) + sums(y * (w + 1) + x + 1) + sums((y + 1) * (w + 1) + x) - sums(y * (w + 1) + x)
+                Next
+            Next
+            Dim result(w * h - 1) As Double
+            For y As Integer = 0 To h - 1
+                Dim y0 As Integer = Math.Max(0, y - Radius), y1 As Integer = Math.Min(h, y + Radius + 1)
+                For x As Integer = 0 To w - 1
+                    Dim x0 As Integer = Math.Max(0, x - Radius), x1 As Integer = Math.Min(w, x + Radius + 1)
+                    result(y * w + x) = (sums(y1 * (w + 1) + x1) - sums(y0 * (w + 1) + x1) - sums(y1 * (w + 1) + x0) + sums(y0 * (w + 1) + x0)) / ((y1 - y0) * (x1 - x0))
+                Next
+            Next
+            Return result
+        End Function
+
         ''' <summary>The centroids of the connected regions of pixels that match (regions touching the border are left out).</summary>
-        Private Shared Function Regions(Pixels As UShort(), Size As Size, Match As Func(Of Double, Boolean)) As List(Of PointF)
+        Private Shared Function Regions(Pixels As UShort(), Size As Size, Match As Func(Of Double, Integer, Boolean)) As List(Of PointF)
             Dim w As Integer = Size.Width, h As Integer = Size.Height
             Dim seen(w * h - 1) As Boolean
             Dim result As New List(Of PointF)
             Dim stack As New Stack(Of Integer)
             For start As Integer = 0 To w * h - 1
-                If seen(start) OrElse Not Match(Pixels(start)) Then Continue For
+                If seen(start) OrElse Not Match(Pixels(start), start) Then Continue For
                 Dim sx As Double = 0, sy As Double = 0, n As Integer = 0
                 Dim border As Boolean = False
                 seen(start) = True
@@ -81,7 +105,7 @@ Namespace VelmeRel.Engine
                     sx += x : sy += y : n += 1
                     If x = 0 OrElse y = 0 OrElse x = w - 1 OrElse y = h - 1 Then border = True
                     For Each j As Integer In {If(x > 0, i - 1, -1), If(x < w - 1, i + 1, -1), If(y > 0, i - w, -1), If(y < h - 1, i + w, -1)}
-                        If j >= 0 AndAlso Not seen(j) AndAlso Match(Pixels(j)) Then
+                        If j >= 0 AndAlso Not seen(j) AndAlso Match(Pixels(j), j) Then
                             seen(j) = True
                             stack.Push(j)
                         End If

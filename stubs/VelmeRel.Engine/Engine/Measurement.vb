@@ -30,8 +30,11 @@ Namespace VelmeRel.Engine
             Dim values As Dictionary(Of String, String) = result.TemplateValues()
             values("Timestamp") = DateTime.Now.ToString("yyyy-MM-dd HH\hmm\mss\s", CultureInfo.InvariantCulture)
             values("AcquisitionIndex") = If(ProfileAcqIndex < 0, OnDemandIndex, ProfileAcqIndex).ToString(CultureInfo.InvariantCulture)
+            ' The metadata of the regions' data: the engine's acquisition information with the overrides.
+            Dim info As New AcquisitionInfo(ConfigMgr.singleton.acquisition_info)
             For Each pair As KeyValuePair(Of String, String) In Processor.MetadataOverrideGlobal
                 values(pair.Key) = pair.Value
+                info(pair.Key).set(pair.Value)
             Next
             ' Acquisitions of the profiler's manual mode go where its manual settings say.
             Dim path As String = If(Manual, Processor.ManualSavePath, Processor.SavePath)
@@ -50,7 +53,15 @@ Namespace VelmeRel.Engine
                 Dim regions As List(Of ROI) = analysis.Descendants.OfType(Of ROI)().ToList()
                 Dim size As Size = DriverMgr.singleton.drv_camera().resolution
                 For i As Integer = 0 To regions.Count - 1
-                    Analyse(regions(i), data, frames, size)
+                    ' A region's own overrides (the serial number scanned on its part) come on top.
+                    Dim own As New AcquisitionInfo(info)
+                    If Processor.MetadataOverridePerROI IsNot Nothing AndAlso Processor.MetadataOverridePerROI.ContainsKey(regions(i).Name) Then
+                        For Each pair As KeyValuePair(Of String, String) In Processor.MetadataOverridePerROI(regions(i).Name)
+                            ' A name given as a PropertyName reaches the dictionary as its number.
+                            own(If(IsNumeric(pair.Key), CType(CInt(pair.Key), AcquisitionInfo.PropertyName).ToString(), pair.Key)).set(pair.Value)
+                        Next
+                    End If
+                    Analyse(regions(i), data, frames, size, own)
                     EventMgr.singleton.RaiseROI_ANALYZED(New EventRoiAnalyzed(result, ProfileAcqIndex, i + 1, regions.Count))
                 Next
                 analysis.SourceSize = size
@@ -99,8 +110,11 @@ Namespace VelmeRel.Engine
         End Function
 
         ''' <summary>Gives Region the data of its area and calculates its gauges.</summary>
-        Private Shared Sub Analyse(Region As ROI, Data As SimulatedDataFile, Frames As List(Of Intensity16), Size As Size)
-            Region.Data = RegionData.Make(Region, Data, Frames, Size)
+        Private Shared Sub Analyse(Region As ROI, Data As SimulatedDataFile, Frames As List(Of Intensity16), Size As Size, Info As AcquisitionInfo)
+            Dim made As akx_disp = RegionData.Make(Region, Data, Frames, Size)
+            made.metadata = Info
+            If made.disp IsNot Nothing Then made.disp.metadata = made.metadata
+            Region.Data = made
             Region.CalculatedGauges.Clear()
             For Each definition As AnalysisGaugeDefinition In RegionData.Gauges(Region)
                 Region.CalculatedGauges.Add(RegionData.Calculate(definition, Region.Data))

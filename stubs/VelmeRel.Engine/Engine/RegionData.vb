@@ -34,10 +34,15 @@ Namespace VelmeRel.Engine
             For Each f As Filters.IFilter In Region.EffectivePhaseFilters
                 f.apply(cropped)
             Next
-            Dim result As New akx_disp(cropped)
+            ' While its filters run the data knows where it lies in the full field (a volumetric
+            ' calibration is per camera pixel): the box the crop took, centred where a rotated shape is.
+            Dim box As Rectangle = If(shape Is Nothing, New Rectangle(Point.Empty, full.size), shape.AbsoluteRectangle(full.size))
+            box.Offset((box.Width - cropped.size.Width) \ 2, (box.Height - cropped.size.Height) \ 2)
+            Dim result As New akx_disp(cropped) With {.ROI = New Rectangle(box.Location, cropped.size)}
             For Each f As Filters.IFilter In Region.EffectiveDisplacementFilters
                 f.apply(result)
             Next
+            result.ROI = Nothing
             Return result
         End Function
 
