@@ -72,9 +72,11 @@ Partial Public Class frmThermalProfiler
         If e.Button = System.Windows.Forms.MouseButtons.Right Then
             Dim oDataSheet As DataGridView = sender
             Dim oHTI As DataGridView.HitTestInfo = oDataSheet.HitTest(e.X, e.Y)
+            ' The menu is shown by the grid itself, which makes the grid its SourceControl (Show does not under Mono).
+            oDataSheet.ContextMenuStrip = Nothing
             Select Case oHTI.Type
                 Case DataGridViewHitTestType.Cell, DataGridViewHitTestType.None
-                    Me.ContextMenuStrip1.Show(oDataSheet, e.Location)
+                    oDataSheet.ContextMenuStrip = Me.ContextMenuStrip1
                 Case DataGridViewHitTestType.ColumnHeader
                     ' The rename entry is disabled while the profiler is running.
                     Me.tsmiRenameThermocouple.Enabled = Not (VelmeRel.Engine.ThermalProfiler.singleton.IsRunning)
@@ -90,7 +92,7 @@ Partial Public Class frmThermalProfiler
                         Me.tsmiRenameThermocouple.Tag = v
                         Me.tsmiRenameThermocouple.Text = "Rename TC " & v & "..."
                     End If
-                    Me.ctxmnuColumnHeader.Show(oDataSheet, e.Location)
+                    oDataSheet.ContextMenuStrip = Me.ctxmnuColumnHeader
             End Select
         End If
     End Sub

@@ -71,6 +71,8 @@ Namespace VelmeRel.Engine
                 EventMgr.singleton.RaisePROFILE_ERROR(New EventProfileError(ex.Message))
             End Try
             mProfiler.SetState(ThermalProfiler.State_t.DONE)
+            ' The profile gauges get their final values over the whole run.
+            If output IsNot Nothing Then output.CalculateGauges()
             EventMgr.singleton.RaisePROFILE_STOP(New EventProfileStop(output, reason))
             mProfiler.SetState(ThermalProfiler.State_t.IDLE)
         End Sub
@@ -104,7 +106,13 @@ Namespace VelmeRel.Engine
                         waited += StepSeconds
                     Loop
                 End If
-                Record(Output, inputStep, profile, False, index)
+                ' An acquisition shows as a SET_TEMPERATURE action of its step (the window makes its tab from it).
+                Dim recorded As InputProfileStep = inputStep
+                If isAcquisition AndAlso Not inputStep.ProfileActions.Any(Function(a) a.Action = ProfileActionValue.SET_TEMPERATURE) Then
+                    recorded = New InputProfileStep(inputStep)
+                    recorded.ProfileActions.Add(New ProfileAction(inputStep.StepIndex, ProfileActionValue.SET_TEMPERATURE, inputStep.Setpoints(0)))
+                End If
+                Record(Output, recorded, profile, False, index)
                 Dim runtime As Double = index * StepSeconds
                 index += 1
                 For Each action As ProfileAction In inputStep.ProfileActions
@@ -126,7 +134,7 @@ Namespace VelmeRel.Engine
             Return True
         End Function
 
-        ''' <summary>Holds the manual setpoint until stopped, acquiring on request.</summary>
+        ''' <summary>Holds the manual setpoint until stopped, acquiring on request (manual mode has no pause: its window has no Resume).</summary>
         Private Sub RunManual(Output As OutputProfile)
             Dim stepIndex As Integer = 0
             Dim acquisitions As Integer = 0
@@ -139,7 +147,7 @@ Namespace VelmeRel.Engine
                 Dim s As New InputProfileStep With {.StepIndex = stepIndex}
                 s.Setpoints.Add(New Single_w_temperature(CSng(target), units.temperature.celsius()))
                 Dim acquireNow As Boolean = mProfiler.TakeManualAcquisition(Math.Abs(Reading() - target) <= ErrorBand)
-                ' An acquisition is a SET_TEMPERATURE action of its step, as in a profile (the window makes its tab from it).
+                ' An acquisition is a SET_TEMPERATURE action of its step, as in a profile.
                 If acquireNow Then s.ProfileActions.Add(New ProfileAction(stepIndex, ProfileActionValue.SET_TEMPERATURE, New Single_w_temperature(CSng(target), units.temperature.celsius())))
                 Record(Output, s, Output.Input, False, stepIndex)
                 Dim runtime As Double = stepIndex * StepSeconds
@@ -149,9 +157,7 @@ Namespace VelmeRel.Engine
                     If mRecipe IsNot Nothing Then mRecipe.InsertManualMeasurement(New AnalysisRecipe(mRecipe.OnDemand, AnalysisRecipeBase.CopyFilter.ExactCopy), acquisitions)
                     Acquire(If(mRecipe Is Nothing, -1, acquisitions), True, runtime, target, target)
                     acquisitions += 1
-                    If mProfiler.AutoPauseAfterAcquisition Then mProfiler.RequestPause()
                 End If
-                If Not HoldWhilePaused() Then Return
             Loop
         End Sub
 

@@ -258,9 +258,9 @@ Namespace VelmeRel.ThermalProfile
             Return result
         End Function
 
-        ''' <summary>The steps at which an acquisition runs (SET_TEMPERATURE and MethodAcquisition actions), in order.</summary>
+        ''' <summary>The steps at which an acquisition runs (Start_Profile, SET_TEMPERATURE and MethodAcquisition actions), in order.</summary>
         Public Function AcquisitionSteps() As List(Of Integer)
-            Return ProfileActions.Where(Function(a) a.Action = ProfileActionValue.SET_TEMPERATURE OrElse a.Action = ProfileActionValue.MethodAcquisition).
+            Return ProfileActions.Where(Function(a) a.Action = ProfileActionValue.Start_Profile OrElse a.Action = ProfileActionValue.SET_TEMPERATURE OrElse a.Action = ProfileActionValue.MethodAcquisition).
                 Select(Function(a) a._Step).Distinct().OrderBy(Function(s) s).ToList()
         End Function
 
