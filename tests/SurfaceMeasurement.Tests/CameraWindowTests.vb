@@ -17,6 +17,8 @@ Imports Velmerel.StudioControls
 Public Class CameraProgram
     Public ReadOnly Root As String = ProgramRun.NewUserData()
     Public ReadOnly Answers As New ConcurrentDictionary(Of String, Boolean)
+    ''' <summary>The captions of the message boxes answered, in order.</summary>
+    Public ReadOnly Asked As New ConcurrentQueue(Of String)
     Public Main As frmMain
     Public Camera As frmCamera
     ''' <summary>The titles of the windows shown at the start.</summary>
@@ -30,7 +32,10 @@ Public Class CameraProgram
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Root)
         Answers("Homing Sequence Confirmation") = True
         Dim started As New ManualResetEventSlim()
-        Dim ui As New Thread(Sub() ProgramRun.Run(Function(caption) Answers.GetOrAdd(caption, False),
+        Dim ui As New Thread(Sub() ProgramRun.Run(Function(caption)
+                                                      Asked.Enqueue(caption)
+                                                      Return Answers.GetOrAdd(caption, False)
+                                                  End Function,
                                                   Sub(m)
                                                       Main = m
                                                       Camera = m.MdiChildren.OfType(Of frmCamera)().Single()

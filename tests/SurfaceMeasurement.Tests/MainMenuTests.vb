@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Reflection
 Imports System.Threading
+Imports System.Threading.Tasks
 Imports VelmeRel.Algorithms
 Imports VelmeRel.Engine
 Imports VelmeRel.Engine.Drivers
@@ -63,6 +64,51 @@ Partial Public Class CameraWindowTests
         P.OnUi(Sub() Menu("&Close All Windows").PerformClick())
         P.WaitFor(Function() P.Main.MdiChildren.OfType(Of frmMultiROIDIsplay)().Count = 0)
         Assert.True(P.OnUi(Function() P.Camera.Visible AndAlso P.Main.MdiChildren.Single(Function(c) c.Text.EndsWith(" Height")).Visible))
+    End Sub
+
+    <Fact>
+    Public Sub M7_WindowMenuShowsCameraControlAndActivatesAListedResultWindow()
+        Dim control As frmCameraControl = P.OnUi(Function() P.Main.MdiChildren.OfType(Of frmCameraControl)().Single())
+        Dim wasVisible As Boolean = P.OnUi(Function() control.Visible)
+        P.OnUi(Sub() control.Hide())
+        P.OnUi(Sub() Menu("Ca&mera Control").PerformClick())
+        Assert.True(P.OnUi(Function() control.Visible))
+        If Not wasVisible Then P.OnUi(Sub() control.Hide())
+        TwoRegions()
+        Dim result As frmMultiROIDIsplay = P.Measure(AddressOf PressF12)
+        Try
+            ' Windows without an item of their own are listed, numbered, when the menu opens.
+            Dim window As ToolStripMenuItem = Menu("&Window")
+            Dim listed As ToolStripItem = P.OnUi(Function()
+                                                     window.ShowDropDown()
+                                                     window.HideDropDown()
+                                                     Return window.DropDownItems.Cast(Of ToolStripItem)().FirstOrDefault(Function(i) i.Text IsNot Nothing AndAlso i.Text.StartsWith("&") AndAlso i.Text.EndsWith(" " & result.Text))
+                                                 End Function)
+            Assert.NotNull(listed)
+            P.OnUi(Sub() P.Camera.Activate())
+            P.OnUi(Sub() listed.PerformClick())
+            P.WaitFor(Function() P.Main.ActiveMdiChild Is result, 10)
+        Finally
+            P.OnUi(Sub() result.Close())
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub M21_EngineEStopHoldsTheProgramUntilClearedAndFailuresShowOnlyOutsideIt()
+        Dim failures = Function() P.Asked.Where(Function(c) c = "").Count()
+        Dim before As Integer = failures()
+        Dim pressed As Task = Task.Run(Sub() DriverMgr.singleton.SimulateEStop(True, "Door opened."))
+        Try
+            P.WaitFor(Function() Application.OpenForms.OfType(Of frmEStop)().Any(Function(f) f.Visible AndAlso f.Message.Contains("Door opened.")), 10)
+            Assert.True(Task.Run(Sub() DriverMgr.singleton.SimulateFailure("During the stop")).Wait(10000))
+            Assert.Equal(before, failures())
+        Finally
+            DriverMgr.singleton.SimulateEStop(False)
+        End Try
+        Assert.True(pressed.Wait(10000))
+        Assert.False(P.OnUi(Function() Application.OpenForms.OfType(Of frmEStop)().Any(Function(f) f.Visible)))
+        Assert.True(Task.Run(Sub() DriverMgr.singleton.SimulateFailure("After it")).Wait(10000))
+        Assert.True(failures() > before)
     End Sub
 
     <Fact>
