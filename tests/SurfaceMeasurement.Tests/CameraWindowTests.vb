@@ -554,7 +554,9 @@ Public Class CameraWindowTests
         Dim before As String = Environment.GetEnvironmentVariable("TMPDIR")
         Environment.SetEnvironmentVariable("TMPDIR", temp)
         Try
-            Assert.Equal(0, ExitRun.RunChild("CameraRun.OpenInSurfaceAnalysis", ProgramRun.NewUserData(), Args:="""" & temp & """"))
+            ' What the run found is in its file (Mono may end the process itself with another code).
+            ExitRun.RunChild("CameraRun.OpenInSurfaceAnalysis", ProgramRun.NewUserData(), Args:="""" & temp & """")
+            Assert.Equal("0", File.ReadAllText(Path.Combine(temp, "opened.txt")))
         Finally
             Environment.SetEnvironmentVariable("TMPDIR", before)
         End Try
@@ -566,20 +568,20 @@ End Class
 Public Module CameraRun
 
     ''' <summary>
-    ''' C8: region A of a measurement of the step part is opened in the surface-analysis program. Exits 0
-    ''' once a SurfaceAnalysis.exe started with "-t" on the temporary A.akx_disp has read (and deleted) it;
-    ''' that program is then ended. Args: the folder for the part and the recipe.
+    ''' C8: region A of a measurement of the step part is opened in the surface-analysis program. Writes 0
+    ''' to opened.txt once a SurfaceAnalysis.exe started with "-t" on the temporary A.akx_disp has read (and
+    ''' deleted) it; that program is then ended. Args: the folder for the part, the recipe and opened.txt.
     ''' </summary>
     Public Sub OpenInSurfaceAnalysis(Args As String())
         ProgramRun.Run(Function(caption) caption = "Homing Sequence Confirmation",
                        Sub(main)
                            Dim driver As New Thread(Sub()
                                                         Try
-                                                            Environment.Exit(Open(main, Args(0)))
+                                                            File.WriteAllText(Path.Combine(Args(0), "opened.txt"), Open(main, Args(0)).ToString())
                                                         Catch ex As Exception
-                                                            Console.Error.WriteLine(ex)
-                                                            Environment.Exit(1)
+                                                            File.WriteAllText(Path.Combine(Args(0), "opened.txt"), ex.ToString())
                                                         End Try
+                                                        Environment.Exit(0)
                                                     End Sub)
                            driver.IsBackground = True
                            driver.Start()
