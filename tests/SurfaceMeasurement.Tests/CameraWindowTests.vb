@@ -554,7 +554,6 @@ Public Class CameraWindowTests
         Dim before As String = Environment.GetEnvironmentVariable("TMPDIR")
         Environment.SetEnvironmentVariable("TMPDIR", temp)
         Try
-            ' What the run found is in its file (Mono may end the process itself with another code).
             ExitRun.RunChild("CameraRun.OpenInSurfaceAnalysis", ProgramRun.NewUserData(), Args:="""" & temp & """")
             Assert.Equal("0", File.ReadAllText(Path.Combine(temp, "opened.txt")))
         Finally
@@ -581,7 +580,7 @@ Public Module CameraRun
                                                         Catch ex As Exception
                                                             File.WriteAllText(Path.Combine(Args(0), "opened.txt"), ex.ToString())
                                                         End Try
-                                                        Environment.Exit(0)
+                                                        main.Invoke(Sub() Environment.Exit(0))
                                                     End Sub)
                            driver.IsBackground = True
                            driver.Start()
