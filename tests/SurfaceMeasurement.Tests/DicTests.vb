@@ -383,7 +383,8 @@ Public Class DicTests
         Call <Engine><Equipment>Thermoire</Equipment><Camera Datafile=<%= Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample.akx_disp") %>/>
                  <Device Type="ComputarLens" Serial="C9" Model="M12Z0918"/></Engine>.Save(engine)
         Try
-            Assert.Equal(0, ExitRun.RunChild("DicRun.CameraLens", ProgramRun.NewUserData(), engine, 3, Path.GetFileName(lensFile)))
+            Dim root As String = ProgramRun.NewUserData()
+            Assert.True(ExitRun.RunChild("DicRun.CameraLens", root, engine, 3, Path.GetFileName(lensFile)) = 0, ExitRun.Output(root))
             Dim saved As New LensControllerConfiguration(lensFile)
             Assert.Equal("Close,20,800,4000", saved.OwnerController(LensControllerProperties.LensLocation.CameraLens).LastState.NIZF_as_CSV)
         Finally

@@ -260,7 +260,8 @@ Public Class IsmTests
         Dim folder As String = Station()
         Dim results As String = Path.Combine(folder, "results.txt")
         Dim recipe As String = IsmTests.Recipe(folder, 500, "Vacuum Off")
-        Assert.Equal(0, ExitRun.RunChild("IsmRun.Local", ProgramRun.NewUserData(), Path.Combine(folder, "Engine.xml"), 3, recipe & " " & results))
+        Dim root As String = ProgramRun.NewUserData()
+        Assert.True(ExitRun.RunChild("IsmRun.Local", root, Path.Combine(folder, "Engine.xml"), 3, recipe & " " & results) = 0, ExitRun.Output(root))
         Assert.Equal({"4 False", "Vacuum Off,Vacuum On VacuumOffThenVacuumOn", "Retracted False True True", "Extended True False False", "160x120"}, File.ReadAllLines(results))
     End Sub
 

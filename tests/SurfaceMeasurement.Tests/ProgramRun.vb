@@ -64,21 +64,29 @@ Public Module ExitRun
 
     ''' <summary>
     ''' Runs Scenario in a child process with the user data under Root and, when given, the station of
-    ''' EngineXml; returns its exit code (-1 when it had to be killed after Minutes).
+    ''' EngineXml; returns its exit code (-1 when it had to be killed after Minutes). The shell keeps the
+    ''' child's exit code and its output (Output) in Root: Mono's own exit code of a child was seen wrong.
     ''' </summary>
     Public Function RunChild(Scenario As String, Root As String, Optional EngineXml As String = Nothing, Optional Minutes As Integer = 2, Optional Args As String = "") As Integer
         Dim program As String = New Uri(GetType(ExitRun).Assembly.CodeBase).LocalPath
-        Dim start As New ProcessStartInfo("mono", """" & program & """ " & Scenario & " " & Args) With {.UseShellExecute = False}
+        Dim status As String = Path.Combine(Root, "child.exit")
+        Dim start As New ProcessStartInfo("sh", "-c ""timeout -s KILL " & Minutes * 60 & " mono \""$@\"" >'" & Root & "/child.log' 2>&1; echo $? >'" & status & "'"" - """ & program & """ " & Scenario & " " & Args) With {.UseShellExecute = False}
         start.EnvironmentVariables("XDG_CONFIG_HOME") = Root
         start.EnvironmentVariables("MONO_IOMAP") = "all"
         If EngineXml IsNot Nothing Then start.EnvironmentVariables("VELMEREL_ENGINE_CONFIG") = EngineXml
         Using run As Process = Process.Start(start)
-            If Not run.WaitForExit(Minutes * 60000) Then
-                run.Kill()
-                Return -1
-            End If
-            Return run.ExitCode
+            Dim until As DateTime = DateTime.Now.AddMinutes(Minutes + 1)
+            Do Until (File.Exists(status) AndAlso File.ReadAllText(status).EndsWith(vbLf)) OrElse DateTime.Now > until
+                Threading.Thread.Sleep(100)
+            Loop
         End Using
+        Dim code As Integer = If(File.Exists(status), Integer.Parse(File.ReadAllText(status).Trim()), -1)
+        Return If(code = 137, -1, code)
+    End Function
+
+    ''' <summary>What the last child run under Root printed.</summary>
+    Public Function Output(Root As String) As String
+        Return File.ReadAllText(Path.Combine(Root, "child.log"))
     End Function
 
     ''' <summary>

@@ -51,7 +51,7 @@ Public Class ExitTests
     <Fact>
     Public Sub M2_FileExitSavesTheUserConfiguration()
         Dim root As String = ProgramRun.NewUserData()
-        Assert.True(ExitRun.RunChild("ExitRun.FileExit", root, Args:="37.5") = 0, "The program did not end through File > Exit.")
+        Assert.True(ExitRun.RunChild("ExitRun.FileExit", root, Args:="37.5") = 0, "The program did not end through File > Exit: " & ExitRun.Output(root))
         Dim saved As New SavedConfiguration()
         saved.Load(ProgramRun.UserFolder(root) & "\UserConfiguration.xml", AnalysisEngine.Equipment_t.Thermoire)
         Assert.Equal(37.5F, saved.Iris)
