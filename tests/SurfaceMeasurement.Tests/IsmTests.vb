@@ -220,7 +220,8 @@ Public Class IsmTests
         Dim probe As New TcpListener(IPAddress.Loopback, 0)
         probe.Start() : port = CType(probe.LocalEndpoint, IPEndPoint).Port : probe.Stop()
         Dim results As String = Path.Combine(folder, "results.txt")
-        Dim child As Task(Of Integer) = Task.Run(Function() ExitRun.RunChild("IsmRun.Remote", ProgramRun.NewUserData(), Path.Combine(folder, "Engine.xml"), 4, port & " " & results))
+        Dim root As String = ProgramRun.NewUserData()
+        Dim child As Task(Of Integer) = Task.Run(Function() ExitRun.RunChild("IsmRun.Remote", root, Path.Combine(folder, "Engine.xml"), 4, port & " " & results))
         Dim inspections As New List(Of String)
         Try
             Using host As New Host(port, child)
@@ -235,7 +236,7 @@ Public Class IsmTests
                         started = host.Send("start", "POS_", "START_ERROR")
                     Next
                     Assert.Matches("^START: [-0-9a-f]{36},\d{8}T\d{6}\|POS_1$", started)
-                    Dim sections As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), started.Substring(44, 15))
+                    Dim sections As String = Path.Combine(root, started.Substring(44, 15))
                     inspections.Add(sections)
                     Assert.Equal("INVALID_COMMAND: at_pos_2 (expecting AT_POS1", host.Send("at_pos_2"))
                     Assert.Equal("POS_2", host.Send("at_pos_1"))

@@ -378,6 +378,8 @@ Partial Public Class CameraWindowTests
     Public Sub M15_HomeShowsTheHomeDialogAndEscAbortsIt()
         Dim dialog = Function() Application.OpenForms.OfType(Of frmHomeDialog)().SingleOrDefault(Function(f) f.Visible)
         Dim stage As IMotionDriver = DriverMgr.singleton.drv_fringe_motion
+        ' Homing starts from the middle of the travel, wherever the tests before left the grating.
+        stage.abs_pos(New VelmeRel.Utility.Single_w_length(500, VelmeRel.Utility.units.length.mil), New VelmeRel.Utility.Single_w_length(400, VelmeRel.Utility.units.length.mil))
         ChooseLater("Home...")
         P.WaitFor(Function() dialog() IsNot Nothing)
         Try

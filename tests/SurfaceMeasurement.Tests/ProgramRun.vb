@@ -72,6 +72,9 @@ Public Module ExitRun
         Dim status As String = Path.Combine(Root, "child.exit")
         Dim start As New ProcessStartInfo("sh", "-c ""timeout -s KILL " & Minutes * 60 & " mono \""$@\"" >'" & Root & "/child.log' 2>&1; echo $? >'" & status & "'"" - """ & program & """ " & Scenario & " " & Args) With {.UseShellExecute = False}
         start.EnvironmentVariables("XDG_CONFIG_HOME") = Root
+        ' The documents and Mono's file dialog settings (last folder) too: a dialog opened on another run's
+        ' pictures can hang Mono's thumbnail thread when it is answered.
+        start.EnvironmentVariables("HOME") = Root
         start.EnvironmentVariables("MONO_IOMAP") = "all"
         If EngineXml IsNot Nothing Then start.EnvironmentVariables("VELMEREL_ENGINE_CONFIG") = EngineXml
         Using run As Process = Process.Start(start)
