@@ -26,7 +26,7 @@ Public Class CameraProgram
     Public ReadOnly Part As String
     Private mDialog As Action(Of Form)
     Private mShown, mAnswered As Form
-    Private mAnsweredAt As Date
+    Private mAnsweredAt, mShownAt As Date
 
     Public Sub New()
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Root)
@@ -100,11 +100,14 @@ Public Class CameraProgram
         Dim answer As Action(Of Form) = mDialog
         If answer Is Nothing Then Return
         Dim dialog As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Modal AndAlso f.Visible AndAlso f.GetType().Name <> "MessageBoxForm")
-        ' A dialog is answered once it has been seen shown for a tick (its controls are then ready).
+        ' A dialog is answered once it has been seen shown for a second: its controls are then ready, and
+        ' Mono's file dialog has made the thumbnails of its folder's images (a Save meanwhile hangs it).
         If dialog Is Nothing OrElse dialog IsNot mShown Then
             mShown = dialog
+            mShownAt = Date.Now
             Return
         End If
+        If Date.Now < mShownAt.AddSeconds(1) Then Return
         mDialog = Nothing
         mAnswered = dialog
         mAnsweredAt = Date.Now
