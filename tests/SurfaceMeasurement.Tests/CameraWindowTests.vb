@@ -577,16 +577,9 @@ Public Module CameraRun
     Public Sub OpenInSurfaceAnalysis(Args As String())
         ProgramRun.Run(Function(caption) caption = "Homing Sequence Confirmation",
                        Sub(main)
-                           Dim driver As New Thread(Sub()
-                                                        Try
-                                                            File.WriteAllText(Path.Combine(Args(0), "opened.txt"), Open(main, Args(0)).ToString())
-                                                        Catch ex As Exception
-                                                            File.WriteAllText(Path.Combine(Args(0), "opened.txt"), ex.ToString())
-                                                        End Try
-                                                        main.Invoke(Sub() Environment.Exit(0))
-                                                    End Sub)
-                           driver.IsBackground = True
-                           driver.Start()
+                           Dim opened As Integer
+                           ProgramRun.Drive(main, Sub() opened = Open(main, Args(0)),
+                                            Sub(failure) File.WriteAllText(Path.Combine(Args(0), "opened.txt"), If(failure Is Nothing, opened.ToString(), failure.ToString())))
                        End Sub)
     End Sub
 

@@ -46,6 +46,25 @@ Public Module ProgramRun
         Application.Run(main)
     End Sub
 
+    ''' <summary>
+    ''' Runs Steps off the UI thread of a child run, hands Report what they threw (Nothing when they ran
+    ''' through), then ends the process from the UI thread (from another, Mono may fail on the way out).
+    ''' </summary>
+    Public Sub Drive(Main As frmMain, Steps As Action, Report As Action(Of Exception))
+        Dim driver As New Threading.Thread(Sub()
+                                               Dim failure As Exception = Nothing
+                                               Try
+                                                   Steps()
+                                               Catch ex As Exception
+                                                   failure = ex
+                                               End Try
+                                               Report(failure)
+                                               Main.Invoke(Sub() Environment.Exit(0))
+                                           End Sub)
+        driver.IsBackground = True
+        driver.Start()
+    End Sub
+
 End Module
 
 ''' <summary>

@@ -60,18 +60,10 @@ Public Module TtsmRun
                                                         Dim answer As Action(Of Form) = Dialog
                                                         If d IsNot Nothing AndAlso answer IsNot Nothing Then Dialog = Nothing : answer(d)
                                                     End Sub
-                           Dim driver As New Thread(Sub()
-                                                        Try
-                                                            Steps()
-                                                        Catch ex As Exception
-                                                            Results.Add("error=" & ex.ToString().Replace(vbLf, " | "))
-                                                        End Try
-                                                        File.WriteAllLines(Args(0), Results)
-                                                        ' The process ends from the UI thread (from another, Mono may fail on the way out).
-                                                        Main.Invoke(Sub() Environment.Exit(0))
-                                                    End Sub)
-                           driver.IsBackground = True
-                           driver.Start()
+                           ProgramRun.Drive(m, Steps, Sub(failure)
+                                                          If failure IsNot Nothing Then Results.Add("error=" & failure.ToString().Replace(vbLf, " | "))
+                                                          File.WriteAllLines(Args(0), Results)
+                                                      End Sub)
                        End Sub)
     End Sub
 
