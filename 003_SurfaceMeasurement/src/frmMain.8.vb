@@ -251,6 +251,13 @@ Partial Public Class frmMain
                     Me.myHeightControl.ClientSize = New Size(Me.myHeightControl.ClientSize.Width, Globals.Singleton.ModuleLoaderControls.Control.Bottom)
                 End If
 
+            Case AnalysisEngine.Equipment_t.ISM_TTSM
+
+                If Me.mIsmMachineControls IsNot Nothing Then
+                    Me.mIsmMachineControls.Control.Location = New Point(0, Globals.Singleton.MotionControl.Control.Bottom)
+                    Me.myHeightControl.ClientSize = New Size(Me.myHeightControl.ClientSize.Width, Me.mIsmMachineControls.Control.Bottom)
+                End If
+
             Case Else
 
                 Me.myHeightControl.ClientSize = New Size(Me.myHeightControl.ClientSize.Width, Globals.Singleton.MotionControl.Control.Bottom)

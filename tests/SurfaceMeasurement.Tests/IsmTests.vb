@@ -91,8 +91,9 @@ Public Module IsmRun
     ''' <summary>
     ''' The operator at the station: the recipe Args(0) saved with four part-tracking quadrants and
     ''' loaded again; ISM Settings... set to VacuumOffThenVacuumOn; pins retracted, grating to
-    ''' measurement 1, vacuum and external light on by the machine-control buttons; the PLC reset from
-    ''' Machine Status; the External Inspection Camera shown. Each step writes a line to Args(1).
+    ''' measurement 1, vacuum and external light on by the machine-control buttons (still shown after
+    ''' those loads); the PLC reset from Machine Status; the External Inspection Camera shown. Each
+    ''' step writes a line to Args(1).
     ''' </summary>
     Public Sub Local(Args As String())
         Run(Sub(main)
@@ -122,7 +123,9 @@ Public Module IsmRun
                 lines.Add(String.Join(",", camera.RecipeTool.Recipe.ProfileAcq.Select(Function(a) a.Name)) & " " & New frmIsmSettings.IsmSettings().MeasurementConfiguration.ToString())
 
                 Dim height As Form = main.MdiChildren.First(Function(f) Controls(f).Any(Function(c) c.Text = "Retract Pins"))
-                Clickable(height, "Retract Pins").PerformClick()
+                Dim pins As Button = Clickable(height, "Retract Pins")
+                lines.Add("Pins shown " & height.RectangleToScreen(height.ClientRectangle).Contains(pins.RectangleToScreen(pins.ClientRectangle)))
+                pins.PerformClick()
                 WaitFor(Function() Clickable(height, "Grating to Measurement 1").Enabled)
                 Clickable(height, "Grating to Measurement 1").PerformClick()
                 For Each toggle As CheckBox In Controls(height).OfType(Of CheckBox)().Where(Function(c) c.Text = "Vacuum" OrElse c.Text = "External Light")
@@ -263,7 +266,7 @@ Public Class IsmTests
         Dim recipe As String = IsmTests.Recipe(folder, 500, "Vacuum Off")
         Dim root As String = ProgramRun.NewUserData()
         Assert.True(ExitRun.RunChild("IsmRun.Local", root, Path.Combine(folder, "Engine.xml"), 3, recipe & " " & results) = 0, ExitRun.Output(root))
-        Assert.Equal({"4 False", "Vacuum Off,Vacuum On VacuumOffThenVacuumOn", "Retracted False True True", "Extended True False False", "160x120"}, File.ReadAllLines(results))
+        Assert.Equal({"4 False", "Vacuum Off,Vacuum On VacuumOffThenVacuumOn", "Pins shown True", "Retracted False True True", "Extended True False False", "160x120"}, File.ReadAllLines(results))
     End Sub
 
 End Class
