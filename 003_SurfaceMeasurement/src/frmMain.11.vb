@@ -86,11 +86,11 @@ Partial Public Class frmMain
 
     Private Sub CameraToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles CameraToolStripMenuItem.Click
         If myCameraForm IsNot Nothing Then
-            myCameraForm.Focus()
+            myCameraForm.Activate()
         ElseIf myDFPCameraForm IsNot Nothing Then
-            myDFPCameraForm.Focus()
+            myDFPCameraForm.Activate()
         ElseIf myDICCameraForm IsNot Nothing Then
-            myDICCameraForm.Focus()
+            myDICCameraForm.Activate()
         End If
     End Sub
 
@@ -102,7 +102,7 @@ Partial Public Class frmMain
         ElseIf Me.ActiveMdiChild Is myCameraControl Then
             myCameraControl.Hide()
         Else
-            myCameraControl.Focus()
+            myCameraControl.Activate()
         End If
     End Sub
 
@@ -112,7 +112,7 @@ Partial Public Class frmMain
         ElseIf Me.ActiveMdiChild Is Globals.Singleton.DfpProjectorPositionControl Then
             Globals.Singleton.DfpProjectorPositionControl.Hide()
         Else
-            Globals.Singleton.DfpProjectorPositionControl.Focus()
+            Globals.Singleton.DfpProjectorPositionControl.Activate()
         End If
     End Sub
 
@@ -306,7 +306,7 @@ Partial Public Class frmMain
         ElseIf Me.ActiveMdiChild Is mySimulationSettings Then
             mySimulationSettings.Hide()
         Else
-            mySimulationSettings.Focus()
+            mySimulationSettings.Activate()
         End If
     End Sub
 
@@ -329,7 +329,7 @@ Partial Public Class frmMain
         ElseIf Me.ActiveMdiChild Is Globals.Singleton.PartTrackingForm Then
             Globals.Singleton.PartTrackingForm.Hide()
         Else
-            Globals.Singleton.PartTrackingForm.Focus()
+            Globals.Singleton.PartTrackingForm.Activate()
         End If
     End Sub
 

@@ -100,7 +100,7 @@ Partial Public Class frmMain
             If ActiveMdiChild Is mfrmIsmMachineStatus Then
                 mfrmIsmMachineStatus.Hide()
             Else
-                mfrmIsmMachineStatus.Focus()
+                mfrmIsmMachineStatus.Activate()
             End If
         End If
     End Sub
@@ -112,7 +112,7 @@ Partial Public Class frmMain
             If ActiveMdiChild Is mExternalInspectionWindow Then
                 mExternalInspectionWindow.Hide()
             Else
-                mExternalInspectionWindow.Focus()
+                mExternalInspectionWindow.Activate()
             End If
         End If
     End Sub
@@ -152,7 +152,7 @@ Partial Public Class frmMain
             If ActiveMdiChild Is mNetworkTerminal Then
                 mNetworkTerminal.Hide()
             Else
-                mNetworkTerminal.Focus()
+                mNetworkTerminal.Activate()
             End If
         End If
     End Sub

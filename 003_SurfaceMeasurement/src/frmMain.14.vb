@@ -56,7 +56,7 @@ Partial Public Class frmMain
         ' cameras.
         If keyData = Keys.F12 Then
             If myCameraForm IsNot Nothing Then
-                myCameraForm.Focus()
+                myCameraForm.Activate()
                 If AnalysisEngine.singleton().Equipment = AnalysisEngine.Equipment_t.STSM_STANDARD Or Globals.Singleton.SimulateISM Then
                     myCameraForm.IsmAcquire(IsmAcquisitionIndex)
                 Else
@@ -66,11 +66,11 @@ Partial Public Class frmMain
                 ' control.
                 Return True
             ElseIf myDFPCameraForm IsNot Nothing Then
-                myDFPCameraForm.Focus()
+                myDFPCameraForm.Activate()
                 myDFPCameraForm.Acquire(frmDFPCamera.SpecializedPartTrackingFunctionValue.DoNothing)
                 Return True
             ElseIf myDICCameraForm IsNot Nothing Then
-                myDICCameraForm.Focus()
+                myDICCameraForm.Activate()
                 myDICCameraForm.Acquire()
                 Return True
             End If
@@ -88,7 +88,7 @@ Partial Public Class frmMain
             If Me.ActiveMdiChild Is Globals.Singleton.ScanningCamera Then
                 Globals.Singleton.ScanningCamera.Hide()
             Else
-                Globals.Singleton.ScanningCamera.Focus()
+                Globals.Singleton.ScanningCamera.Activate()
             End If
         End If
     End Sub
@@ -462,7 +462,7 @@ Partial Public Class frmMain
             If Me.ActiveMdiChild Is frmLensControlWindow Then
                 frmLensControlWindow.Hide()
             Else
-                frmLensControlWindow.Focus()
+                frmLensControlWindow.Activate()
             End If
         End If
     End Sub

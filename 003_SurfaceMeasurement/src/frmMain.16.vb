@@ -253,7 +253,8 @@ Partial Public Class frmMain
             Globals.Singleton.LensControllerConfiguration = Configuration
         End If
 
-        ' Focus values come from the part tracker (camera and DFP) or the DIC focus indicator.
+        ' Focus values come from the part tracker (camera and DFP) or the DIC focus indicator. A lens
+        ' whose controller did not start is a plain LensControl, which holds no presets.
         Dim CanCalculateFocus As Boolean = VelmeRel.PartTracking.PartTracker.ModelFinderLicensePresent
         Select Case Equipment
             Case AnalysisEngine.Equipment_t.EQUIPMENT_CHEETAH_1000, AnalysisEngine.Equipment_t.EQUIPMENT_CHEETAH_500
@@ -263,16 +264,16 @@ Partial Public Class frmMain
                     ConfigureDicLensController(Configuration, ICameraDriver.DICCameraLocationEnum.Left, True)
                     ConfigureDicLensController(Configuration, ICameraDriver.DICCameraLocationEnum.Right, True)
                     If Configuration IsNot Nothing Then
-                        LoadLensControllerPresets(EquipmentLensController.LeftDicCamera)
-                        LoadLensControllerPresets(EquipmentLensController.RightDicCamera)
+                        If Globals.Singleton.DicLeftCameraLensControl.GetType() IsNot GetType(LensControl) Then LoadLensControllerPresets(EquipmentLensController.LeftDicCamera)
+                        If Globals.Singleton.DicRightCameraLensControl.GetType() IsNot GetType(LensControl) Then LoadLensControllerPresets(EquipmentLensController.RightDicCamera)
                     End If
                 End If
                 If Group = ICameraDriver.DICCameraGroupEnum.FrontBack Or Group = ICameraDriver.DICCameraGroupEnum.All Then
                     ConfigureDicLensController(Configuration, ICameraDriver.DICCameraLocationEnum.Front, True)
                     ConfigureDicLensController(Configuration, ICameraDriver.DICCameraLocationEnum.Back, True)
                     If Configuration IsNot Nothing Then
-                        LoadLensControllerPresets(EquipmentLensController.FrontDicCamera)
-                        LoadLensControllerPresets(EquipmentLensController.BackDicCamera)
+                        If Globals.Singleton.DicFrontCameraLensControl.GetType() IsNot GetType(LensControl) Then LoadLensControllerPresets(EquipmentLensController.FrontDicCamera)
+                        If Globals.Singleton.DicBackCameraLensControl.GetType() IsNot GetType(LensControl) Then LoadLensControllerPresets(EquipmentLensController.BackDicCamera)
                     End If
                 End If
             Case Else
@@ -286,7 +287,7 @@ Partial Public Class frmMain
                     End If
                 Else
                     ConfigureShadowMoireLensController(Configuration, CanCalculateFocus)
-                    If Configuration IsNot Nothing Then LoadLensControllerPresets(EquipmentLensController.ShadowMoireCamera)
+                    If Configuration IsNot Nothing AndAlso Globals.Singleton.CameraLensControl.GetType() IsNot GetType(LensControl) Then LoadLensControllerPresets(EquipmentLensController.ShadowMoireCamera)
                 End If
         End Select
 

@@ -378,7 +378,7 @@ Partial Public Class frmMain
         ElseIf ActiveMdiChild Is mfrmMetadata Then
             mfrmMetadata.Hide()
         Else
-            mfrmMetadata.Focus()
+            mfrmMetadata.Activate()
         End If
     End Sub
 

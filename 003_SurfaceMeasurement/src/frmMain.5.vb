@@ -410,7 +410,7 @@ Partial Public Class frmMain
         ElseIf ActiveMdiChild Is myGaugeResultSummaryWindow Then
             myGaugeResultSummaryWindow.Hide()
         Else
-            myGaugeResultSummaryWindow.Focus()
+            myGaugeResultSummaryWindow.Activate()
         End If
     End Sub
 

@@ -501,7 +501,7 @@ Partial Public Class frmMain
                 Application.DoEvents()
                 DirectCast(Globals.Singleton, Globals).MotionControl.Enabled = False
             Else
-                myHeightControl.Focus()
+                myHeightControl.Activate()
             End If
         End If
     End Sub

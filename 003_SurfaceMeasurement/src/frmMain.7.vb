@@ -354,7 +354,7 @@ Partial Public Class frmMain
         ElseIf ActiveMdiChild Is mfrmMetadata Then
             mfrmMetadata.Hide()
         Else
-            mfrmMetadata.Focus()
+            mfrmMetadata.Activate()
         End If
     End Sub
 
@@ -368,7 +368,7 @@ Partial Public Class frmMain
         If Not myCameraControl.Visible Then
             myCameraControl.Show()
         ElseIf Not ActiveMdiChild Is myCameraControl Then
-            myCameraControl.Focus()
+            myCameraControl.Activate()
         End If
     End Sub
 

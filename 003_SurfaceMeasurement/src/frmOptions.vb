@@ -26,8 +26,10 @@ Partial Public Class frmOptions
 
         ' Form internal layout magic
         If (AnalysisEngine.singleton.Equipment = AnalysisEngine.Equipment_t.Animated_XY) _
-                Or (AnalysisEngine.singleton.Equipment = AnalysisEngine.Equipment_t.Animated_Z) Then
-            ' Animated equipment gets no recipe row. The recipe label, text box and both buttons
+                Or (AnalysisEngine.singleton.Equipment = AnalysisEngine.Equipment_t.Animated_Z) _
+                Or (AnalysisEngine.singleton.Equipment = AnalysisEngine.Equipment_t.EQUIPMENT_CHEETAH_1000) _
+                Or (AnalysisEngine.singleton.Equipment = AnalysisEngine.Equipment_t.EQUIPMENT_CHEETAH_500) Then
+            ' Animated and DIC equipment get no recipe row. The recipe label, text box and both buttons
             ' stay Nothing, and DefaultRecipeFile throws.
             GoTo LayOutControls
         End If
@@ -89,7 +91,7 @@ LayOutControls:
             GoTo CheckForThermoire
         End If
         lblPositionUnits = New Label()
-        ' lblDefaultRecipeFile is Nothing only for animated equipment. Position units is then the
+        ' lblDefaultRecipeFile is Nothing only for animated and DIC equipment. Position units is then the
         ' first row and uses an AutoSize caption instead of the right-aligned one.
         If lblDefaultRecipeFile IsNot Nothing Then
             lblPositionUnits.Width = LEFT_CAPTION_WIDTH

@@ -49,6 +49,10 @@ Public Module DicRun
                                          answering = False
                                      End Sub)
                 Next
+                For Each dialog As frmOptions In Application.OpenForms.OfType(Of frmOptions)().Where(Function(d) d.Visible).ToList()
+                    dialog.PositionUnits = VelmeRel.Utility.Misc.ApplicationZunits.mm
+                    dialog.DialogResult = DialogResult.OK
+                Next
                 For Each dialog As VelmeRel.Controls.CloseMultipleWindowsDialog In Application.OpenForms.OfType(Of VelmeRel.Controls.CloseMultipleWindowsDialog)().Where(Function(d) d.Visible).ToList()
                     dialog.DestinationFolder = SaveFolder
                     dialog.DialogResult = SaveAllAnswers.Dequeue()
@@ -105,11 +109,17 @@ Public Module DicRun
                 End Using
             End If
 
+            ' M5: Tools > Options... with the position unit set to mm, then OK
+            MenuItem(Main, "Tools", "Options...").PerformClick()
+            Dim settings As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Velmerel", "Surface Measurement", "UserConfiguration.xml")
+            Seen("M5.units") = UserConfiguration.Singleton.GratingPositionUnits.ToString() & "," & File.ReadAllText(settings).Contains(">mm</GratingPositionUnits>")
+
             ' M19: Window > Lens Control, a preset recalled and the right lens moved
             If Args.Length > 2 Then
                 MenuItem(Main, "Window", "Lens Control").PerformClick()
                 Dim window As frmLensControl = Main.MdiChildren.OfType(Of frmLensControl)().Single()
-                Seen("M19.window") = window.Visible & ":" & String.Join(",", window.Controls.OfType(Of LensControl)().Select(Function(l) l.Description & " " & l.CurrentPreset.NIZF_as_CSV))
+                Seen("M19.window") = window.Visible & ":" & String.Join(",", window.Controls.OfType(Of LensControl)().Select(Function(l) l.Description & " " & l.CurrentPreset?.NIZF_as_CSV))
+                Seen("M19.lensErrors") = Captions.Where(Function(c) c = "Surface Measurement Initialization Error").Count().ToString()
                 Dim left As LensControl = Globals.Singleton.DicLeftCameraLensControl
                 left.ConfigureLens(left.Presets.Single(Function(p) p.Name = "Close"))
                 Globals.Singleton.DicRightCameraLensControl.ConfigureLens(New PresetManager.Preset With {.Iris = 30, .Zoom = 300, .Focus = 3000})
@@ -222,8 +232,8 @@ Public Module DicRun
 End Module
 
 ''' <summary>
-''' Two DIC stations run once: four cameras (All) with lens controllers on Computar lenses, and two
-''' (FrontBack) without a lens configuration, each on a data file of its own.
+''' Two DIC stations run once: four cameras (All) with lens controllers on Computar lenses, the back
+''' one not answering, and two (FrontBack) without a lens configuration, each on a data file of its own.
 ''' </summary>
 Public Class DicStations
     Implements IDisposable
@@ -239,7 +249,7 @@ Public Class DicStations
         Directory.CreateDirectory(Path.GetDirectoryName(LensFile))
         DataFile("dots4.akx_phase", New Size(4, 3), New Size(3, 3), New Size(3, 2), New Size(2, 2))
         DataFile("dots2.akx_phase", New Size(5, 4), New Size(4, 4))
-        Dim lenses As XElement() = {"L1", "R1", "F1", "B1"}.Select(Function(s) <Device Type="ComputarLens" Serial=<%= s %> Model="M12Z0918"/>).ToArray()
+        Dim lenses As XElement() = {"L1", "R1", "F1"}.Select(Function(s) <Device Type="ComputarLens" Serial=<%= s %> Model="M12Z0918"/>).ToArray()
         Call <Engine><Equipment>EQUIPMENT_CHEETAH_1000</Equipment><Camera Datafile="dots4.akx_phase" DICCameraGroup="All"/><%= lenses %></Engine>.Save(Path.Combine(Folder, "four.xml"))
         Call <Engine><Equipment>EQUIPMENT_CHEETAH_1000</Equipment><Camera Datafile="dots2.akx_phase" DICCameraGroup="FrontBack"/></Engine>.Save(Path.Combine(Folder, "two.xml"))
         LensSet("FourCamerasLeftRightFrontBack", "Left", "L1", "Right", "R1", "Front", "F1", "Back", "B1").Save(LensFile)
@@ -364,13 +374,19 @@ Public Class DicTests
     End Sub
 
     <Fact>
+    Public Sub M5_OptionsOkIsKeptOnTheDicStation()
+        Assert.Equal("mm,True", Value(Runs.Four, "M5.units"))
+    End Sub
+
+    <Fact>
     Public Sub M19_DicLensControlsComeFromTheConfigurationAndAreSavedAtExit()
-        Assert.Equal("True:Left Camera Wide,10,100,500,Right Camera Wide,10,100,500,Front Camera Wide,10,100,500,Back Camera Wide,10,100,500", Value(Runs.Four, "M19.window"))
+        Assert.Equal("True:Left Camera Wide,10,100,500,Right Camera Wide,10,100,500,Front Camera Wide,10,100,500,Back Camera ", Value(Runs.Four, "M19.window"))
+        Assert.Equal("1", Value(Runs.Four, "M19.lensErrors"))
         Assert.Equal(0, Runs.FourExit)
         Dim saved As New LensControllerConfiguration(Runs.LensFile)
         Assert.Equal("Close,20,800,4000", saved.OwnerController(LensControllerProperties.LensLocation.Left).LastState.NIZF_as_CSV)
         Assert.Equal(",30,300,3000", saved.OwnerController(LensControllerProperties.LensLocation.Right).LastState.NIZF_as_CSV)
-        Assert.Equal("Wide|Close", String.Join("|", saved.OwnerController(LensControllerProperties.LensLocation.Back).Presets.Select(Function(p) p.Name)))
+        Assert.Equal("Wide|Close", String.Join("|", saved.OwnerController(LensControllerProperties.LensLocation.Front).Presets.Select(Function(p) p.Name)))
     End Sub
 
     <Fact>

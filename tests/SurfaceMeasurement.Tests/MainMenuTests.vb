@@ -88,6 +88,9 @@ Partial Public Class CameraWindowTests
             P.OnUi(Sub() P.Camera.Activate())
             P.OnUi(Sub() listed.PerformClick())
             P.WaitFor(Function() P.Main.ActiveMdiChild Is result, 10)
+            ' Window > Camera brings the open camera window back to the front.
+            P.OnUi(Sub() Menu("C&amera").PerformClick())
+            P.WaitFor(Function() P.Main.ActiveMdiChild Is P.Camera, 10)
         Finally
             P.OnUi(Sub() result.Close())
         End Try
