@@ -97,10 +97,10 @@ Public Module TtsmRun
         WaitFor(Function() CameraProgram.Item(Main.MainMenuStrip.Items, "Scanning Camera") IsNot Nothing)
     End Sub
 
-    ''' <summary>The start alone: what it left initialized once it logged its TTSM-JS outcome (a refused PLC ends it first).</summary>
+    ''' <summary>The start alone: what it left initialized once it logged its TTSM-JS outcome and no message box is open (a refused PLC ends it at its box).</summary>
     Public Sub Start(Args As String())
         Run(Args, Sub()
-                      WaitFor(Function() Globals.Singleton.Ttsm_Plc.Initialized OrElse File.ReadAllText(ProgramRun.UserFolder(Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")) & "/SM.log").Contains("TTSM-JS"))
+                      WaitFor(Function() Globals.Singleton.Ttsm_Plc.Initialized OrElse File.ReadAllText(ProgramRun.UserFolder(Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")) & "/SM.log").Contains("TTSM-JS") AndAlso Not Application.OpenForms.Cast(Of Form)().Any(Function(f) f.GetType().Name = "MessageBoxForm"))
                       Note("camera", UI(Function() Globals.Singleton.ScanningCamera.Initialized))
                       Note("plc", UI(Function() Globals.Singleton.Ttsm_Plc.Initialized))
                   End Sub)
