@@ -84,8 +84,6 @@ Partial Public Class frmMain
 
         If mRecipeTool.Recipe.DataUnit IsNot Nothing Then
             ' The unit's plural name is lower-cased and parsed as an ApplicationZunits name.
-            ' Enum.Parse is case sensitive here, so the enum names must match that lower-case text
-            ' or the handler throws.
             UserConfiguration.singleton.SurfaceUnits = CType(System.Enum.Parse(GetType(ApplicationZunits), DirectCast(mRecipeTool.Recipe.DataUnit, VelmeRel.Utility.units.unit).plural_name.ToString().ToLower()), ApplicationZunits)
         End If
 

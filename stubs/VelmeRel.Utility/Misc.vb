@@ -5,14 +5,15 @@ Namespace VelmeRel.Utility
 
     Public Module Misc
 
-        ''' <summary>The units a user picks for heights and positions (frmOptions lists mm and um by index).</summary>
+        ''' <summary>The units a user picks for heights and positions (frmOptions lists mm and um by index);
+        ''' named as the recipe editor's handler parses them: a unit's plural name in lower case.</summary>
         Public Enum ApplicationZunits
             mm = 0
             um = 1
-            Mils
-            Microns
-            Nanometers
-            Millimeters
+            mils
+            microns
+            nanometers
+            millimeters
         End Enum
 
         ''' <summary>

@@ -223,6 +223,7 @@ Public Class CameraWindowTests
                        .OnDemandAutosaveFiletype = frmMultiROIDIsplay.SaveAllDialog.DataFileSelector.DataFileValue.DeltaData
                        .RecentOnDemandAutosaveOutputPathTemplate.Insert(0, folder)
                        .RecentOnDemandAutosaveFilenameTemplate.Insert(0, "<RoiName>")
+                       .Metadata.LotId = "LOT-15"
                    End With
                End Sub)
         Try
@@ -232,11 +233,24 @@ Public Class CameraWindowTests
             Assert.Equal(0.0F, CameraProgram.Gauge(result.Recipe, "A", "Coplanarity"), 2)
             Assert.Equal(10.0F, CameraProgram.Gauge(result.Recipe, "B", "Coplanarity"), 2)
             P.WaitFor(Function() File.Exists(Path.Combine(folder, "B.akx_disp")) AndAlso result.FilesToSave = 0)
-            Assert.Equal(10.0F, New akx_disp(Path.Combine(folder, "B.akx_disp")).disp.valid_values().Max(), 2)
+            Dim saved As New akx_disp(Path.Combine(folder, "B.akx_disp"))
+            Assert.Equal(10.0F, saved.disp.valid_values().Max(), 2)
+            Assert.Equal("LOT-15", saved.metadata("LotId").val)
             Assert.True(P.OnUi(Function() DriverMgr.singleton.drv_camera().GrabbingContinuously))
         Finally
-            P.OnUi(Sub() UserConfiguration.Singleton.OnDemandAutosaveEnabled = False)
+            P.OnUi(Sub()
+                       UserConfiguration.Singleton.OnDemandAutosaveEnabled = False
+                       UserConfiguration.Singleton.Metadata.LotId = ""
+                   End Sub)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub C2_EditRecipeAcquireMeasuresWithTheRecipesGauges()
+        TwoRegions()
+        P.OnNextDialog(Sub(d) CameraProgram.Press(d, "Acquire"))
+        Dim result As frmMultiROIDIsplay = P.Measure(Sub() CameraProgram.Item(P.Camera.RecipeTool.ContextMenuStrip.Items, "Edit Recipe").PerformClick())
+        Assert.Equal(10.0F, CameraProgram.Gauge(result.Recipe, "B", "Coplanarity"), 2)
     End Sub
 
     ''' <summary>The grating menu of the camera window's status bar.</summary>

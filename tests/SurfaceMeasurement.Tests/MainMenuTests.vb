@@ -329,7 +329,8 @@ Partial Public Class CameraWindowTests
         TwoRegions()
         Dim folder As String = Directory.CreateDirectory(Path.Combine(P.Root, "Frames")).FullName
         Dim first As String = Path.Combine(folder, "a.akx_disp"), second As String = Path.Combine(folder, "b.akx_disp")
-        File.Copy(P.Part, first)
+        Dim resolution As Drawing.Size = P.OnUi(Function() DriverMgr.singleton.drv_camera().resolution)
+        File.Move(CameraProgram.StepPart(folder, New Drawing.Size(400, 300)), first)   ' a file of another size than the camera's
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample.akx_disp"), second)
         P.OnUi(Sub()
                    UserConfiguration.Singleton.RecentSimulatedCameraSourceFile.InsertRange(0, {P.Part, second})
@@ -359,10 +360,12 @@ Partial Public Class CameraWindowTests
                    End Sub)
             Dim used As New List(Of String)
             For i As Integer = 1 To 2
-                P.Measure(AddressOf PressF12)
+                Dim result As frmMultiROIDIsplay = P.Measure(AddressOf PressF12)
                 used.Add(Datafile())
+                If used.Last() = first Then Assert.Equal(10.0F, DirectCast(result.Recipe.Descendants.OfType(Of ROI)().Single().Data, akx_disp).disp.valid_values().Max(), 2)
             Next
             Assert.Equal({first, second}, used.OrderBy(Function(f) f))
+            Assert.Equal(resolution, P.OnUi(Function() DriverMgr.singleton.drv_camera().resolution))
         Finally
             P.OnUi(Sub()
                        radio("File").PerformClick()

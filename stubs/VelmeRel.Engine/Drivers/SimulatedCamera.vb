@@ -71,7 +71,9 @@ Namespace VelmeRel.Engine.Drivers
             SyncLock mLock
                 If mBaseFrames.Count > 0 AndAlso String.Equals(filename, mLoadedDatafile, StringComparison.Ordinal) Then Return
                 mLoadedDatafile = filename
-                ' The file's frames (the flat-part fringes without a file), at the forced resolution if there is one.
+                ' The file's frames (the flat-part fringes without a file), at the camera's one resolution for
+                ' the run: the forced one, else that of the first frames loaded.
+                Dim target As Size = If(mForcedResolution.IsEmpty, mResolution, mForcedResolution)
                 Dim fileFrames As New List(Of UShort())
                 Dim size As Size
                 If Not String.IsNullOrWhiteSpace(filename) AndAlso IO.File.Exists(filename) Then
@@ -80,21 +82,23 @@ Namespace VelmeRel.Engine.Drivers
                     For i As Integer = 0 To file.FrameCount - 1
                         fileFrames.Add(file.Frame(i))
                     Next
-                    global_properties.RawItem(PropertyName.ROI.ToString()).set(file.RoiText)
+                    ' The file's region of interest as "x,y,w,h" in the camera's pixels.
+                    Dim roi As Rectangle = If(target.IsEmpty, file.Roi, New NormalizedRectangle(file.Roi, size).AbsoluteRectangle(target))
+                    global_properties.RawItem(PropertyName.ROI.ToString()).set(String.Join(",", roi.X, roi.Y, roi.Width, roi.Height))
                     global_properties.RawItem(PropertyName.FringeValue.ToString()).set(file.FringeValue)
                     global_properties.RawItem(PropertyName.PhaseAmplitudeThreshold.ToString()).set(file.PhaseAmplitudeThreshold)
                     CurrentData = If(mCameraCount = 1, file, Nothing)
                 Else
-                    size = If(mForcedResolution.IsEmpty, New Size(640, 480), mForcedResolution)
+                    size = If(target.IsEmpty, New Size(640, 480), target)
                     For i As Integer = 0 To mCameraCount - 1
                         fileFrames.Add(SimulatedDataFile.FlatPartFringes(size, i))
                     Next
                     CurrentData = Nothing
                 End If
-                If Not mForcedResolution.IsEmpty AndAlso mForcedResolution <> size Then
+                If Not target.IsEmpty AndAlso target <> size Then
                     Dim from As Size = size
-                    fileFrames = fileFrames.Select(Function(f) SimulatedDataFile.Resample(f, from, mForcedResolution)).ToList()
-                    size = mForcedResolution
+                    fileFrames = fileFrames.Select(Function(f) SimulatedDataFile.Resample(f, from, target)).ToList()
+                    size = target
                 End If
                 mResolution = size
                 mBaseFrames = Enumerable.Range(0, mCameraCount).Select(Function(i) fileFrames(Math.Min(i, fileFrames.Count - 1))).ToList()

@@ -2,7 +2,6 @@
 ' registry): reads a data file (akx_phase or akx_disp, through VelmeRel.Algorithms) for the frames,
 ' the height map and the settings it carries, and makes the fringe frames of a flat part when no
 ' file is given.
-Imports System.Globalization
 Imports VelmeRel.Algorithms
 
 Namespace VelmeRel.Engine.Drivers
@@ -33,8 +32,8 @@ Namespace VelmeRel.Engine.Drivers
             End Get
         End Property
 
-        ''' <summary>The file's region of interest as "x,y,w,h" (the whole image when it has none).</summary>
-        Public Property RoiText As String
+        ''' <summary>The file's region of interest in its pixels (the whole image when it has none).</summary>
+        Public Property Roi As Rectangle
         Public Property FringeValue As Single
         Public Property PhaseAmplitudeThreshold As Single
 
@@ -70,8 +69,7 @@ Namespace VelmeRel.Engine.Drivers
                 file.mFrames.Add(To12Bit(image))
             Next
             Dim data As akx_phase = If(file.Disp, file.Phase)
-            Dim roi As Rectangle = If(data.ROI, New Rectangle(Point.Empty, file.mSize))
-            file.RoiText = String.Format(CultureInfo.InvariantCulture, "{0},{1},{2},{3}", roi.X, roi.Y, roi.Width, roi.Height)
+            file.Roi = If(data.ROI, New Rectangle(Point.Empty, file.mSize))
             file.FringeValue = If(data.FringeValue Is Nothing, 0, data.FringeValue.val_as(VelmeRel.Utility.units.length.mil()))
             file.PhaseAmplitudeThreshold = If(data.PhaseAmplitudeThreshold, 0)
             Return file

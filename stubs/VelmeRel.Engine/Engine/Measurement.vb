@@ -30,8 +30,13 @@ Namespace VelmeRel.Engine
             Dim values As Dictionary(Of String, String) = result.TemplateValues()
             values("Timestamp") = DateTime.Now.ToString("yyyy-MM-dd HH\hmm\mss\s", CultureInfo.InvariantCulture)
             values("AcquisitionIndex") = If(ProfileAcqIndex < 0, OnDemandIndex, ProfileAcqIndex).ToString(CultureInfo.InvariantCulture)
-            ' The metadata of the regions' data: the engine's acquisition information with the overrides.
+            ' The metadata of the regions' data: the engine's acquisition information, what the recipe
+            ' carries (its ids and the camera exposure) and the overrides.
             Dim info As New AcquisitionInfo(ConfigMgr.singleton.acquisition_info)
+            For Each pair As KeyValuePair(Of String, String) In result.TemplateValues()
+                info(pair.Key).set(pair.Value)
+            Next
+            If result.ExposureTime <> "" Then info(AcquisitionInfo.PropertyName.ExposureTime).set(result.ExposureTime)
             For Each pair As KeyValuePair(Of String, String) In Processor.MetadataOverrideGlobal
                 values(pair.Key) = pair.Value
                 info(pair.Key).set(pair.Value)
