@@ -22,8 +22,8 @@ Public Class ThermalStation
         Dim engine As String = Path.Combine(Root, "Engine.xml")
         File.WriteAllText(engine, "<Engine><Equipment>Thermoire</Equipment><BasePlatform>TherMoire_AXP3_500C</BasePlatform><Camera Datafile=""" &
                           Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample.akx_disp") & """/><TemperatureController Thermocouples=""4"" RatePerSecond=""10""/></Engine>")
-        File.WriteAllText(Path.Combine(Root, "Run.akx_profile"), "<InputProfile StepDuration=""1 s""><Point Step=""0"" Setpoint=""25 °C""/><Point Step=""4"" Setpoint=""30 °C""/>" &
-                          "<Point Step=""10"" Setpoint=""30 °C""/><Action Step=""4"" Action=""SET_TEMPERATURE"" Value=""30 °C""/><Action Step=""10"" Action=""SET_TEMPERATURE"" Value=""30 °C""/>" &
+        File.WriteAllText(Path.Combine(Root, "Run.akx_profile"), "<InputProfile StepDuration=""2 s""><Point Step=""0"" Setpoint=""25 °C""/><Point Step=""2"" Setpoint=""30 °C""/>" &
+                          "<Point Step=""5"" Setpoint=""30 °C""/><Action Step=""2"" Action=""SET_TEMPERATURE"" Value=""30 °C""/><Action Step=""5"" Action=""SET_TEMPERATURE"" Value=""30 °C""/>" &
                           "<ProfileGauge Thermocouple=""1"" Gauge=""MaximumTemperature"" Logic=""LessThan"" Limit=""100"" Nominal=""30 °C""/></InputProfile>")
         File.WriteAllText(Path.Combine(Root, "Long.akx_profile"), "<InputProfile><Point Step=""0"" Setpoint=""25 °C""/><Point Step=""900"" Setpoint=""25 °C""/><Action Step=""900"" Action=""SET_TEMPERATURE"" Value=""25 °C""/></InputProfile>")
         Dim config As String = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME"), station As String = Environment.GetEnvironmentVariable(StationSettings.EnvironmentVariable)
@@ -311,7 +311,7 @@ Public Class ThermalProfilerTests
         Station.Run(AddressOf ProfileRun)
     End Sub
 
-    ''' <summary>Runs Run.akx_profile (11 steps, acquisitions at 4 and 10 s), resuming after each acquisition.</summary>
+    ''' <summary>Runs Run.akx_profile (2 s steps run as 11 steps of 1 s, acquisitions at 4 and 10 s), resuming after each acquisition.</summary>
     Public Shared Sub RunProfile(TestId As String, Optional Paused As Action = Nothing)
         ThermalRun.OnUi(Function() ThermalRun.Profiler.LoadProfile(Path.Combine(ThermalRun.Root, "Run.akx_profile")))
         ThermalRun.StartRun(TestId)
@@ -335,7 +335,8 @@ Public Class ThermalProfilerTests
         Assert.Contains("Profile complete.", ThermalRun.Messages)
         ThermalRun.OnUi(Sub()
                             Assert.Equal(2, ThermalRun.Tabs().TabCount)
-                            Assert.EndsWith("(30 °C)", ThermalRun.Tabs().TabPages(1).Text)
+                            ' The acquisition's tab and its graph marker.
+                            Assert.Equal(ThermalRun.Pane().CurveList("Temperature").Points(1).X & " sec  (30 °C)", ThermalRun.Tabs().TabPages(1).Text)
                             Assert.NotNull(ThermalRun.Grid().Rows(10).Cells("colTC1").Value)
                         End Sub)
     End Sub

@@ -27,13 +27,14 @@ Namespace VelmeRel.Engine
             If Not Manual AndAlso (mRecipe Is Nothing OrElse mRecipe.Profile Is Nothing) Then Throw New InvalidOperationException("The recipe has no thermal profile.")
         End Sub
 
+        ''' <summary>The steps the profile runs: one per processing tick (TIME_PER_STEP).</summary>
         Public Shared Function Steps(Profile As InputProfile) As List(Of InputProfileStep)
-            Return Profile.ProcessSteps()
+            Return Profile.ProcessSteps(StepSeconds)
         End Function
 
-        Private ReadOnly Property StepSeconds As Double
+        Private Shared ReadOnly Property StepSeconds As Double
             Get
-                Dim t As Object = mProfiler.properties(ThermalProfiler.PropertyName.TIME_PER_STEP).val_obj
+                Dim t As Object = ThermalProfiler.singleton().properties(ThermalProfiler.PropertyName.TIME_PER_STEP).val_obj
                 Dim time As Single_w_time = TryCast(t, Single_w_time)
                 Return If(time Is Nothing, CDbl(t), time.val_as(units.time.second()))
             End Get
@@ -83,10 +84,12 @@ Namespace VelmeRel.Engine
         ''' </summary>
         Private Function RunProfile(Output As OutputProfile) As Boolean
             Dim profile As InputProfile = mRecipe.Profile
-            Dim acquisitionSteps As List(Of Integer) = profile.AcquisitionSteps()
+            Dim runSteps As List(Of InputProfileStep) = Steps(profile)
+            ' The run's steps that hold the profile's acquisition steps.
+            Dim acquisitionSteps As List(Of Integer) = profile.AcquisitionSteps().Select(Function(a) runSteps.First(Function(r) r.ProfileActions.Any(Function(x) x._Step = a)).StepIndex).Distinct().ToList()
             Dim lastTemperature As Double = Reading()
             Dim index As Integer = 0
-            For Each inputStep As InputProfileStep In profile.ProcessSteps()
+            For Each inputStep As InputProfileStep In runSteps
                 Dim target As Double = inputStep.Setpoints(0).val_as(units.temperature.celsius())
                 mProfiler.SetState(If(target >= lastTemperature, ThermalProfiler.State_t.CYCLING_HOT, ThermalProfiler.State_t.CYCLING_COLD))
                 lastTemperature = target

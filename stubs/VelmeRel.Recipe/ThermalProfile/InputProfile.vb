@@ -227,7 +227,7 @@ Namespace VelmeRel.ThermalProfile
         End Property
 
         ''' <summary>The setpoint at a step: linear between the points around it, held before the first and after the last.</summary>
-        Public Function SetpointAt(StepIndex As Integer) As Single_w_temperature
+        Public Function SetpointAt(StepIndex As Double) As Single_w_temperature
             If Points.Count = 0 Then Return New Single_w_temperature(0, units.temperature.celsius())
             Dim sorted As List(Of InputProfilePoint) = Points.OrderBy(Function(p) p._Step).ToList()
             If StepIndex <= sorted(0)._Step Then Return sorted(0).Setpoint
@@ -243,15 +243,18 @@ Namespace VelmeRel.ThermalProfile
             Return sorted(sorted.Count - 1).Setpoint
         End Function
 
-        ''' <summary>The profile as one step per StepDuration from step 0 to LastStep, each with its setpoint and actions.</summary>
-        Public Function ProcessSteps() As List(Of InputProfileStep)
+        ''' <summary>
+        ''' The profile as it runs: one step per TickSeconds from step 0 to LastStep (StepDuration
+        ''' apart), each with the setpoint at its time and the actions of the profile steps that fall on it.
+        ''' </summary>
+        Public Function ProcessSteps(TickSeconds As Double) As List(Of InputProfileStep)
             Dim result As New List(Of InputProfileStep)
-            Dim seconds As Single = StepDuration.val_as(units.time.second())
-            For i As Integer = 0 To LastStep
-                Dim s As New InputProfileStep With {.StepIndex = i, .ElapsedTime = New Single_w_time(i * seconds, units.time.second())}
-                s.Setpoints.Add(SetpointAt(i))
+            Dim ticks As Double = StepDuration.val_as(units.time.second()) / TickSeconds
+            For i As Integer = 0 To CInt(Math.Round(LastStep * ticks))
+                Dim s As New InputProfileStep With {.StepIndex = i, .ElapsedTime = New Single_w_time(CSng(i * TickSeconds), units.time.second())}
+                s.Setpoints.Add(SetpointAt(i / ticks))
                 Dim index As Integer = i
-                s.ProfileActions.AddRange(ProfileActions.Where(Function(a) a._Step = index))
+                s.ProfileActions.AddRange(ProfileActions.Where(Function(a) CInt(Math.Round(a._Step * ticks)) = index))
                 If i = 0 Then s.TopHeaterFeedbackTC = TopHeaterFeedbackTC
                 result.Add(s)
             Next
