@@ -613,6 +613,8 @@ Public Class ThermalProfilerTests
         Assert.False(profiler.IsDisposed)
         ThermalProfiler.singleton.stop()
         ThermalRun.WaitFor(Function() ThermalProfiler.singleton.state = ThermalProfiler.State_t.IDLE AndAlso RecipeProcessor.singleton.Idle)
+        ' Stopped before its first acquisition: its output profile is in its output folder.
+        Assert.True(File.Exists(Path.Combine(ThermalRun.Root, "T10", "T10 Output Profile.txt")))
 
         ' File > Exit closes it; CleanUp hands the shared live view back, and the main window opens a new profiler.
         ThermalRun.OnUi(Sub() DirectCast(ThermalRun.Member("ExitToolStripMenuItem"), ToolStripItem).PerformClick())

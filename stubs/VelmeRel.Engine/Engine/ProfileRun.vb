@@ -58,6 +58,7 @@ Namespace VelmeRel.Engine
             Dim output As OutputProfile = Nothing
             Dim reason As EventProfileStop.StopReasonValue = EventProfileStop.StopReasonValue.Complete
             Try
+                SetOutputPath()
                 If mManual Then
                     output = New OutputProfile(New InputProfile())
                     RunManual(output)
@@ -172,18 +173,35 @@ Namespace VelmeRel.Engine
         Private Sub Acquire(Index As Integer, Manual As Boolean, Runtime As Double, Setpoint As Double, Nominal As Double)
             Dim processor As RecipeProcessor = RecipeProcessor.singleton
             Dim saved As Dictionary(Of String, String) = processor.MetadataOverrideGlobal
-            Dim ci As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
-            Dim values As New Dictionary(Of String, String)(If(saved, New Dictionary(Of String, String)))
-            values("ProfileRuntime") = Runtime.ToString(ci)
-            values("TemperatureReading") = Reading().ToString("F1", ci)
-            values("TemperatureSetpoint") = Setpoint.ToString(ci)
-            values("TemperatureNominal") = Nominal.ToString(ci)
-            processor.MetadataOverrideGlobal = values
+            processor.MetadataOverrideGlobal = RunValues(Runtime, Setpoint, Nominal)
             Try
                 AnalysisEngine.singleton.AcquireForProfile(Index, Manual)
             Finally
                 processor.MetadataOverrideGlobal = saved
             End Try
+        End Sub
+
+        ''' <summary>The metadata overrides with the run's time and temperatures.</summary>
+        Private Function RunValues(Runtime As Double, Setpoint As Double, Nominal As Double) As Dictionary(Of String, String)
+            Dim ci As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
+            Dim values As New Dictionary(Of String, String)(If(RecipeProcessor.singleton.MetadataOverrideGlobal, New Dictionary(Of String, String)))
+            values("ProfileRuntime") = Runtime.ToString(ci)
+            values("TemperatureReading") = Reading().ToString("F1", ci)
+            values("TemperatureSetpoint") = Setpoint.ToString(ci)
+            values("TemperatureNominal") = Nominal.ToString(ci)
+            Return values
+        End Function
+
+        ''' <summary>The run's output folder, known from its start: the output path template filled as a measurement fills it.</summary>
+        Private Sub SetOutputPath()
+            Dim processor As RecipeProcessor = RecipeProcessor.singleton
+            Dim values As Dictionary(Of String, String) = If(mRecipe Is Nothing, New Dictionary(Of String, String), mRecipe.TemplateValues())
+            values("Timestamp") = DateTime.Now.ToString("yyyy-MM-dd HH\hmm\mss\s", Globalization.CultureInfo.InvariantCulture)
+            For Each pair As KeyValuePair(Of String, String) In RunValues(0, Reading(), Reading())
+                values(pair.Key) = pair.Value
+            Next
+            Dim folder As String = New OutputWriter(Nothing, If(mManual, processor.ManualSavePath, processor.SavePath), "", values).OutputPath
+            If mManual Then processor.ManualSavePathActual = folder Else processor.SavePathActual = folder
         End Sub
 
         ''' <summary>The controlled temperature (thermocouple 1, or the mean of the responding ones).</summary>
