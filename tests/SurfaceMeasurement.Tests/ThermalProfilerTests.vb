@@ -335,8 +335,9 @@ Public Class ThermalProfilerTests
         Assert.Contains("Profile complete.", ThermalRun.Messages)
         ThermalRun.OnUi(Sub()
                             Assert.Equal(2, ThermalRun.Tabs().TabCount)
-                            ' The acquisition's tab and its graph marker.
+                            ' The acquisition's tab, its graph marker and its displacement.
                             Assert.Equal(ThermalRun.Pane().CurveList("Temperature").Points(1).X & " sec  (30 °C)", ThermalRun.Tabs().TabPages(1).Text)
+                            Assert.NotNull(ThermalRun.Member("DisplacementDisplay").Image)
                             Assert.NotNull(ThermalRun.Grid().Rows(10).Cells("colTC1").Value)
                         End Sub)
     End Sub

@@ -67,6 +67,8 @@ Namespace VelmeRel.Engine
                 analysis.SourceSize = size
             End If
 
+            ' The images shown at the analysis end are drawn by then.
+            writer.Draw()
             EventMgr.singleton.RaiseANALYSIS_END(e)
 
             If Processor.SaveResults Then

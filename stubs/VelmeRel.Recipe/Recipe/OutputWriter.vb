@@ -80,39 +80,47 @@ Namespace VelmeRel.Recipe
         ''' <summary>Writes every output whose save conditions hold, raising RoiOutputSaveComplete after each file.</summary>
         Public Sub Write()
             Try
-                For Each target As Output In OutputTemplates.Targets(mAnalysis)
-                    If mCancelled Then Exit For
-                    Try
-                        WriteTarget(target)
-                    Catch ex As Exception
-                        ' One output that cannot be written (no data, a template tag without value, a
-                        ' full disk) is logged and the others are still written.
-                        Dim message As String = target.Config.ToString() & " of '" & target.Node.Name & "': " & ex.Message
-                        SyncLock Errors
-                            Errors.Add(message)
-                        End SyncLock
-                        LogFile.error("OutputWriter", message)
-                    End Try
-                Next
+                ForEachTarget(AddressOf WriteTarget)
             Finally
                 RaiseEvent SaveComplete(Me, EventArgs.Empty)
             End Try
         End Sub
 
+        ''' <summary>Draws the images that are not saved, for the windows that show them at the analysis end.</summary>
+        Public Sub Draw()
+            ForEachTarget(AddressOf DrawTarget)
+        End Sub
+
+        Private Sub ForEachTarget(Job As Action(Of Output))
+            For Each target As Output In OutputTemplates.Targets(mAnalysis)
+                If mCancelled Then Exit For
+                Try
+                    Job(target)
+                Catch ex As Exception
+                    ' One output that cannot be written (no data, a template tag without value, a
+                    ' full disk) is logged and the others are still written.
+                    Dim message As String = target.Config.ToString() & " of '" & target.Node.Name & "': " & ex.Message
+                    SyncLock Errors
+                        Errors.Add(message)
+                    End SyncLock
+                    LogFile.error("OutputWriter", message)
+                End Try
+            Next
+        End Sub
+
         ''' <summary>Why outputs could not be written, one line each.</summary>
         Public ReadOnly Property Errors As New List(Of String)
 
+        ''' <summary>Images that are not saved are still drawn (Draw), for the windows that show them.</summary>
+        Private Sub DrawTarget(Target As Output)
+            Dim imageConfig As OutputConfigImage = TryCast(Target.Config, OutputConfigImage)
+            If imageConfig Is Nothing OrElse TypeOf imageConfig Is OutputConfigIntensityImages OrElse Target.Config.ShouldSave(Target.Node) OrElse Target.Node.Data Is Nothing Then Return
+            Record(New Output(Target.Config, Target.Node) With {.Image = ResultImages.Render(Target.Node, imageConfig, OutputTemplates.ValuesFor(Target, mValues))})
+        End Sub
+
         Private Sub WriteTarget(Target As Output)
+            If Not Target.Config.ShouldSave(Target.Node) Then Return
             Dim values As Dictionary(Of String, String) = OutputTemplates.ValuesFor(Target, mValues)
-            If Not Target.Config.ShouldSave(Target.Node) Then
-                ' Images that are not saved are still drawn, for the windows that show them.
-                Dim imageConfig As OutputConfigImage = TryCast(Target.Config, OutputConfigImage)
-                If imageConfig IsNot Nothing AndAlso TypeOf imageConfig IsNot OutputConfigIntensityImages AndAlso Target.Node.Data IsNot Nothing Then
-                    Dim shown As New Output(Target.Config, Target.Node) With {.Image = ResultImages.Render(Target.Node, imageConfig, values)}
-                    Record(shown)
-                End If
-                Return
-            End If
             Dim template As String = mPathTemplate.TrimEnd("\"c, "/"c) & If(mPathTemplate = "", "", "\") & mFilenameTemplate
             Dim names As List(Of String) = OutputTemplates.FileNames(Target, template, values)
             For i As Integer = 0 To names.Count - 1
