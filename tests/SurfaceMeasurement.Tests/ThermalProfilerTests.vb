@@ -439,6 +439,7 @@ Public Class ThermalProfilerTests
         ThermalRun.Dialog = ThermalRun.SaveAs(Path.Combine(ThermalRun.Root, "table.txt"))
         ThermalRun.Click("SaveToolStripMenuItem")
         Assert.StartsWith("Step" & vbTab & "Time (s)", File.ReadAllLines(Path.Combine(ThermalRun.Root, "table.txt"))(0))
+        Assert.Equal(UserConfiguration.Singleton.ActiveThermocouple, DirectCast(ThermalRun.Member("ExportProfileView"), OutputProfileExportView).TCDeltaT.ActiveThermocouples)
 
         ThermalRun.OnUi(Sub() ThermalRun.SetSourceControl(menu, ThermalRun.Grid()))
         Dim scroll As Boolean = UserConfiguration.Singleton.ProfileTableAutoScroll

@@ -123,7 +123,6 @@ Namespace VelmeRel.ThermalProfile
             Dim tcCount As Integer = If(Steps.Count = 0, 0, Steps.Max(Function(s) s.ProcessTemperatures.Count))
             For i As Integer = 0 To tcCount - 1
                 view.Process.Add(New OutputProfileExportColumn("TC" & (i + 1).ToString(CultureInfo.InvariantCulture) & " (C)", True))
-                view.TCDeltaT.ActiveThermocouples.Add(i)
             Next
             Dim powerCount As Integer = If(Steps.Count = 0, 0, Steps.Max(Function(s) s.PowerOut.Count))
             For i As Integer = 0 To powerCount - 1
