@@ -97,8 +97,8 @@ Namespace VelmeRel.Recipe
                 Try
                     Job(target)
                 Catch ex As Exception
-                    ' One output that cannot be written (no data, a template tag without value, a
-                    ' full disk) is logged and the others are still written.
+                    ' One output that cannot be drawn or written (no data, a template tag without
+                    ' value, a full disk) is logged and the others still are.
                     Dim message As String = target.Config.ToString() & " of '" & target.Node.Name & "': " & ex.Message
                     SyncLock Errors
                         Errors.Add(message)
