@@ -339,6 +339,10 @@ Public Class ThermalProfilerTests
                             Assert.Equal(ThermalRun.Pane().CurveList("Temperature").Points(1).X & " sec  (30 °C)", ThermalRun.Tabs().TabPages(1).Text)
                             Assert.NotNull(ThermalRun.Member("DisplacementDisplay").Image)
                             Assert.NotNull(ThermalRun.Grid().Rows(10).Cells("colTC1").Value)
+                            ' The first acquisition's tab, selected again, shows its own displacement.
+                            ThermalRun.Member("DisplacementDisplay").Image = Nothing
+                            ThermalRun.Tabs().SelectedIndex = 0
+                            Assert.NotNull(ThermalRun.Member("DisplacementDisplay").Image)
                         End Sub)
     End Sub
 

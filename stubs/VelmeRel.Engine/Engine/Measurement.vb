@@ -11,6 +11,9 @@ Namespace VelmeRel.Engine
 
     Friend NotInheritable Class Measurement
 
+        ''' <summary>The result of the newest acquisition of a profile.</summary>
+        Private Shared mProfileResult As akx_recipe
+
         Private Sub New()
         End Sub
 
@@ -20,10 +23,18 @@ Namespace VelmeRel.Engine
             Dim timestamp As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)
             Dim frames As List(Of Intensity16) = DirectCast(DriverMgr.singleton.drv_camera_trigger(), SimulatedCameraTrigger).Grab(DriverMgr.singleton.drv_camera())
 
-            ' The result is a copy of the recipe (a new Id for each measurement), whose regions get the data.
+            ' The result is a copy of the recipe (a new Id for each measurement), whose regions get the data;
+            ' a profile's later acquisition carries the measured acquisitions before it, as the profiler
+            ' reads every acquisition tab from the newest result.
             Dim source As akx_recipe = Processor.AkxRecipe
             Dim result As akx_recipe = If(source Is Nothing, FullFieldRecipe(), New akx_recipe(source, AnalysisRecipeBase.CopyFilter.ExactCopy))
             result.Id = Guid.NewGuid()
+            If ProfileAcqIndex > 0 AndAlso mProfileResult IsNot Nothing Then
+                For i As Integer = 0 To Math.Min(ProfileAcqIndex, mProfileResult.ProfileAcq.Count) - 1
+                    result.ProfileAcq(i) = mProfileResult.ProfileAcq(i)
+                Next
+            End If
+            If ProfileAcqIndex >= 0 Then mProfileResult = result
             Dim analysis As AnalysisRecipe = If(ProfileAcqIndex < 0, result.OnDemand, result.ProfileAcq(ProfileAcqIndex))
 
             ' Every result has its writer (the windows subscribe to it); it writes only when SaveResults.
