@@ -17,6 +17,13 @@ Namespace VelmeRel.Engine
         Private Sub New()
         End Sub
 
+        ''' <summary>The output template values a measurement of Recipe starts from: the recipe's ids and the time.</summary>
+        Friend Shared Function TemplateValues(Recipe As akx_recipe) As Dictionary(Of String, String)
+            Dim values As Dictionary(Of String, String) = If(Recipe Is Nothing, New Dictionary(Of String, String), Recipe.TemplateValues())
+            values("Timestamp") = DateTime.Now.ToString("yyyy-MM-dd HH\hmm\mss\s", CultureInfo.InvariantCulture)
+            Return values
+        End Function
+
         ''' <summary>Runs one measurement (on the engine's worker thread) and raises its events.</summary>
         Public Shared Sub Run(Processor As RecipeProcessor, ProfileAcqIndex As Integer, OnDemandIndex As Integer, Manual As Boolean)
             Dim camera As SimulatedCamera = TryCast(DriverMgr.singleton.drv_camera(), SimulatedCamera)
@@ -38,8 +45,7 @@ Namespace VelmeRel.Engine
             Dim analysis As AnalysisRecipe = If(ProfileAcqIndex < 0, result.OnDemand, result.ProfileAcq(ProfileAcqIndex))
 
             ' Every result has its writer (the windows subscribe to it); it writes only when SaveResults.
-            Dim values As Dictionary(Of String, String) = result.TemplateValues()
-            values("Timestamp") = DateTime.Now.ToString("yyyy-MM-dd HH\hmm\mss\s", CultureInfo.InvariantCulture)
+            Dim values As Dictionary(Of String, String) = TemplateValues(result)
             values("AcquisitionIndex") = If(ProfileAcqIndex < 0, OnDemandIndex, ProfileAcqIndex).ToString(CultureInfo.InvariantCulture)
             ' The metadata of the regions' data: the engine's acquisition information, what the recipe
             ' carries (its ids and the camera exposure) and the overrides.

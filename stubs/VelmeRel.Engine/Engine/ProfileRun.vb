@@ -195,8 +195,7 @@ Namespace VelmeRel.Engine
         ''' <summary>The run's output folder, known from its start: the output path template filled as a measurement fills it.</summary>
         Private Sub SetOutputPath()
             Dim processor As RecipeProcessor = RecipeProcessor.singleton
-            Dim values As Dictionary(Of String, String) = If(mRecipe Is Nothing, New Dictionary(Of String, String), mRecipe.TemplateValues())
-            values("Timestamp") = DateTime.Now.ToString("yyyy-MM-dd HH\hmm\mss\s", Globalization.CultureInfo.InvariantCulture)
+            Dim values As Dictionary(Of String, String) = Measurement.TemplateValues(mRecipe)
             For Each pair As KeyValuePair(Of String, String) In RunValues(0, Reading(), Reading())
                 values(pair.Key) = pair.Value
             Next
