@@ -130,7 +130,10 @@ Partial Public Class frmMain
 
                 Globals.Singleton.MotionControl.PositionUnit = units.length.micron
             Case AnalysisEngine.Equipment_t.BruteMK1,
-                 AnalysisEngine.Equipment_t.IBruteMk3
+                 AnalysisEngine.Equipment_t.IBruteMk3,
+                 AnalysisEngine.Equipment_t.EQUIPMENT_TTSM_JS,
+                 AnalysisEngine.Equipment_t.EQUIPMENT_CHEETAH_1000,
+                 AnalysisEngine.Equipment_t.EQUIPMENT_CHEETAH_500
 
                 Globals.Singleton.MotionControl.PositionUnit = New units.length(UserConfiguration.Singleton.GratingPositionUnits.ToString)
 

@@ -482,7 +482,7 @@ Partial Public Class frmMain
         Dim CancelDLG As VelmeRel.Controls.ICloseMultipleWindowsDialog = New VelmeRel.Controls.CloseMultipleWindowsDialog
         ' The default is Documents\Velmerel\Results when that folder exists, otherwise the
         ' Desktop.
-        Dim DefaultDestinationFolder As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.MyDocuments) & "\Velmerel\Results"
+        Dim DefaultDestinationFolder As String = System.IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.MyDocuments), "Velmerel", "Results")
         If Not System.IO.Directory.Exists(DefaultDestinationFolder) Then
             DefaultDestinationFolder = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Desktop)
         End If

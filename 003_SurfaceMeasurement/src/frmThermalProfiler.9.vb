@@ -186,10 +186,10 @@ Partial Public Class frmThermalProfiler
             'If the newly inserted row is below the portion of the table being shown, scroll accordingly
             Dim DisplayedRowCount As Integer = mDataGridView.DisplayedRowCount(False)
             ' The last fully shown row is FirstDisplayedScrollingRowIndex + DisplayedRowCount - 1.
-            ' With row 10 at the top and 15 rows shown, that is row 24, so Index 25 scrolls to
-            ' make row 25 the top row.
+            ' With row 10 at the top and 15 rows shown, that is row 24, so Index 25 scrolls
+            ' row 25 into view. Making it the current cell scrolls it there also under Mono.
             If ((Index > mDataGridView.FirstDisplayedScrollingRowIndex + DisplayedRowCount - 1)) Then
-                mDataGridView.FirstDisplayedScrollingRowIndex = Index
+                mDataGridView.CurrentCell = mDataGridView.Rows(Index).Cells(0)
             End If
         End If
 

@@ -53,8 +53,9 @@ Public Module DicRun
                     dialog.PositionUnits = VelmeRel.Utility.Misc.ApplicationZunits.mm
                     dialog.DialogResult = DialogResult.OK
                 Next
+                ' Save All's offered folder is kept where it exists.
                 For Each dialog As VelmeRel.Controls.CloseMultipleWindowsDialog In Application.OpenForms.OfType(Of VelmeRel.Controls.CloseMultipleWindowsDialog)().Where(Function(d) d.Visible).ToList()
-                    dialog.DestinationFolder = SaveFolder
+                    If Not Directory.Exists(dialog.DestinationFolder) Then dialog.DestinationFolder = SaveFolder
                     dialog.DialogResult = SaveAllAnswers.Dequeue()
                 Next
                 If Not started AndAlso main.MdiChildren.OfType(Of frmDICcameras)().Any(Function(c) c.Visible) Then
@@ -109,7 +110,8 @@ Public Module DicRun
                 End Using
             End If
 
-            ' M5: Tools > Options... with the position unit set to mm, then OK
+            ' M5: the position unit the station starts with, then Tools > Options... with mm and OK
+            Seen("M5.startUnits") = Globals.Singleton.MotionControl.PositionUnit.abbr
             MenuItem(Main, "Tools", "Options...").PerformClick()
             Dim settings As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Velmerel", "Surface Measurement", "UserConfiguration.xml")
             Seen("M5.units") = UserConfiguration.Singleton.GratingPositionUnits.ToString() & "," & File.ReadAllText(settings).Contains(">mm</GratingPositionUnits>")
@@ -234,18 +236,19 @@ End Module
 ''' <summary>
 ''' Two DIC stations run once: four cameras (All) with lens controllers on Computar lenses, the back
 ''' one not answering, and two (FrontBack) without a lens configuration, each on a data file of its own.
+''' The two-camera station was left with millimetres in Options, and saves into Documents/Velmerel/Results.
 ''' </summary>
 Public Class DicStations
     Implements IDisposable
 
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "DicTests." & Guid.NewGuid().ToString("N"))
     Public ReadOnly LensFile As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Velmerel", "DIC Surface Measurement", Guid.NewGuid().ToString("N") & ".akxLensConfiguration")
+    Public ReadOnly TwoResults As String
     Public ReadOnly Four, Two As Dictionary(Of String, String)
     Public ReadOnly FourExit, TwoExit As Integer
 
     Public Sub New()
         Directory.CreateDirectory(Path.Combine(Folder, "four"))
-        Directory.CreateDirectory(Path.Combine(Folder, "two"))
         Directory.CreateDirectory(Path.GetDirectoryName(LensFile))
         DataFile("dots4.akx_phase", New Size(4, 3), New Size(3, 3), New Size(3, 2), New Size(2, 2))
         DataFile("dots2.akx_phase", New Size(5, 4), New Size(4, 4))
@@ -256,9 +259,13 @@ Public Class DicStations
         LensSet("FourCamerasLeftRightFrontBack", "Left", "L1", "Right", "R1", "Front", "F1", "Back", "B1").Save(Path.Combine(Folder, "ring.akxLensConfiguration"))
         LensSet("TwoCamerasFrontBack", "Front", "F1", "Back", "B1").Save(Path.Combine(Folder, "fb.akxLensConfiguration"))
         Dim inFolder = Function(Names As String()) String.Join(" ", Names.Select(Function(n) Path.Combine(Folder, n)))
+        Dim twoRoot As String = ProgramRun.NewUserData()
+        TwoResults = Path.Combine(twoRoot, "Velmerel", "Results")
+        Directory.CreateDirectory(TwoResults)
+        File.WriteAllText(ProgramRun.UserFolder(twoRoot) & "\UserConfiguration.xml", "<property_sets><property_set name=""UserConfiguration""><GratingPositionUnits>mm</GratingPositionUnits></property_set></property_sets>")
         Dim runs = {Task.Run(Function() ExitRun.RunChild("DicRun.Station", ProgramRun.NewUserData(), Path.Combine(Folder, "four.xml"), 5,
                                                          inFolder({"four.txt", "four"}) & " " & Path.GetFileName(LensFile) & " " & inFolder({"ring.akxLensConfiguration", "fb.akxLensConfiguration"}))),
-                    Task.Run(Function() ExitRun.RunChild("DicRun.Station", ProgramRun.NewUserData(), Path.Combine(Folder, "two.xml"), 5, inFolder({"two.txt", "two"})))}
+                    Task.Run(Function() ExitRun.RunChild("DicRun.Station", twoRoot, Path.Combine(Folder, "two.xml"), 5, inFolder({"two.txt"}) & " " & TwoResults))}
         FourExit = runs(0).Result
         TwoExit = runs(1).Result
         Four = Results("four.txt")
@@ -376,6 +383,8 @@ Public Class DicTests
     <Fact>
     Public Sub M5_OptionsOkIsKeptOnTheDicStation()
         Assert.Equal("mm,True", Value(Runs.Four, "M5.units"))
+        Assert.Equal("mil", Value(Runs.Four, "M5.startUnits"))
+        Assert.Equal("mm", Value(Runs.Two, "M5.startUnits"))
     End Sub
 
     <Fact>

@@ -477,6 +477,15 @@ Public Class ThermalProfilerTests
         ThermalRun.Dialog = ThermalRun.SaveAs(Path.Combine(ThermalRun.Root, "gauges.txt"))
         ThermalRun.OnUi(Sub() DirectCast(ThermalRun.Member("tsmiSaveProfileGaugesTable"), ToolStripItem).PerformClick())
         Assert.Equal(2, File.ReadAllLines(Path.Combine(ThermalRun.Root, "gauges.txt")).Length)
+        ' A step's row updated below the rows shown is brought into view only with Auto Scroll on.
+        ThermalRun.OnUi(Function() ThermalRun.Profiler.LoadProfile(Path.Combine(ThermalRun.Root, "Long.akx_profile")))
+        For Each index As Integer In {200, 400}
+            Dim autoScroll As Boolean = UserConfiguration.Singleton.ProfileTableAutoScroll
+            ThermalRun.OnUi(Sub() ThermalRun.Profiler.UpdateTable(index, ThermalRun.Grid().Rows(index), False))
+            Thread.Sleep(500)
+            Assert.Equal(autoScroll, ThermalRun.OnUi(Function() ThermalRun.Grid().Rows(index).Displayed))
+            ThermalRun.Click("AutoScrollToolStripMenuItem")
+        Next
     End Sub
 
     <Fact>

@@ -1,6 +1,7 @@
 ' Part of the VelmeRel.Recipe stand-in: what the OutputWriter takes from a region's measured data
 ' (a VelmeRel.Algorithms akx_phase or akx_disp): the data files, and the grids and images it draws.
 Imports VelmeRel.Algorithms
+Imports VelmeRel.Utility
 
 Namespace VelmeRel.Recipe
 
@@ -26,9 +27,15 @@ Namespace VelmeRel.Recipe
 
         ''' <summary>The heights of measured data (row, column), NaN where there are none; Nothing without heights.</summary>
         Public Function HeightMap(Data As Object) As Single(,)
+            Return HeightMap(Data, Nothing)
+        End Function
+
+        ''' <summary>The heights of measured data converted to Unit (kept in their own unit where Unit is Nothing).</summary>
+        Public Function HeightMap(Data As Object, Unit As units.length) As Single(,)
             Dim phase As akx_phase = TryCast(Data, akx_phase)
             If phase Is Nothing Then Return Nothing
             Dim heights As Displacement = phase.heights()
+            If heights IsNot Nothing AndAlso Unit IsNot Nothing Then heights = heights.val_as(Unit)
             Return If(heights Is Nothing, Nothing, heights.values)
         End Function
 

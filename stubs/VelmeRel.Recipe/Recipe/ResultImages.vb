@@ -22,7 +22,8 @@ Namespace VelmeRel.Recipe
                 Case TypeOf Config Is OutputConfigSourceDataBrightness
                     Return ResultData.BrightnessBitmap(Node.Data)
                 Case TypeOf Config Is OutputConfigSurfaceGraph
-                    Return Graph(Required(ResultData.HeightMap(Node.Data), Node), DirectCast(Config, OutputConfigSurfaceGraph), Values)
+                    Dim graphConfig As OutputConfigSurfaceGraph = DirectCast(Config, OutputConfigSurfaceGraph)
+                    Return Graph(Required(ResultData.HeightMap(Node.Data, graphConfig.SceneSettings3D.zUnit), Node), graphConfig, Values)
                 Case Else
                     Return Contour(Required(ResultData.HeightMap(Node.Data), Node))
             End Select
