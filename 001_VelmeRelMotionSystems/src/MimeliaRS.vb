@@ -33,12 +33,14 @@ Public Class MimeliaRS
                     ' Ports already held by something else are skipped rather than opened.
                     If Not SerialIO.ComPortAvailable(comport) Then Continue For
                     Dim Devices() As Device
+                    Connector = Nothing
                     Try
                         Connector = Connection.OpenSerialPort(comport, 115200)
                         Devices = Connector.DetectDevices()
                     Catch ex As Exception
                         ' A port that fails to open or answer is skipped, so one bad port does not
                         ' end the scan.
+                        If Connector IsNot Nothing Then Connector.Close()
                         Continue For
                     End Try
 
@@ -70,8 +72,17 @@ Public Class MimeliaRS
         If Not SerialIO.ComPortExists(mComPort) Then Throw New SerialIO.Exceptions.PortDoesNotExist(mComPort, "")
         If Not SerialIO.ComPortAvailable(mComPort) Then Throw New SerialIO.Exceptions.PortNotAvailable(mComPort, "")
         mMimeliaConnection = Connection.OpenSerialPort(mComPort, 115200)
-        Dim Devices() As Device = mMimeliaConnection.DetectDevices()
-        If Devices.Count = 0 Then Throw New Exception("There are no MimeliaRS devices present on " & mComPort & ".")
+        Dim Devices() As Device = Nothing
+        Try
+            Devices = mMimeliaConnection.DetectDevices()
+        Catch
+            mMimeliaConnection.Close()
+            Throw
+        End Try
+        If Devices.Count = 0 Then
+            mMimeliaConnection.Close()
+            Throw New Exception("There are no MimeliaRS devices present on " & mComPort & ".")
+        End If
 
         ' A serial number of zero or less means the first detected device is used.
         If mSerialNumber > 0 Then
@@ -95,7 +106,10 @@ Public Class MimeliaRS
         Dim FirmVersion As FirmwareVersion = mDevice.FirmwareVersion
         ' Only firmware 7.39.16071 is accepted; any other major, minor or build number throws,
         ' including newer ones.
-        If FirmVersion.Major <> 7 OrElse FirmVersion.Minor <> 39 OrElse Not FirmVersion.Build = 16071 Then Throw New Exception("Unsupported Mimelia " & mDevice.Name & " device firmware version: " & FirmVersion.Major & "." & FirmVersion.Minor & "." & FirmVersion.Build & vbLf & "The device must be configured with firmware version 7.39.16071")
+        If FirmVersion.Major <> 7 OrElse FirmVersion.Minor <> 39 OrElse Not FirmVersion.Build = 16071 Then
+            mMimeliaConnection.Close()
+            Throw New Exception("Unsupported Mimelia " & mDevice.Name & " device firmware version: " & FirmVersion.Major & "." & FirmVersion.Minor & "." & FirmVersion.Build & vbLf & "The device must be configured with firmware version 7.39.16071")
+        End If
 
         ' Only axis 1 is driven.
         mAxis = mDevice.GetAxis(1)
