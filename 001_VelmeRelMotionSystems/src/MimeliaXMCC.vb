@@ -134,6 +134,7 @@ Public Class MimeliaXMCC
             mSerialIO = New SerialIO(mComPort, mPortSettings)
             mSerialIO.Init()
 
+            Try
             ' myLineDelay must exist before the first GetResponseOf, which waits on it before
             ' every transmit.
             myLineDelay = New StopwatchTimer
@@ -191,6 +192,11 @@ Public Class MimeliaXMCC
             mMotorStepsPerMil = mMaxStepPosition(1) / mMaxPosition(1).val_as(units.length.mil())
 
             mInitialized = True
+            Catch
+                mSerialIO.ShutDown()
+                mSerialIO = Nothing
+                Throw
+            End Try
         End If
     End Sub
 
@@ -230,10 +236,10 @@ Public Class MimeliaXMCC
 
 #Region "Basic Motion Commands"
     Public Sub Home()
-        ' IsSynced throws when there are fewer than two axes, so Home does too. When axes are
+        ' IsSynced is only asked when there are at least two axes. When axes are
         ' locked, the home goes through lockstep group 1; otherwise it is sent to every axis of
         ' device 1.
-        If IsSynced() Then
+        If mAxisCount > 1 AndAlso IsSynced() Then
             mMutex.WaitOne()
             Try
                 'Home just one axis and wait for the command to complete before returning
@@ -485,7 +491,9 @@ Public Class MimeliaXMCC
 
             mMutex.WaitOne()
             Try
-                GetResponseOf(1, AxisNumber, "set accel " & value)
+                If GetResponseOf(1, AxisNumber, "set accel " & value).ReplyFlag = ReplyFlagValue.RJ Then
+                    Throw New Exception("The device rejected: set accel " & value)
+                End If
             Finally
                 mMutex.ReleaseMutex()
             End Try
@@ -513,7 +521,9 @@ Public Class MimeliaXMCC
 
             mMutex.WaitOne()
             Try
-                GetResponseOf(1, 0, "set accel " & value)
+                If GetResponseOf(1, 0, "set accel " & value).ReplyFlag = ReplyFlagValue.RJ Then
+                    Throw New Exception("The device rejected: set accel " & value)
+                End If
             Finally
                 mMutex.ReleaseMutex()
             End Try
@@ -553,7 +563,9 @@ Public Class MimeliaXMCC
             End If
             mMutex.WaitOne()
             Try
-                GetResponseOf(1, AxisNumber, "set maxspeed " & value)
+                If GetResponseOf(1, AxisNumber, "set maxspeed " & value).ReplyFlag = ReplyFlagValue.RJ Then
+                    Throw New Exception("The device rejected: set maxspeed " & value)
+                End If
             Finally
                 mMutex.ReleaseMutex()
             End Try
@@ -581,7 +593,9 @@ Public Class MimeliaXMCC
             End If
             mMutex.WaitOne()
             Try
-                GetResponseOf(1, 0, "set maxspeed " & value)
+                If GetResponseOf(1, 0, "set maxspeed " & value).ReplyFlag = ReplyFlagValue.RJ Then
+                    Throw New Exception("The device rejected: set maxspeed " & value)
+                End If
             Finally
                 mMutex.ReleaseMutex()
             End Try
@@ -607,7 +621,9 @@ Public Class MimeliaXMCC
             mMutex.WaitOne()
             Try
                 ' The Boolean is sent as 0 or 1.
-                GetResponseOf(1, AxisNumber, "set driver.dir " & Convert.ToInt32(value))
+                If GetResponseOf(1, AxisNumber, "set driver.dir " & Convert.ToInt32(value)).ReplyFlag = ReplyFlagValue.RJ Then
+                    Throw New Exception("The device rejected: set driver.dir " & Convert.ToInt32(value))
+                End If
             Finally
                 mMutex.ReleaseMutex()
             End Try
@@ -630,7 +646,9 @@ Public Class MimeliaXMCC
         Set(ByVal value As Boolean)
             mMutex.WaitOne()
             Try
-                GetResponseOf(1, AxisNumber, "set encoder.dir " & Convert.ToInt32(value))
+                If GetResponseOf(1, AxisNumber, "set encoder.dir " & Convert.ToInt32(value)).ReplyFlag = ReplyFlagValue.RJ Then
+                    Throw New Exception("The device rejected: set encoder.dir " & Convert.ToInt32(value))
+                End If
             Finally
                 mMutex.ReleaseMutex()
             End Try
@@ -666,7 +684,9 @@ Public Class MimeliaXMCC
             mMutex.WaitOne()
             Try
                 ' No check is made on the value here; the string is sent as given.
-                GetResponseOf(1, AxisNumber, "set limit.approach.maxspeed " & value)
+                If GetResponseOf(1, AxisNumber, "set limit.approach.maxspeed " & value).ReplyFlag = ReplyFlagValue.RJ Then
+                    Throw New Exception("The device rejected: set limit.approach.maxspeed " & value)
+                End If
             Finally
                 mMutex.ReleaseMutex()
             End Try
@@ -693,7 +713,9 @@ Public Class MimeliaXMCC
             End If
             mMutex.WaitOne()
             Try
-                GetResponseOf(1, 0, "set limit.approach.maxspeed " & value)
+                If GetResponseOf(1, 0, "set limit.approach.maxspeed " & value).ReplyFlag = ReplyFlagValue.RJ Then
+                    Throw New Exception("The device rejected: set limit.approach.maxspeed " & value)
+                End If
             Finally
                 mMutex.ReleaseMutex()
             End Try
@@ -721,7 +743,9 @@ Public Class MimeliaXMCC
             mMutex.WaitOne()
             Try
                 ' The enum goes into the string as its number, 1 or 2.
-                GetResponseOf(1, 0, "set system.access " & value)
+                If GetResponseOf(1, 0, "set system.access " & value).ReplyFlag = ReplyFlagValue.RJ Then
+                    Throw New Exception("The device rejected: set system.access " & value)
+                End If
             Finally
                 mMutex.ReleaseMutex()
             End Try
