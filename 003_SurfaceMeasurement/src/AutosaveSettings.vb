@@ -295,7 +295,7 @@ Partial Public Class AutosaveSettings
         ' with any of them means the template is not custom.
         s = Regex.Replace(temp, "<ProfileSecondsAndTemp>", _
                           "<ProfileRuntime:D5>s(<TemperatureReading:F0>C)", RegexOptions.IgnoreCase)
-        If cmbFilenameTemplate.Text.Trim.ToLower = s.ToLower Then
+        If FilenameTemplate.Trim.ToLower = s.ToLower Then
           Return Not True
         End If
       Next
@@ -454,7 +454,7 @@ Partial Public Class AutosaveSettings
     Next
 
     cmbFilenameTemplate.SelectedIndex = TemplateIndex
-    If cmbFilenameTemplate.SelectedItem.ToString().ToLower().StartsWith("<default") Then
+    If cmbFilenameTemplate.SelectedItem IsNot Nothing AndAlso cmbFilenameTemplate.SelectedItem.ToString().ToLower().StartsWith("<default") Then
       ' A selected "<Default...>" item is only a label, so the combo text is replaced with the
       ' template it stands for.
       cmbFilenameTemplate.Text = mDefaultFilenameTemplate(TemplateIndex)
@@ -510,7 +510,7 @@ Partial Public Class AutosaveSettings
     Next
 
     cmbOutputPathTemplate.SelectedIndex = TemplateIndex
-    If cmbOutputPathTemplate.SelectedItem.ToString().ToLower().StartsWith("<default") Then
+    If cmbOutputPathTemplate.SelectedItem IsNot Nothing AndAlso cmbOutputPathTemplate.SelectedItem.ToString().ToLower().StartsWith("<default") Then
       cmbOutputPathTemplate.Text = mDefaultOutputPathTemplate(TemplateIndex)
     End If
   End Sub
@@ -817,7 +817,7 @@ Partial Public Class AutosaveSettings
       Dim tmp As String
       If Me.cmbOutputPathTemplate.SelectionLength > 0 Then
         If Me.cmbOutputPathTemplate.Text.CanInsertTag(Me.cmbOutputPathTemplate.SelectionStart, _
-                    Me.cmbOutputPathTemplate.SelectionStart + Me.cmbOutputPathTemplate.SelectionLength - 1) Then
+                    Me.cmbOutputPathTemplate.SelectionStart + Me.cmbOutputPathTemplate.SelectionLength) Then
           tmp = cmbOutputPathTemplate.Text
           cmbOutputPathTemplate.SetUndoState(tmp)
           tmp = tmp.Remove(Me.cmbOutputPathTemplate.SelectionStart, Me.cmbOutputPathTemplate.SelectionLength)
@@ -1035,7 +1035,7 @@ Partial Public Class AutosaveSettings
             yLocation = btnBrowseForOutputPath.Bottom + 34
           End If
           mImageFilesToSave.Control.Location = _
-            New Point((grpOutputSettings.Width / 2) - (mImageFilesToSave.Control.Size.Width / 2), yLocation)
+            New Point((mPanel.Width / 2) - (mImageFilesToSave.Control.Size.Width / 2), yLocation)
           mPanel.Height = mImageFilesToSave.Control.Bottom + OffsetVertical
         End If
 
@@ -1046,14 +1046,14 @@ Partial Public Class AutosaveSettings
             yRtaSettingsControlTop = mImageFilesToSave.Control.Bottom + 36
           Else
             If mGaugeResultsTableCheckboxVisible Then
-              yRtaSettingsControlTop = btnBrowseForOutputPath.Bottom + 34
+              yRtaSettingsControlTop = chkGaugeResultsTable.Bottom + 14
             Else
               yRtaSettingsControlTop = lblEvalutedPathTemplate.Bottom + 14
             End If
           End If
 
           mRtaSettings.Control.Location = _
-            New Point((grpOutputSettings.Width / 2) - (mRtaSettings.Control.Size.Width / 2), yRtaSettingsControlTop)
+            New Point((mPanel.Width / 2) - (mRtaSettings.Control.Size.Width / 2), yRtaSettingsControlTop)
           mPanel.Controls.Add(mRtaSettings.Control)
           mPanel.Height = mRtaSettings.Control.Bottom + OffsetVertical
         End If
@@ -1248,7 +1248,7 @@ Partial Public Class AutosaveSettings
         recipe.LocalOutputConfig.Clear()
         recipe.LocalOutputConfig.Add(New OutputConfigAkxDisp)
       Next
-      format = Regex.Replace(cmbFilenameTemplate.Text, "<ProfileSecondsAndTemp>", _
+      format = Regex.Replace(format, "<ProfileSecondsAndTemp>", _
                              "<ProfileRuntime:D5>s(<TemperatureReading:F0>C)", RegexOptions.IgnoreCase)
       Try
         outputlist = mZenvetraRecipeForValidation.GenerateProfileOutputFilenames(fullpath & "\" & format)
@@ -1260,7 +1260,7 @@ Partial Public Class AutosaveSettings
       Dim dummy As New AnalysisRecipe(mAnalysisRecipeForValidation, AnalysisRecipeBase.CopyFilter.Everything)
       mAnalysisRecipeForValidation.LocalOutputConfig.Clear()
       mAnalysisRecipeForValidation.LocalOutputConfig.Add(New OutputConfigAkxDisp)
-      outputlist = dummy.GenerateOutputFilenames(fullpath & "\" & cmbFilenameTemplate.Text)
+      outputlist = dummy.GenerateOutputFilenames(fullpath & "\" & format)
     End If
 
     ' Every invalid name is listed, one per line, in a single exception.
