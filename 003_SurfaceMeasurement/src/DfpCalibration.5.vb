@@ -149,7 +149,7 @@ Partial Public Class DfpCalibration
                 mVolumetricCalibration.coefficients = coeffs
                 ' The domain limits are stored only when the general fit returned both of them.
                 ' The second-order path leaves them Nothing, so any earlier limits stay in place.
-                If mOrder > 2 And domain_min IsNot Nothing AndAlso domain_max IsNot Nothing Then
+                If mOrder <> 2 AndAlso domain_min IsNot Nothing AndAlso domain_max IsNot Nothing Then
                     mVolumetricCalibration.domain_min = domain_min
                     mVolumetricCalibration.domain_max = domain_max
                 End If
