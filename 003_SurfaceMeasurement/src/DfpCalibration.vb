@@ -443,7 +443,7 @@ Partial Public Class DfpCalibration
         Me.mWizard.NextEnabled = False
         Me.mWizard.CancelEnabled = False
         Me.mWizard.Invalidate()
-        ' The step below starts even if preparing the projector throws.
+        ' The step below starts only if preparing the projector succeeds.
         Try
           RaiseEvent ChangeAlignmentGridVisibility(Me, False)
           frmDFPCamera.ProjectorConfigurator.Singleton().SetLineCount(0, 0)
@@ -455,7 +455,11 @@ Partial Public Class DfpCalibration
                                                                 New Font(Label.Font.FontFamily, 16), Color.Black, Color.DarkGray)
           frmDFPCamera.PrepareForMeasurement()
         Catch ex As Exception
-
+          frmDFPCamera.ProjectorConfigurator.Singleton().ConfiguratingIndicator.Visible = False
+          Me.mForm.Enabled = True
+          MessageBox.Show(Me.mForm, ex.Message, "DFP Calibration", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+          Me.mWizard.BackEnabled = True
+          Exit Sub
         Finally
           ' Cancel is re-enabled in every case so the user can leave while the step runs. Back and
           ' Next wait for the step's Complete handler.
