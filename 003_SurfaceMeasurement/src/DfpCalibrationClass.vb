@@ -111,10 +111,10 @@ Partial Public Class DfpCalibration
                 If value Is Nothing Then Throw New Exception("MeasurementHeights cannot be null")
                 If value.Count < 3 Then Throw New Exception("MeasurementHeights list must contain at least 3 elements.")
 
-                mStageHeightsFromNominal.Clear()
                 ' Sorting by millimetre value orders heights given in mixed units. OrderBy is
                 ' stable, so equal heights keep their input order. Duplicates are kept.
                 Dim OrderedList As List(Of Utility.Single_w_length) = value.OrderBy(Function(x) x.val_as(units.length.millimeter)).ToList
+                mStageHeightsFromNominal.Clear()
                 For Each stageHgt As Utility.Single_w_length In OrderedList
                     ' Each height is copied, so later changes to the caller's objects do not reach
                     ' this list.
