@@ -310,19 +310,25 @@ Public Class ModuleLoaderControls
         Select Case mLoadLimit
             Case MotionSystems.IMotionSystem.LimitValue.In3
                 ' Load only travels from the unload sensor. At the load-end sensor nothing
-                ' happens. Between sensors it first hunts to the unload sensor, and
+                ' happens. Between sensors it first hunts to the unload sensor. Without Block,
                 ' LoadAfterLimitHunt makes the trip handler call Load again once that sensor is
-                ' found.
+                ' found; with Block, the hunt is awaited here before the travel.
                 If mSingleAxisAnimatics.FarLimitTripped Then Exit Sub
                 If Not mSingleAxisAnimatics.NearLimitTripped Then
-                    Me.LoadAfterLimitHunt = True : btnLoadUnload.Enabled = False : btnReleaseBrake.Enabled = False
-                    Me.FindUnloadLimit() : Exit Sub
+                    Me.LoadAfterLimitHunt = Not Block : btnLoadUnload.Enabled = False : btnReleaseBrake.Enabled = False
+                    Me.FindUnloadLimit()
+                    If Not Block Then Exit Sub
+                    WaitForLimitHunt()
+                    If Not mSingleAxisAnimatics.NearLimitTripped Then Exit Sub
                 End If
             Case MotionSystems.IMotionSystem.LimitValue.In2
                 If mSingleAxisAnimatics.NearLimitTripped Then Exit Sub
                 If Not mSingleAxisAnimatics.FarLimitTripped Then
-                    Me.LoadAfterLimitHunt = True : btnLoadUnload.Enabled = False : btnReleaseBrake.Enabled = False
-                    Me.FindUnloadLimit() : Exit Sub
+                    Me.LoadAfterLimitHunt = Not Block : btnLoadUnload.Enabled = False : btnReleaseBrake.Enabled = False
+                    Me.FindUnloadLimit()
+                    If Not Block Then Exit Sub
+                    WaitForLimitHunt()
+                    If Not mSingleAxisAnimatics.FarLimitTripped Then Exit Sub
                 End If
         End Select
         ' The start count is taken before the move so the trip handler can measure this trip's
@@ -375,13 +381,17 @@ Public Class ModuleLoaderControls
                 If mSingleAxisAnimatics.NearLimitTripped Then Exit Sub
                 If Not mSingleAxisAnimatics.FarLimitTripped Then
                     Me.LoadAfterLimitHunt = False : btnLoadUnload.Enabled = False : btnReleaseBrake.Enabled = False
-                    Me.FindUnloadLimit() : Exit Sub
+                    Me.FindUnloadLimit()
+                    If Block Then WaitForLimitHunt()
+                    Exit Sub
                 End If
             Case MotionSystems.IMotionSystem.LimitValue.In2
                 If mSingleAxisAnimatics.FarLimitTripped Then Exit Sub
                 If Not mSingleAxisAnimatics.NearLimitTripped Then
                     Me.LoadAfterLimitHunt = False : btnLoadUnload.Enabled = False : btnReleaseBrake.Enabled = False
-                    Me.FindUnloadLimit() : Exit Sub
+                    Me.FindUnloadLimit()
+                    If Block Then WaitForLimitHunt()
+                    Exit Sub
                 End If
         End Select
         MoveStartEncoderValue = mSingleAxisAnimatics.Motor1.AbsolutePosition
@@ -443,8 +453,22 @@ Public Class ModuleLoaderControls
     ''' since no SynchronizingObject is set.
     ''' </summary>
     Private Sub LimitHuntTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
+        mSingleAxisAnimatics.MonitorLimits = False
         mSingleAxisAnimatics.Motor1.DecelerateToStop()
+        Control.BeginInvoke(New MethodInvoker(AddressOf EndLimitHunt))
         MessageBox.Show("Unable to find 'UNLOAD' position sensor." & vbLf)
+    End Sub
+
+    Private Sub EndLimitHunt()
+        RaiseEvent LoaderMoveEnd(Me, LoaderPositionValue.Unknown)
+        btnLoadUnload.Enabled = True : btnReleaseBrake.Enabled = True
+    End Sub
+
+    Private Sub WaitForLimitHunt()
+        While LimitHuntTimer.Enabled
+            Application.DoEvents()
+            System.Threading.Thread.Sleep(50)
+        End While
     End Sub
 #End Region
 
