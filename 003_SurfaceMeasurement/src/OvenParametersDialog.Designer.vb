@@ -2,7 +2,9 @@ Partial Class OvenParametersDialog
     Inherits VelmeRel.Controls.OkCancelDialog
 
     Protected Overrides Sub Dispose(disposing As Boolean)
-        mOvenParameters.Dispose()
+        If disposing Then
+            mOvenParameters.Dispose()
+        End If
         MyBase.Dispose(disposing)
     End Sub
 End Class
