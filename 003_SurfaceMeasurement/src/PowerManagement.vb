@@ -103,6 +103,7 @@ Public Class PowerManagement
                                 mo1.SetPropertyValue("Enable", "False")
                                 mo1.Put()
                                 System.Threading.Thread.Sleep(50)
+                                mo1.Get()
                                 If CBool(mo1.GetPropertyValue("Enable")) = True Then
                                     returnValue.Warnings.Add("Unable to disable Power Management on '" + devices(PnpDeviceID) + "' (" + PnpDeviceID + ")")
                                 Else
@@ -131,6 +132,7 @@ Public Class PowerManagement
                                 mo1.SetPropertyValue("Enable", "False")
                                 mo1.Put()
                                 System.Threading.Thread.Sleep(50)
+                                mo1.Get()
                                 If CBool(mo1.GetPropertyValue("Enable")) = True Then
                                     returnValue.Warnings.Add("Unable to disable Power Management on '" + devices(PnpDeviceID) + "' (" + PnpDeviceID + ")")
                                 Else
@@ -145,6 +147,9 @@ Public Class PowerManagement
                 End If
             Next
         Next
+        searcher1.Dispose()
+        seacher2.Dispose()
+        seacher.Dispose()
 
         Dim activeScheme As IntPtr = IntPtr.Zero
         Utility.Win32API.PowerGetActiveScheme(IntPtr.Zero, activeScheme)
@@ -152,6 +157,7 @@ Public Class PowerManagement
         ' Copies the scheme GUID out of the pointer PowerGetActiveScheme fills; every later read
         ' and write uses this copy.
         Dim activeSchemeGuid As Guid = Runtime.InteropServices.Marshal.PtrToStructure(Of Guid)(activeScheme)
+        Runtime.InteropServices.Marshal.FreeHGlobal(activeScheme)
 
 
         ' 1024 bytes holds up to 511 UTF-16 characters plus the terminator. PtrToStringUni stops
