@@ -131,6 +131,9 @@ Public Class TtsmPlc
         ' The poller is stopped before the port it uses is closed.
         mPollingThread.Abort()
         mPLC.ShutDown()
+        mPollingThread = New System.Threading.Thread(AddressOf DoWork)
+        mPollingThread.IsBackground = True
+        mInitialized = False
     End Sub
 #End Region
 
@@ -146,7 +149,11 @@ Public Class TtsmPlc
 
             ' The Last values start at 0, so nothing is raised until some register first reads
             ' nonzero. After that, an empty list means every bit has cleared.
-            mAlarmsWarningsAndStatus = GetAlarmsWarningsAndMessages()
+            Try
+                mAlarmsWarningsAndStatus = GetAlarmsWarningsAndMessages()
+            Catch ex As Exception
+                Continue Do
+            End Try
 
             ' Nothing is raised on polls where all three values are unchanged.
             If (mAlarmsWarningsAndStatus.Alarm = LastAlarmValue) And _
@@ -157,7 +164,7 @@ Public Class TtsmPlc
 
             If mAlarmsWarningsAndStatus.Status <> LastStatusValue Then
                 LastStatusValue = mAlarmsWarningsAndStatus.Status
-                StatusList.Clear()
+                StatusList = New List(Of Integer)
                 If LastStatusValue = 0 Then   'There are no active statuses
                     RaiseAlarmWarningStatusChangedEvent(WhatChangedValue.Status, StatusList)
                 Else
@@ -175,7 +182,7 @@ Public Class TtsmPlc
 
             If mAlarmsWarningsAndStatus.Warning <> LastWarningValue Then
                 LastWarningValue = mAlarmsWarningsAndStatus.Warning
-                WarningList.Clear()
+                WarningList = New List(Of Integer)
                 If LastWarningValue = 0 Then   'There are no active warnings
                     RaiseAlarmWarningStatusChangedEvent(WhatChangedValue.Warning, WarningList)
                 Else
@@ -190,7 +197,7 @@ Public Class TtsmPlc
 
             If mAlarmsWarningsAndStatus.Alarm <> LastAlarmValue Then
                 LastAlarmValue = mAlarmsWarningsAndStatus.Alarm
-                AlarmList.Clear()
+                AlarmList = New List(Of Integer)
                 If LastAlarmValue = 0 Then   'There are no active alarms
                     RaiseAlarmWarningStatusChangedEvent(WhatChangedValue.Alarm, AlarmList)
                 Else
@@ -353,9 +360,8 @@ Public Class TtsmPlc
                 Dim tempCount As UInteger
                 Try
                     ' The register comes back as a Short, so counts above 32767 read as negative.
-                    ' Converting that to UInteger throws and is reported as a StageCycleCounter
-                    ' error.
-                    tempCount = CType(mPLC.Read(StageCyclesAddress), UInteger)
+                    ' Masking to the low 16 bits recovers the unsigned count.
+                    tempCount = CUInt(mPLC.Read(StageCyclesAddress) And &HFFFF)
                 Catch puke As Exception
                     Throw New Exception("StageCycleCounter error: " & puke.Message)
                 End Try
