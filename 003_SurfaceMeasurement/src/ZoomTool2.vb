@@ -286,7 +286,7 @@ Partial Public Class frmDICimages
             If NewZoomLevel <> oldZoom Then
                 ' Point.Empty means zoom with no anchor. A wheel event at the viewer's (0, 0)
                 ' corner is treated the same way.
-                If loc.IsEmpty Then
+                If loc.IsEmpty OrElse CType(mdotAnnotateViewer, WorkspaceViewer).Image Is Nothing Then
                     mdotAnnotateViewer.Zoom = NewZoomLevel
                     RaiseEvent ViewerZoomed(Me, NewZoomLevel, New Point(-1, -1))
                 Else
