@@ -32,6 +32,7 @@ Partial Public Class frmCamera
 
         End If
         If (VelmeRel.Engine.RecipeProcessor.singleton.PartTracker IsNot Nothing) Then
+            Dim analysisProceeds As Boolean = False
             Try
                 If myPartTrackingForm.RetainAcquiredTargetImages Then
                     Dim newTarget As New VelmeRel.Algorithms.akx_phase
@@ -68,12 +69,15 @@ Partial Public Class frmCamera
                 If VelmeRel.Engine.RecipeProcessor.singleton().SkipRecipeAnalysis Then
                     Exit Sub
                 End If
+                analysisProceeds = True
             Finally
-                annvwrImageDisplay.Enabled = True
-                Me.StatusStrip1.Enabled = True
-                Me.SaveFullFieldImageToolStripMenuItem.Enabled = True
-                Me.Cursor = Cursors.Default
-                RaiseEvent MeasurementCompleted(Me)
+                If Not analysisProceeds Then
+                    annvwrImageDisplay.Enabled = True
+                    Me.StatusStrip1.Enabled = True
+                    Me.SaveFullFieldImageToolStripMenuItem.Enabled = True
+                    Me.Cursor = Cursors.Default
+                    RaiseEvent MeasurementCompleted(Me)
+                End If
             End Try
 
         End If
