@@ -96,6 +96,7 @@ Partial Public Class frmCamera
 		If System.IO.Path.GetExtension(Filename).ToLower <> ".png" Then Throw New System.Exception("The specified image file format is not currently supported.")
 		'halt so that we don't have an image update in the middle of our save
 		DriverMgr.singleton().drv_camera().halt()
+		Try
 		'Burn current image annotations into the Atalasoft Image
 		Me.annvwrImageDisplay.Burn(ROISearchAreaLayer, Me.annvwrImageDisplay.Image)
 		Me.annvwrImageDisplay.Burn(mRecipeTool.Layer, Me.annvwrImageDisplay.Image)
@@ -109,9 +110,11 @@ Partial Public Class frmCamera
 		' Burn draws into the displayed image itself, so the saved PNG carries the search
 		' area, recipe and tracked-part overlays.
 		Me.annvwrImageDisplay.Image.Save(Filename, New PngEncoder, t)
+		Finally
 		' This restarts continuous grabbing into the global image buffer, pairing with the
 		' halt before the burn.
 		DriverMgr.singleton().drv_camera().grabContinuous(Atalasoft.Imaging.Memory.PixelMemory.PixelDataFromPixelMemory(Globals.Singleton.AtalasoftImage1), Globals.Singleton.AtalasoftImage1.RowStride, Globals.Singleton.AtalasoftImage1.PixelFormat)
+		End Try
 	End Sub
 
 	Private Sub SquareROIBounds()
