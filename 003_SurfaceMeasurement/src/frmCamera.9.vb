@@ -324,9 +324,9 @@ Partial Class frmCamera
     End Sub
 
     Private Sub mOutputWriter_RoiOutputSaveComplete(sender As Object, e As OutputWriter.RoiOutputSaveCompleteEventArgs)
-        If Me.Visible Then
-            ' Invoke runs the count update on this form's UI thread; completions that arrive while
-            ' the form is hidden are dropped and do not lower FilesToSave.
+        If Me.IsHandleCreated Then
+            ' Invoke runs the count update on this form's UI thread, also while the form is hidden;
+            ' completions that arrive when the form has no window handle are dropped.
             Me.Invoke(Sub() mOutputWriter_RoiOutputSaveComplete_Handler(sender, e))
         End If
     End Sub
