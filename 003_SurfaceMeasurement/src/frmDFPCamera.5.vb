@@ -82,10 +82,12 @@ Partial Public Class frmDFPCamera
     Private Sub cropROIToView(ByRef myRectangle As Rectangle)
         ' Ensure that roi does not extended passed edge of image.
         If myRectangle.Left < 0 Then
+            myRectangle.Width += myRectangle.Left
             myRectangle.X = 0
         End If
 
         If myRectangle.Top < 0 Then
+            myRectangle.Height += myRectangle.Top
             myRectangle.Y = 0
         End If
 
@@ -149,19 +151,21 @@ Partial Public Class frmDFPCamera
         ' Halt the camera capture.
         DriverMgr.singleton.drv_camera.halt()
 
-        ' Layers are burned in this order, so later layers are drawn over earlier ones. Burning
-        ' writes the overlays into the image data itself.
-        annvwrImageDisplay.Burn(Me.ROISearchAreaLayer, annvwrImageDisplay.Image)
-        annvwrImageDisplay.Burn(Me.mRecipeTool.Layer, annvwrImageDisplay.Image)
-        If Not TrackedPartsLayer Is Nothing AndAlso TrackedPartsLayer.Items.Count > 0 Then
-            annvwrImageDisplay.Burn(Me.TrackedPartsLayer, annvwrImageDisplay.Image)
-        End If
+        Try
+            ' Layers are burned in this order, so later layers are drawn over earlier ones. Burning
+            ' writes the overlays into the image data itself.
+            annvwrImageDisplay.Burn(Me.ROISearchAreaLayer, annvwrImageDisplay.Image)
+            annvwrImageDisplay.Burn(Me.mRecipeTool.Layer, annvwrImageDisplay.Image)
+            If Not TrackedPartsLayer Is Nothing AndAlso TrackedPartsLayer.Items.Count > 0 Then
+                annvwrImageDisplay.Burn(Me.TrackedPartsLayer, annvwrImageDisplay.Image)
+            End If
 
-        Dim progress As Atalasoft.Imaging.ProgressEventHandler
-        annvwrImageDisplay.Image.Save(Filename, encoder, progress)
-
-        ' Start camera capture.
-        DriverMgr.singleton.drv_camera.grabContinuous(Atalasoft.Imaging.Memory.PixelMemory.PixelDataFromPixelMemory(Globals.Singleton().AtalasoftImage1), Globals.Singleton().AtalasoftImage1.RowStride, Globals.Singleton().AtalasoftImage1.PixelFormat)
+            Dim progress As Atalasoft.Imaging.ProgressEventHandler
+            annvwrImageDisplay.Image.Save(Filename, encoder, progress)
+        Finally
+            ' Start camera capture.
+            DriverMgr.singleton.drv_camera.grabContinuous(Atalasoft.Imaging.Memory.PixelMemory.PixelDataFromPixelMemory(Globals.Singleton().AtalasoftImage1), Globals.Singleton().AtalasoftImage1.RowStride, Globals.Singleton().AtalasoftImage1.PixelFormat)
+        End Try
     End Sub
 
 #End Region
@@ -333,6 +337,9 @@ Partial Public Class frmDFPCamera
 
     Private Sub tsslROI_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles tsslROI.Click
         ' This needs at least one selected annotation, and only the first one is edited.
+        If annvwrImageDisplay.Annotations.SelectedAnnotations.Count = 0 Then
+            Return
+        End If
         Dim SelectedROI As AnnotationUI = annvwrImageDisplay.Annotations.SelectedAnnotations.Item(0)
 
         Dim currentROI As NormalizedRectangle
