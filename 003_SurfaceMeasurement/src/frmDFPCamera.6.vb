@@ -232,7 +232,7 @@ Partial Public Class frmDFPCamera
                     ' previousLRes is only set when a lateral resolution was available before the
                     ' wizard, so this restore is skipped when there was none.
                     If previousLRes IsNot Nothing Then
-                        UserConfiguration.Singleton.LateralResolution = New frmLateralResolution.LateralResolution(mDfpCalibration.LRes)
+                        UserConfiguration.Singleton.LateralResolution = New frmLateralResolution.LateralResolution(previousLRes)
                     End If
 
                     ' Restore only when an XY calibration existed before the wizard. If there was
@@ -262,6 +262,7 @@ Partial Public Class frmDFPCamera
                 ' Turn ON the xy calibration
                 DriverMgr.singleton.drv_camera().XYCalibration = New XYCalibration(ConfigMgr.singleton.XYCalibration)
                 DriverMgr.singleton.drv_camera().ApplyCameraCalibration = True
+                DriverMgr.singleton.drv_camera().ApplyXYCalibration = True
                 DriverMgr.singleton.drv_camera().OverlayEnabled = True
                 DriverMgr.singleton.drv_camera_trigger().ApplyXYCalibration = False
                 DriverMgr.singleton.drv_camera_trigger().calibration_properties = Nothing
