@@ -245,7 +245,7 @@ Partial Public Class frmDFPCamera
       Throw New CorruptDfpZcalibrationException("Corrupt 'calibration_settings.txt'")
     End If
 
-    If Int32.TryParse(CalibrationMetaDataLines(KeywordIndex + 1), OrderTag) = False Then
+    If KeywordIndex + 1 >= CalibrationMetaDataLines.Length OrElse Int32.TryParse(CalibrationMetaDataLines(KeywordIndex + 1), OrderTag) = False Then
       Throw New CorruptDfpZcalibrationException("Corrupt 'calibration_settings.txt'")
     End If
 
@@ -443,6 +443,7 @@ Partial Public Class frmDFPCamera
       If File.Exists(TemporaryFile) Then
         File.Delete(TemporaryFile)
       End If
+      MessageBox.Show(ex.Message, "Surface Measurement Warning", MessageBoxButtons.OK, MessageBoxIcon.Warning)
     End Try
   End Sub
 
