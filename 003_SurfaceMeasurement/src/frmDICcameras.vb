@@ -296,16 +296,16 @@ Public Class frmDICcameras
         dataList = myCamera.grab()
         Select Case DriverMgr.singleton().drv_camera().DICCameraGroup
             Case ICameraDriver.DICCameraGroupEnum.Left_Right
-                CType(Me.annvwrLeftCamera, Atalasoft.Imaging.WinControls.WorkspaceViewer).Image = AtalaImage.FromBitmap(CType(dataList(0), Matrix16).make_bitmap)
-                CType(Me.annvwrRightCamera, Atalasoft.Imaging.WinControls.WorkspaceViewer).Image = AtalaImage.FromBitmap(CType(dataList(1), Matrix16).make_bitmap)
+                CType(Me.annvwrLeftCamera, Atalasoft.Imaging.WinControls.WorkspaceViewer).Image = ImageFromGrab(dataList(0))
+                CType(Me.annvwrRightCamera, Atalasoft.Imaging.WinControls.WorkspaceViewer).Image = ImageFromGrab(dataList(1))
             Case ICameraDriver.DICCameraGroupEnum.Top_Bottom
-                CType(Me.annvwrFrontCamera, Atalasoft.Imaging.WinControls.WorkspaceViewer).Image = AtalaImage.FromBitmap(CType(dataList(0), Matrix16).make_bitmap)
-                CType(Me.annvwrBackCamera, Atalasoft.Imaging.WinControls.WorkspaceViewer).Image = AtalaImage.FromBitmap(CType(dataList(1), Matrix16).make_bitmap)
+                CType(Me.annvwrFrontCamera, Atalasoft.Imaging.WinControls.WorkspaceViewer).Image = ImageFromGrab(dataList(0))
+                CType(Me.annvwrBackCamera, Atalasoft.Imaging.WinControls.WorkspaceViewer).Image = ImageFromGrab(dataList(1))
             Case ICameraDriver.DICCameraGroupEnum.All_Four
-                CType(Me.annvwrLeftCamera, Atalasoft.Imaging.WinControls.WorkspaceViewer).Image = AtalaImage.FromBitmap(CType(dataList(0), Matrix16).make_bitmap)
-                CType(Me.annvwrRightCamera, Atalasoft.Imaging.WinControls.WorkspaceViewer).Image = AtalaImage.FromBitmap(CType(dataList(1), Matrix16).make_bitmap)
-                CType(Me.annvwrFrontCamera, Atalasoft.Imaging.WinControls.WorkspaceViewer).Image = AtalaImage.FromBitmap(CType(dataList(2), Matrix16).make_bitmap)
-                CType(Me.annvwrBackCamera, Atalasoft.Imaging.WinControls.WorkspaceViewer).Image = AtalaImage.FromBitmap(CType(dataList(3), Matrix16).make_bitmap)
+                CType(Me.annvwrLeftCamera, Atalasoft.Imaging.WinControls.WorkspaceViewer).Image = ImageFromGrab(dataList(0))
+                CType(Me.annvwrRightCamera, Atalasoft.Imaging.WinControls.WorkspaceViewer).Image = ImageFromGrab(dataList(1))
+                CType(Me.annvwrFrontCamera, Atalasoft.Imaging.WinControls.WorkspaceViewer).Image = ImageFromGrab(dataList(2))
+                CType(Me.annvwrBackCamera, Atalasoft.Imaging.WinControls.WorkspaceViewer).Image = ImageFromGrab(dataList(3))
         End Select
 
         ' Setup default iris/shutter/exposure settings
@@ -449,6 +449,12 @@ Public Class frmDICcameras
         Me.StatusStrip1.Items.Insert(0, Me.tsslZoom)
 
     End Sub
+
+    Private Shared Function ImageFromGrab(ByVal data As Intensity16) As AtalaImage
+        Using bmp As Bitmap = CType(data, Matrix16).make_bitmap
+            Return AtalaImage.FromBitmap(bmp)
+        End Using
+    End Function
 
     ' If one of the camera view include settings is changed, make sure the other(s) are the same, so that the user experience
     ' is the same regardless of what viewer was right-clicked to tweak the settings.
