@@ -372,15 +372,22 @@ Partial Public Class frmMain : Inherits System.Windows.Forms.Form
         sf.LineAlignment = StringAlignment.Center
         Dim BackGround As Color
         If BlackTextOnWhiteBackground Then
-            g.FillRectangle(New SolidBrush(Color.White), r)
+            Using WhiteBrush As New SolidBrush(Color.White)
+                g.FillRectangle(WhiteBrush, r)
+            End Using
             BackGround = Color.Black
         Else
             BackGround = Color.White
         End If
         Dim Size1 As Integer = 1260
-        g.DrawString(Index.ToString, New Font("Arial", Size1), New SolidBrush(BackGround), r, sf)
+        Using TextFont As New Font("Arial", Size1), TextBrush As New SolidBrush(BackGround)
+            g.DrawString(Index.ToString, TextFont, TextBrush, r, sf)
+        End Using
         g.Flush()
+        g.Dispose()
+        sf.Dispose()
         SimulatedIsmExternalCameraFrame = New Intensity16(b)
+        b.Dispose()
     End Function
 
     ''' <summary>
@@ -549,6 +556,8 @@ Partial Public Class frmMain : Inherits System.Windows.Forms.Form
             UserConfiguration.Singleton.Save()
 
         End If
+
+        f.Dispose()
 
     End Sub
 
