@@ -84,6 +84,8 @@ Partial Public Class frmMain
             ' Only a newly built recipe is loaded. Cancelling the dialog or building nothing
             ' leaves the camera recipe unchanged.
             If IsmRecipe IsNot Nothing Then myCameraForm.RecipeTool.LoadRecipe(IsmRecipe)
+        Else
+            IsmSettings.Dispose()
         End If
     End Sub
     Private Sub tsmiIsmMachineStatus_Click(sender As Object, e As EventArgs)
