@@ -355,7 +355,7 @@ Partial Public Class frmMain
                     Exit Sub
                 End If
                 mfrmWaferIndicator.WaferIndicator.Reset()
-                If mIsmPlc.Initialized Then mIsmPlc.ExternalLight = False
+                If mIsmPlc IsNot Nothing AndAlso mIsmPlc.Initialized Then mIsmPlc.ExternalLight = False
                 Dim ism As New akx_daq
                 If Globals.Singleton.IsmExternalCameraLightCompensation IsNot Nothing Then IsmExternalInspectionIntensities.Add(Globals.Singleton.IsmExternalCameraLightCompensation)
                 Dim externalResults = mIsmInspectionImages.EvaluateMoldedWaferInspections(IsmExternalInspectionIntensities, Globals.Singleton.CurrentIsmSettings.WaferType)
@@ -397,8 +397,10 @@ Partial Public Class frmMain
                     mNetworkTerminal.SendData(response)
                     Exit Sub
                 End If
-                mIsmPlc.InternalLight = True
-                mIsmPlc.RetractPins(True)
+                If mIsmPlc IsNot Nothing Then
+                    mIsmPlc.InternalLight = True
+                    mIsmPlc.RetractPins(True)
+                End If
                 mIsmMachineControls_SetGratingToMeasurementPosition1(New Object)
                 lblInspectionStatus.Text = "Internal Inspection"
                 myCameraForm.IsmAcquire(0)
