@@ -146,7 +146,9 @@ Partial Public Class frmMain
             mResumeDisabledTimer.Interval = 1000
         End Sub
         Protected Overrides Sub Dispose(Disposing As Boolean)
+            mResumeDisabledTimer.Enabled = False
             RemoveHandler mResumeDisabledTimer.Tick, AddressOf mResumeDisabledTimer_Tick
+            If Disposing Then mResumeDisabledTimer.Dispose()
             MyBase.Dispose(Disposing)
         End Sub
         Private mResumeDisabledTime As Integer
@@ -336,7 +338,7 @@ Partial Public Class frmMain
                 rbtBirgerLensController.Enabled = False
                 ' The Tag holds the tooltip text explaining why Birger is disabled.
                 rbtBirgerLensController.Tag = "At least two available COM Ports are required."
-                Return MyBase.ShowDialog()
+                Return MyBase.ShowDialog(owner)
             End If
             For i As Integer = 0 To mComPorts.Count - 1
                 If SerialIO.ComPortAvailable(mComPorts(i)) Then
@@ -348,7 +350,7 @@ Partial Public Class frmMain
                 rbtAkroLensController.Checked = True
                 rbtBirgerLensController.Enabled = False
                 rbtBirgerLensController.Tag = "At least two available COM Ports are required."
-                Return MyBase.ShowDialog()
+                Return MyBase.ShowDialog(owner)
             End If
             ' Both lists hold the same ports, so the right side starts on the second entry to
             ' avoid sharing a port with the left.
