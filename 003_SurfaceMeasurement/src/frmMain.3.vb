@@ -255,7 +255,7 @@ Partial Public Class frmMain
 #End Region
 
     Private Sub tsmiMeasurementSettings_Click(sender As Object, e As EventArgs)
-        Dim daf As New frmDfpSettings
+        Using daf As New frmDfpSettings
 
         Dim ctd_driver As ICameraTriggerDriver = DriverMgr.singleton.drv_camera_trigger
 
@@ -362,6 +362,7 @@ Partial Public Class frmMain
                 Globals.Singleton.CameraControlWindow.Exposure = new_exposure
             End If
         End If
+        End Using
     End Sub
 
     Private Sub tsmiMetadata_Click(sender As Object, e As EventArgs)
