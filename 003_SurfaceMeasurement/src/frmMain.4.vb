@@ -257,12 +257,12 @@ Partial Public Class frmMain
                 ' every recipe decides this.
                 UserConfiguration.singleton().OnDemandAutosaveEnabled = True
                 Dim AutosaveSettings As Dictionary(Of String, String) = AdditionalParams("Autosave")
-                If AutosaveSettings.ContainsKey("FileType") Then
-                    UserConfiguration.singleton().OnDemandAutosaveFiletype = [Enum].Parse(GetType(DataFileSelector.DataFileValue), AutosaveSettings("FileType"))
+                Dim AutosaveFiletype As DataFileSelector.DataFileValue
+                If AutosaveSettings.ContainsKey("FileType") AndAlso [Enum].TryParse(AutosaveSettings("FileType"), True, AutosaveFiletype) Then
+                    UserConfiguration.singleton().OnDemandAutosaveFiletype = AutosaveFiletype
                 Else
-                    ' Without FileType the file type is cleared, not kept. Enum.Parse is case
-                    ' sensitive, and a value that is not a DataFileValue name throws out of this
-                    ' handler.
+                    ' Without a FileType that parses, the file type is cleared, not kept. The
+                    ' name is matched without regard to case.
                     UserConfiguration.singleton().OnDemandAutosaveFiletype = Nothing
                 End If
                 ' Templates are inserted at index 0, so the recipe's template becomes the most
