@@ -336,6 +336,12 @@ Partial Public Class frmMain
                                                      Globals.Singleton.CurrentIsmSettings.DieSize.Value.Height)
                 ' Save AKX tracking settings files
                 Recipe.AdditionalAkxTrack.Clear()
+                Dim StaleTrackFiles As List(Of String) = (From x As AKMFile.content_item_t In Recipe.AKMFile.contents
+                                                          Where x.name.ToLower.StartsWith("ismwaferquadrant")
+                                                          Select x.name).ToList
+                For Each StaleTrackFile As String In StaleTrackFiles
+                    Recipe.AKMFile.remove(StaleTrackFile)
+                Next
                 ' Track files are numbered in enumeration order from 1, as the loader reads them; the
                 ' third file, for example, is stored as "IsmWaferQuadrant3akx_track".
                 Dim i As Integer = 1
