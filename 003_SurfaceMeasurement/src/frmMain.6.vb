@@ -51,11 +51,11 @@ Partial Public Class frmMain
 
             Case AnalysisEngine.Equipment_t.ISM
                 'Verify door is closed
-                If mIsmPlc.DoorOpen Then
-                    If MessageBox.Show(Owner, "Close the ISM door to continue", "ISM Initialization Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation) <> Windows.Forms.DialogResult.OK Then
+                Do While mIsmPlc.DoorOpen
+                    If MessageBox.Show(Owner, "Close the ISM door to continue", "ISM Initialization Error", MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation) <> Windows.Forms.DialogResult.OK Then
                         End
                     End If
-                End If
+                Loop
                 MsgText = "Grating will home to top of travel." + ControlChars.Cr + "Press OK to proceed or Cancel to exit the program."
                 If MessageBox.Show(Owner, MsgText, MsgCaption, MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation) <> Windows.Forms.DialogResult.OK Then
                     End
@@ -105,6 +105,9 @@ Partial Public Class frmMain
     ''' run on the UI thread, so the two checks cannot interleave.
     ''' </summary>
     Private Sub myFringeMotionSystem_HomingSequenceCompleteHandler()
+        If myFringeMotionSystem Is Nothing Then Return
+        RemoveHandler myFringeMotionSystem.Driver.RestoringPositionFromHomeLimit, AddressOf myFringeMotionSystem_RestoringPositionFromHomeLimit
+        RemoveHandler myFringeMotionSystem.Driver.HomingSequenceComplete, AddressOf myFringeMotionSystem_HomingSequenceComplete
         myFringeMotionSystem = Nothing
         If myPartMotionSystem Is Nothing Then
             HomeComplete()
@@ -137,6 +140,9 @@ Partial Public Class frmMain
 
     End Sub
     Private Sub myPartMotionSystem_HomingSequenceCompleteHandler()
+        If myPartMotionSystem Is Nothing Then Return
+        RemoveHandler myPartMotionSystem.Driver.RestoringPositionFromHomeLimit, AddressOf myPartMotionSystem_RestoringPositionFromHomeLimit
+        RemoveHandler myPartMotionSystem.Driver.HomingSequenceComplete, AddressOf myPartMotionSystem_HomingSequenceComplete
         myPartMotionSystem = Nothing
         If myFringeMotionSystem Is Nothing Then
             HomeComplete()
@@ -179,6 +185,14 @@ Partial Public Class frmMain
         HomeComplete()
     End Sub
     Private Sub HomeComplete()
+        If myFringeMotionSystem IsNot Nothing Then
+            RemoveHandler myFringeMotionSystem.Driver.RestoringPositionFromHomeLimit, AddressOf myFringeMotionSystem_RestoringPositionFromHomeLimit
+            RemoveHandler myFringeMotionSystem.Driver.HomingSequenceComplete, AddressOf myFringeMotionSystem_HomingSequenceComplete
+        End If
+        If myPartMotionSystem IsNot Nothing Then
+            RemoveHandler myPartMotionSystem.Driver.RestoringPositionFromHomeLimit, AddressOf myPartMotionSystem_RestoringPositionFromHomeLimit
+            RemoveHandler myPartMotionSystem.Driver.HomingSequenceComplete, AddressOf myPartMotionSystem_HomingSequenceComplete
+        End If
         myFringeMotionSystem = Nothing
         myPartMotionSystem = Nothing
         myGlobalKeyboardHook.Enabled = False
