@@ -258,7 +258,7 @@ Partial Public Class frmMain
             mNetworkTerminal.SendData(NetworkResultsMessage)
             ConfigureIsmForLoadUnload(True)
             mNetworkTerminal.SendData("UNLOAD")
-            mIsmPlc.InternalLight = False
+            If mIsmPlc IsNot Nothing Then mIsmPlc.InternalLight = False
             Me.WindowToolStripMenuItem.Enabled = True
             Me.HelpToolStripMenuItem.Enabled = True
         Else
@@ -267,7 +267,7 @@ Partial Public Class frmMain
                 mNetworkTerminal.SendData("MEAS_RES_PASS")
                 ConfigureIsmForLoadUnload(True)
                 mNetworkTerminal.SendData("UNLOAD")
-                mIsmPlc.InternalLight = False
+                If mIsmPlc IsNot Nothing Then mIsmPlc.InternalLight = False
                 Me.WindowToolStripMenuItem.Enabled = True
                 Me.HelpToolStripMenuItem.Enabled = True
             Else
@@ -285,7 +285,7 @@ Partial Public Class frmMain
     ''' and leave them as they are.
     ''' </summary>
     Private Sub LaunchWaferFailedDialog(ByVal IncludeRetestOption As Boolean)
-        Dim WFD As IsmDialogs.WaferFailedDialog = New IsmDialogs.WaferFailedDialog(IncludeRetestOption)
+        Using WFD As IsmDialogs.WaferFailedDialog = New IsmDialogs.WaferFailedDialog(IncludeRetestOption)
         Select Case WFD.ShowDialog()
             Case IsmDialogs.WaferFailedDialog.WaferFailedDialogResult.ContinueFail
                 mNetworkTerminal.SendData("MEAS_RES_FAIL")
@@ -322,7 +322,8 @@ Partial Public Class frmMain
                 Me.btnContinue.Visible = True
                 Exit Sub
         End Select
-        mIsmPlc.InternalLight = False
+        End Using
+        If mIsmPlc IsNot Nothing Then mIsmPlc.InternalLight = False
         Me.WindowToolStripMenuItem.Enabled = True
         Me.HelpToolStripMenuItem.Enabled = True
     End Sub
@@ -478,9 +479,9 @@ Partial Public Class frmMain
             Msg = "Putting the projector in 'Standby' mode..."
         Else
             DialogInfo = "The projector has been put in 'Standby' mode due to " _
-                       + CStr(InactivityTime.Minutes) + " minutes of program inactivity." + vbLf + vbLf _
+                       + CStr(Math.Floor(InactivityTime.TotalMinutes)) + " minutes of program inactivity." + vbLf + vbLf _
                        + "Press 'Resume' to re-activate the projector and continue using the software or 'Quit' to exit the program."
-            Msg = "Putting the projector in 'Standby' mode due to " + CStr(InactivityTime.Minutes) + " minutes of program inactivity..."
+            Msg = "Putting the projector in 'Standby' mode due to " + CStr(Math.Floor(InactivityTime.TotalMinutes)) + " minutes of program inactivity..."
         End If
 
         LogFile.info("SurfaceMeasurement", Msg)
@@ -520,6 +521,7 @@ Partial Public Class frmMain
         Dim res As DialogResult = dlg.ShowDialog(owner)
         ' TopMost is needed only while the dialog is shown.
         dlg.TopMost = False
+        dlg.Dispose()
 
         ' Turn off projector standby mode
         DriverMgr.singleton().drv_camera_trigger().standby(False)
