@@ -113,7 +113,12 @@ Partial Class frmMain
 
         ' The comparison is exact and case-sensitive, so the serial card check runs only for this
         ' model string.
-        If VelmeRel.Utility.SystemInformation.MotherboardModel = "IMB-1711" Then
+        Dim sModel As String = Nothing
+        Try
+            sModel = VelmeRel.Utility.SystemInformation.MotherboardModel
+        Catch myEx As Exception
+        End Try
+        If sModel = "IMB-1711" Then
 
             ' Is the SIIG card installed?  (We implement the SIIG serial port as COM10.)
             If SerialIO.ComPortExists("COM10") Then
