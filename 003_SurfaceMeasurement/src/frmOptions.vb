@@ -77,6 +77,7 @@ Partial Public Class frmOptions
             UserConfiguration.Singleton.DefaultRecipeFile = String.Empty
             btnClearDefaultRecipeFile.Enabled = False
         Else
+            txtDefaultRecipeFile.Tag = UserConfiguration.Singleton.DefaultRecipeFile
             txtDefaultRecipeFile.Text = IO.Path.GetFileName(UserConfiguration.Singleton.DefaultRecipeFile)
             mToolTip.SetToolTip(txtDefaultRecipeFile, IO.Path.GetDirectoryName(UserConfiguration.Singleton.DefaultRecipeFile))
             btnClearDefaultRecipeFile.Enabled = True
