@@ -169,6 +169,8 @@ Public Class frmProjectorPositionControl
     Private Sub DoWork()
         While True
             Threading.Thread.Sleep(500)
+            If IsDisposed Then Exit While
+            If Not IsHandleCreated Then Continue While
             Dim args(0) As Object
             Try
                 args(0) = True
@@ -178,7 +180,11 @@ Public Class frmProjectorPositionControl
                 Me.Invoke(New ProjectorPositionControl_EventDelegate1(AddressOf IsHomedReponds), args)
             Catch ex As Exception
                 args(0) = False
-                Me.Invoke(New ProjectorPositionControl_EventDelegate1(AddressOf IsHomedReponds), args)
+                Try
+                    Me.Invoke(New ProjectorPositionControl_EventDelegate1(AddressOf IsHomedReponds), args)
+                Catch
+                    If IsDisposed Then Exit While
+                End Try
             End Try
         End While
     End Sub
@@ -221,12 +227,13 @@ Public Class frmProjectorPositionControl
             ControlEnabledState(False)
             Try
                 mMimeliaRS.RotateAxisAbsolute(mAngleOffset - Req_Shift)
+                ' The box shows the requested shift, not a read-back angle, once the move
+                ' succeeds.
+                txtShift.Value = Req_Shift
             Catch ex As Exception
+                Throw
             Finally
                 ControlEnabledState(True)
-                ' The box shows the requested shift, not a read-back angle, even when the move
-                ' throws.
-                txtShift.Value = Req_Shift
             End Try
 
         End Set
@@ -246,11 +253,12 @@ Public Class frmProjectorPositionControl
             ControlEnabledState(False)
             Try
                 mMimeliaRS.RotateAxisAbsolute(Req_AbsoluteAngle)
-            Catch ex As Exception
-            Finally
-                ControlEnabledState(True)
                 ' The absolute angle is converted back to a shift for display.
                 txtShift.Value = mAngleOffset - Req_AbsoluteAngle
+            Catch ex As Exception
+                RefreshShiftFromAngle()
+            Finally
+                ControlEnabledState(True)
             End Try
 
         End Set
@@ -362,7 +370,8 @@ Public Class frmProjectorPositionControl
                     ' the Try, and no move happens.
                     mMimeliaRS.RotateAxisAbsolute(mAngleOffset - txtShift.Text)
                 Catch ex As Exception
-
+                    MessageBox.Show(Me, ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                    RefreshShiftFromAngle()
                 Finally
                     ControlEnabledState(True)
                 End Try
@@ -394,11 +403,14 @@ Public Class frmProjectorPositionControl
         Application.DoEvents()
         Try
             mMimeliaRS.Home()
-        Catch ex As Exception
-
-        Finally
-            ' Shift controls are re-enabled even if homing threw.
+            ' Shift controls are re-enabled only once homing succeeds.
             ControlEnabledState(True)
+        Catch ex As Exception
+            btnHome.Text = "Home"
+            btnHome.Enabled = True
+            Text = "Projector Position Control (Requires Homing)"
+            MessageBox.Show(Me, ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return
         End Try
 
         btnHome.Text = "Home"
@@ -419,8 +431,15 @@ Public Class frmProjectorPositionControl
     ''' </summary>
     Private Sub frmProjectorPositionControl_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         e.Cancel = True
-        txtShift.Value = mAngleOffset - mMimeliaRS.Angle
+        RefreshShiftFromAngle()
         Me.Hide()
+    End Sub
+
+    Private Sub RefreshShiftFromAngle()
+        Try
+            txtShift.Value = mAngleOffset - mMimeliaRS.Angle
+        Catch ex As Exception
+        End Try
     End Sub
 
 End Class
