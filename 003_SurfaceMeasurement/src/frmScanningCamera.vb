@@ -149,6 +149,7 @@ Public Class frmScanningCamera
         If frmDatamatrixCodeReaderSettingsDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
             mSettings = frmDatamatrixCodeReaderSettingsDialog.DatamatrixCodeReaderSettingsGui.Settings
         End If
+        frmDatamatrixCodeReaderSettingsDialog.Dispose()
 
     End Sub
 
@@ -211,10 +212,9 @@ Public Class frmScanningCamera
                     For Each name As String In create
                         Dim n As NormalizedRectangleWithShape = CType((From x As IWithShape In value
                                                                        Where x.Name = name).FirstOrDefault, NormalizedRectangleWithShape)
-                        ' New regions are scaled against the camera resolution. The getter
-                        ' normalizes against the viewer image size, so the two must agree for a
-                        ' round trip to return the same values.
-                        Dim rect As RectangleF = n.AbsoluteRectangleF(New SizeF(Me.mPylonCamera.CameraResolution.Width, CType(Me.mPylonCamera.CameraResolution.Height, Single)))
+                        ' New regions are scaled against the viewer image size, the same size the
+                        ' getter normalizes against, so a round trip returns the same values.
+                        Dim rect As RectangleF = n.AbsoluteRectangleF(New SizeF(mAnnotateViewer.Image.Width, CType(mAnnotateViewer.Image.Height, Single)))
                         ' A region that comes out zero in width or height is dropped here without
                         ' notice, and nothing is passed on to AddRegion.
                         If Not (rect.Width = 0 OrElse rect.Height = 0) Then
