@@ -199,9 +199,9 @@ Partial Class frmThermalProfiler
                 Case ThermalSource_t.Radiant
                     tsslThermalSource.Image = myRadiantIcon
                     Select Case AnalysisEngine.singleton.BasePlatform
-                        ' Radiant shows the AXP2/AXP3 columns for AXP3_500C as well. Convective
-                        ' hides them only for AXP2/AXP3, so AXP3_500C hides colPOL instead.
-                        Case Equipment_t.TherMoire_AXP2, Equipment_t.TherMoire_AXP3, Equipment_t.TherMoire_AXP3_500C
+                        ' Radiant shows the AXP2/AXP3 columns only for AXP2/AXP3, as Convective
+                        ' hides them only for AXP2/AXP3, so AXP3_500C shows colPOL instead.
+                        Case Equipment_t.TherMoire_AXP2, Equipment_t.TherMoire_AXP3
                             AXP2AXP3_SpecificTableColumnsVisible(True)
                         Case Else
                             ' colPOL is looked up first because the grid may not have that column.
