@@ -55,7 +55,7 @@ Partial Public Class frmThermalProfiler
                                 Where x.GetType Is GetType(ROI)).FirstOrDefault, ROI
                         )
 
-                        ShowDicResult(anROI)
+                        If anROI IsNot Nothing Then ShowDicResult(anROI)
 
                         ' Assumes one tab per ProfileAcq index. An index past TabCount throws, and
                         ' the Catch below logs it.
@@ -305,6 +305,7 @@ LabelForSkip:
                         aResultOccurrences.Add(New Occurrence(PTresult(i)))
                         aResultOccurrences(aResultOccurrences.Count - 1).Name = Baseline(j).Name
                         CandidateMatched.Add(j)
+                        Exit For
                     End If
                 End If
             Next
