@@ -46,6 +46,9 @@ Partial Public Class frmThermalProfiler
                     Me.PhaseDisplay.Image = AtalaImage.FromBitmap(PhaseDisplays(0).Image)
                 End SyncLock
             End With
+            If Not Me.tabOutputs.TabPages.Contains(Me.PhaseTabPage) Then
+                Me.tabOutputs.TabPages.Insert(0, Me.PhaseTabPage)
+            End If
         Else
             If Me.tabOutputs.TabPages.Contains(Me.PhaseTabPage) Then
                 Me.tabOutputs.TabPages.Remove(Me.PhaseTabPage)
