@@ -125,7 +125,7 @@ Partial Class frmThermalProfiler
                 column.ToolTipText = Name
                 column.Width = 55
             Case "Exhaust Status"
-                column.HeaderText = "ES"
+                column.HeaderText = "EST"
                 column.ToolTipText = Name
                 column.Width = 55
             Case "Blower Status"
@@ -196,8 +196,8 @@ Partial Class frmThermalProfiler
             tsmi.Tag = column.Name
             tsmi.ToolTipText = column.ToolTipText
 
-            ' "Exhaust Speed (%)" and "Exhaust Status" both use the header "ES", so one settings
-            ' entry decides the starting visibility of both.
+            ' Each header text has its own settings entry, which decides the starting visibility
+            ' of that column.
             isColumnVisible = Not UserConfiguration.Singleton.ProfileTableHiddenColumns.Contains(column.HeaderText)
             tsmi.Checked = isColumnVisible
         End If
