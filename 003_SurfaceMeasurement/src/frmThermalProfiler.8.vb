@@ -625,8 +625,8 @@ Partial Public Class frmThermalProfiler
                             Case 2
                                 SaveMultiROIDisplayWhen.Add(New Condition(ConditionType.AnyFailureOrWarning))
                             Case 3
-                                SaveMultiROIDisplayWhen.Add(New Condition(ConditionType.AnyFailureOrWarning))
-                                SaveMultiROIDisplayWhen.Add(New Condition(ConditionType.AnyWarning))
+                                SaveMultiROIDisplayWhen.Add(New Condition(ConditionType.AnyFailure))
+                                SaveMultiROIDisplayWhen.Add(New Condition(ConditionType.AnyPass))
                             Case 4
                                 SaveMultiROIDisplayWhen.Add(New Condition(ConditionType.AnyPass))
                             Case 5
