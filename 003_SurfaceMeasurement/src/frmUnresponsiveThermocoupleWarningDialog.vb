@@ -23,9 +23,11 @@ Public Class frmUnresponsiveThermocoupleWarningDialog
 
         lblInfo = New Label
         lblInfo.Text = "Acknowledge this warning within the next " & mInitialCountdownTime & " seconds to continue running the profile."
-        ' The label is measured once, here, from the text built with the initial countdown, and
-        ' the client size below is derived from that measurement.
-        lblInfo.Size = VelmeRel.Utility.StringExtensions.Measure(lblInfo.Text, lblInfo.Font, lblInfo.CreateGraphics).ToSize
+        ' The label is measured here from the text built with the initial countdown, and again
+        ' when the dialog is shown; the client size below is derived from that measurement.
+        Using g As System.Drawing.Graphics = lblInfo.CreateGraphics
+            lblInfo.Size = VelmeRel.Utility.StringExtensions.Measure(lblInfo.Text, lblInfo.Font, g).ToSize
+        End Using
         Me.Controls.Add(lblInfo)
 
         ' Width is icon, a 6-pixel gap, the label, then a 30-pixel margin; height leaves 64 pixels
@@ -65,6 +67,10 @@ Public Class frmUnresponsiveThermocoupleWarningDialog
     Public Shadows Function ShowDialog() As DialogResult
         mRemainingTime = mInitialCountdownTime
         lblInfo.Text = "Acknowledge this warning within the next " & mRemainingTime & " seconds to continue running the profile."
+        Using g As System.Drawing.Graphics = lblInfo.CreateGraphics
+            lblInfo.Size = VelmeRel.Utility.StringExtensions.Measure(lblInfo.Text, lblInfo.Font, g).ToSize
+        End Using
+        ClientSize = New System.Drawing.Size(lblInfo.Right + 12, ClientSize.Height)
         ' Handlers are added on every call and are removed only by the OK and Cancel paths below.
         AddHandler Engine.EventMgr.singleton.PROFILE_ERROR, AddressOf ThermalProfiler_ERROR
         AddHandler Engine.EventMgr.singleton.PROFILE_STEP, AddressOf ThermalProfiler_STEP
