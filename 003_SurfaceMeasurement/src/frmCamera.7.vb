@@ -336,6 +336,9 @@ Partial Public Class frmCamera
 		' Determine whether the selected Annotation should be rotated or translated
 		' When Annotation.CanRotate is True, configures the EditROIdialog to accept a Rotated region of interest.
 
+		If Me.annvwrImageDisplay.Annotations.SelectedAnnotations.Count = 0 Then
+			Return
+		End If
 		Dim Annotation As AnnotationUI = Me.annvwrImageDisplay.Annotations.SelectedAnnotations(0)
 
 		Dim NormalizedRegionOfInterest As NormalizedRectangle
