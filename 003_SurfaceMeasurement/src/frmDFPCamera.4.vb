@@ -56,10 +56,10 @@ Partial Public Class frmDFPCamera
             Exit Sub
         End If
 
-        ' The Finally below runs on every way out of this block, including both Returns, so with
-        ' part tracking active the viewer controls are re-enabled and MeasurementCompleted is
-        ' raised here at analysis start.
+        ' The Finally below runs on every way out of this block, including both Returns; when no
+        ' analysis follows, it re-enables the viewer controls and raises MeasurementCompleted here.
         If RecipeProcessor.singleton.PartTracker IsNot Nothing Then
+            Dim analysisProceeds As Boolean = False
             Try
                 If myPartTrackingForm.RetainAcquiredTargetImages Then
                     Dim phases As List(Of Intensity16) = e.Intensity_FullField
@@ -101,12 +101,15 @@ Partial Public Class frmDFPCamera
                 If RecipeProcessor.singleton().SkipRecipeAnalysis Then
                     Return
                 End If
+                analysisProceeds = True
             Finally
-                annvwrImageDisplay.Enabled = True
-                StatusStrip1.Enabled = True
-                SaveFullFieldImageToolStripMenuItem.Enabled = True
-                Me.Cursor = Cursors.Default
-                RaiseEvent MeasurementCompleted(Me)
+                If Not analysisProceeds Then
+                    annvwrImageDisplay.Enabled = True
+                    StatusStrip1.Enabled = True
+                    SaveFullFieldImageToolStripMenuItem.Enabled = True
+                    Me.Cursor = Cursors.Default
+                    RaiseEvent MeasurementCompleted(Me)
+                End If
             End Try
         End If
 
