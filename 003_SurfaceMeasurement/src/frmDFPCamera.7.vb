@@ -448,10 +448,11 @@ Partial Public Class frmDFPCamera
   End Sub
 
   ''' <summary>
-  ''' Invoke runs the handler on this form's thread. Nothing happens while the form is hidden.
+  ''' Invoke runs the handler on this form's thread, also while the form is hidden. Nothing
+  ''' happens when the form has no window handle.
   ''' </summary>
   Private Sub mOutputWriter_RoiOutputSaveComplete(sender As Object, e As OutputWriter.RoiOutputSaveCompleteEventArgs)
-    If Me.Visible Then
+    If Me.IsHandleCreated Then
       Dim args(1) As Object
       args(0) = sender
       args(1) = e
