@@ -289,6 +289,7 @@ Partial Class frmCamera
             If File.Exists(fileToDelete) Then
                 File.Delete(fileToDelete)
             End If
+            MessageBox.Show(ex.Message, "Surface Measurement Warning", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
 
     End Sub
@@ -319,6 +320,7 @@ Partial Class frmCamera
             If File.Exists(fileToDelete) Then
                 File.Delete(fileToDelete)
             End If
+            MessageBox.Show(ex.Message, "Surface Measurement Warning", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
 
     End Sub
