@@ -55,6 +55,7 @@ Public Class MimeliaRSTests
         SimulatedPorts.Attach("COM13", SimulatedDevice.RotaryStage(2))
         Try
             Assert.Contains("firmware version: 7.40.16071", Assert.Throws(Of Exception)(Sub() Call New MimeliaRS("COM12").Init()).Message)
+            Assert.True(SerialIO.ComPortAvailable("COM12"))
             Assert.Contains("Serial Number 99", Assert.Throws(Of Exception)(Sub() Call New MimeliaRS("COM13", 99).Init()).Message)
             ' The port is closed again, so a later Init can open it.
             Assert.True(SerialIO.ComPortAvailable("COM13"))

@@ -100,7 +100,14 @@ Public Class MultiAxisMimeliaTests
         SimulatedPorts.Attach("COM24", Nothing)
         Try
             Assert.Contains("Incorrect stage (50mm", InitError("COM22"))
+            ' A refused Init closes the port again, so a retry gets the same answer.
+            Assert.Contains("Incorrect stage (50mm", InitError("COM22"))
             Assert.Contains("(1-axis) does not match", InitError("COM23"))
+            ' A one-axis controller that Init accepts homes without the lockstep check.
+            Dim oneAxis As New MimeliaXMCC("COM23")
+            oneAxis.Init(1, MimeliaXMCC.StageLengthValue._100mm)
+            oneAxis.Home()
+            oneAxis.ShutDown()
             Assert.Contains("Cannot communicate", InitError("COM24"))
             Assert.Throws(Of SerialIO.Exceptions.PortDoesNotExist)(Sub() Call New MimeliaXMCC("COM25").Init(2, MimeliaXMCC.StageLengthValue._100mm))
         Finally

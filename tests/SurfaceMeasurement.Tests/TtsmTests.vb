@@ -184,6 +184,8 @@ Public Module TtsmRun
                       Note("alarms", String.Join(",", alarms))
                       UI(Sub() plc.IncrementCycleCounter())
                       Note("cycles", UI(Function() plc.StageCycleCounter.Count))
+                      VelmeRel.Modbus.SimulatedPlc.Station("COM1").Write(33, {CShort(-25536)})
+                      Note("cyclesAbove32767", UI(Function() plc.StageCycleCounter.Count))
                       UI(Sub() plc.ScanningLight = True)
                       Note("status", UI(Function() plc.Status))
                       Dim sample As TtsmMachineControls = Globals.Singleton.TtsmMachineControls
@@ -229,6 +231,17 @@ Public Module TtsmRun
                       VelmeRel.Modbus.SimulatedPlc.Station("COM1").Write(27, {CShort(1)})
                       Thread.Sleep(1000)
                       Note("alarmsAfterShutdown", alarms.Count)
+                  End Sub)
+    End Sub
+
+    ''' <summary>R2: a blocking load of the module loader that starts between its sensors.</summary>
+    Public Sub ModuleLoad(Args As String())
+        Run(Args, Sub()
+                      Started()
+                      Dim modules As ModuleLoaderControls = Globals.Singleton.ModuleLoaderControls
+                      UI(Sub() Globals.Singleton.TtsmMachineControls.Control.Parent.Controls.Add(modules.Control))
+                      UI(Sub() modules.Load(True))
+                      Note("module", UI(Function() modules.LoaderPosition))
                   End Sub)
     End Sub
 
@@ -283,11 +296,15 @@ Public Class TtsmTests
     <Fact>
     Public Sub R2_PlcLoadersAndButtonsWorkOnTheirStandIns()
         Dim r = Child("Loader", TtsmRun.Station({"SN-1001"}))
-        Assert.Equal({"1,0", "1", "1"}, {r("alarms"), r("cycles"), r("status")})
+        Assert.Equal({"1,0", "1", "40000", "1"}, {r("alarms"), r("cycles"), r("cyclesAbove32767"), r("status")})
         Assert.Equal({"Loading... False", "Load", "True"}, {r("loading"), r("sample"), r("acquired")})
         Assert.Equal({"Load", "start Load,end Load,start Unload,end Unload Unload", "False"}, {r("module"), r("moduleMoves"), r("brake")})
         Assert.Matches("^Max Enc Del: \d+$", r("drift"))
         Assert.Equal({"Max Enc Del: n/a", "0"}, {r("driftReset"), r("alarmsAfterShutdown")})
+        ' A blocking load from between the sensors first finds the unload sensor, then loads.
+        Dim station As String = TtsmRun.Station({"SN-1001"})
+        File.WriteAllText(station, File.ReadAllText(station).Replace("Travel=""410 mm"" Position=""0 mm""", "Travel=""410 mm"" Position=""50 mm"""))
+        Assert.Equal("Load", Child("ModuleLoad", station)("module"))
     End Sub
 
     <Fact>
