@@ -10,7 +10,7 @@ Imports VelmeRel.Utility
 Imports Velmerel.StudioControls
 
 ''' <summary>
-''' The camera station started once for the camera-window tests (issue 6): questions are answered
+''' The camera station started once for the camera-window tests: questions are answered
 ''' from Answers (No when absent), and the next modal dialog by the action given to OnNextDialog.
 ''' The camera shows a part of known heights (StepPart).
 ''' </summary>
@@ -186,7 +186,7 @@ Public Class CameraStation
     Implements ICollectionFixture(Of CameraProgram)
 End Class
 
-''' <summary>The camera window's jobs (issue 6) on the camera station: each through the window's own menus, labels and dialogs.</summary>
+''' <summary>The camera window's jobs on the camera station: each through the window's own menus, labels and dialogs.</summary>
 <Collection("Camera station")>
 Public Class CameraWindowTests
 

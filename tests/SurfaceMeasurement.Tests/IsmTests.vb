@@ -8,7 +8,7 @@ Imports VelmeRel.Engine
 Imports Velmerel.StudioControls
 
 ''' <summary>
-''' The ISM station (issue 10) in a process of its own: started as My.Application does, every message
+''' The ISM station in a process of its own: started as My.Application does, every message
 ''' box answered OK, Started run once the camera window shows.
 ''' </summary>
 Public Module IsmRun

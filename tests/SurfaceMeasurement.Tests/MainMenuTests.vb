@@ -9,7 +9,7 @@ Imports VelmeRel.Recipe
 Imports Velmerel.StudioControls
 
 ''' <summary>
-''' The main window's menu jobs (issue 5) on the camera station, each through frmMain's own menu
+''' The main window's menu jobs on the camera station, each through frmMain's own menu
 ''' items and keys. They share the camera-window tests' program (one program per test process).
 ''' </summary>
 Partial Public Class CameraWindowTests

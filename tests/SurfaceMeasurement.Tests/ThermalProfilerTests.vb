@@ -10,7 +10,7 @@ Imports VelmeRel.Utility
 Imports ZedGraph
 
 ''' <summary>
-''' The oven station of the thermal profiler (issue 9): the camera station on the TherMoire_AXP3_500C
+''' The oven station of the thermal profiler: the camera station on the TherMoire_AXP3_500C
 ''' platform (whose profiler acts on thermocouple warnings) with a fast oven, started in an
 ''' application domain of its own (the engine serves one station a domain).
 ''' </summary>
@@ -258,7 +258,7 @@ Public Class ThermalStationCollection
     Implements ICollectionFixture(Of ThermalStation)
 End Class
 
-''' <summary>The thermal profiler's jobs (issue 9), each through the profiler's own menus, labels and dialogs.</summary>
+''' <summary>The thermal profiler's jobs, each through the profiler's own menus, labels and dialogs.</summary>
 <Collection("Thermal station")>
 Public Class ThermalProfilerTests
     Private ReadOnly Station As ThermalStation

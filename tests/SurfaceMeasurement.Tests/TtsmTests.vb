@@ -9,7 +9,7 @@ Imports VelmeRel.PartTracking
 Imports VelmeRel.Utility
 
 ''' <summary>
-''' The TTSM-JS station (issue 11) in a child process. The program's code-reader licence check refuses
+''' The TTSM-JS station in a child process. The program's code-reader licence check refuses
 ''' (the stand-in finds neither the part-tracking dongle nor the code-reader licence), so a run here
 ''' stands in for both and tries what lies behind the check: the station starts as frmMain joins it,
 ''' then the run drives it as a user would.
