@@ -491,9 +491,7 @@ Public Class MimeliaXMCC
 
             mMutex.WaitOne()
             Try
-                If GetResponseOf(1, AxisNumber, "set accel " & value).ReplyFlag = ReplyFlagValue.RJ Then
-                    Throw New Exception("The device rejected: set accel " & value)
-                End If
+                SendSetting(AxisNumber, "set accel " & value)
             Finally
                 mMutex.ReleaseMutex()
             End Try
@@ -521,9 +519,7 @@ Public Class MimeliaXMCC
 
             mMutex.WaitOne()
             Try
-                If GetResponseOf(1, 0, "set accel " & value).ReplyFlag = ReplyFlagValue.RJ Then
-                    Throw New Exception("The device rejected: set accel " & value)
-                End If
+                SendSetting(0, "set accel " & value)
             Finally
                 mMutex.ReleaseMutex()
             End Try
@@ -563,9 +559,7 @@ Public Class MimeliaXMCC
             End If
             mMutex.WaitOne()
             Try
-                If GetResponseOf(1, AxisNumber, "set maxspeed " & value).ReplyFlag = ReplyFlagValue.RJ Then
-                    Throw New Exception("The device rejected: set maxspeed " & value)
-                End If
+                SendSetting(AxisNumber, "set maxspeed " & value)
             Finally
                 mMutex.ReleaseMutex()
             End Try
@@ -593,9 +587,7 @@ Public Class MimeliaXMCC
             End If
             mMutex.WaitOne()
             Try
-                If GetResponseOf(1, 0, "set maxspeed " & value).ReplyFlag = ReplyFlagValue.RJ Then
-                    Throw New Exception("The device rejected: set maxspeed " & value)
-                End If
+                SendSetting(0, "set maxspeed " & value)
             Finally
                 mMutex.ReleaseMutex()
             End Try
@@ -621,9 +613,7 @@ Public Class MimeliaXMCC
             mMutex.WaitOne()
             Try
                 ' The Boolean is sent as 0 or 1.
-                If GetResponseOf(1, AxisNumber, "set driver.dir " & Convert.ToInt32(value)).ReplyFlag = ReplyFlagValue.RJ Then
-                    Throw New Exception("The device rejected: set driver.dir " & Convert.ToInt32(value))
-                End If
+                SendSetting(AxisNumber, "set driver.dir " & Convert.ToInt32(value))
             Finally
                 mMutex.ReleaseMutex()
             End Try
@@ -646,9 +636,7 @@ Public Class MimeliaXMCC
         Set(ByVal value As Boolean)
             mMutex.WaitOne()
             Try
-                If GetResponseOf(1, AxisNumber, "set encoder.dir " & Convert.ToInt32(value)).ReplyFlag = ReplyFlagValue.RJ Then
-                    Throw New Exception("The device rejected: set encoder.dir " & Convert.ToInt32(value))
-                End If
+                SendSetting(AxisNumber, "set encoder.dir " & Convert.ToInt32(value))
             Finally
                 mMutex.ReleaseMutex()
             End Try
@@ -684,9 +672,7 @@ Public Class MimeliaXMCC
             mMutex.WaitOne()
             Try
                 ' No check is made on the value here; the string is sent as given.
-                If GetResponseOf(1, AxisNumber, "set limit.approach.maxspeed " & value).ReplyFlag = ReplyFlagValue.RJ Then
-                    Throw New Exception("The device rejected: set limit.approach.maxspeed " & value)
-                End If
+                SendSetting(AxisNumber, "set limit.approach.maxspeed " & value)
             Finally
                 mMutex.ReleaseMutex()
             End Try
@@ -713,9 +699,7 @@ Public Class MimeliaXMCC
             End If
             mMutex.WaitOne()
             Try
-                If GetResponseOf(1, 0, "set limit.approach.maxspeed " & value).ReplyFlag = ReplyFlagValue.RJ Then
-                    Throw New Exception("The device rejected: set limit.approach.maxspeed " & value)
-                End If
+                SendSetting(0, "set limit.approach.maxspeed " & value)
             Finally
                 mMutex.ReleaseMutex()
             End Try
@@ -743,9 +727,7 @@ Public Class MimeliaXMCC
             mMutex.WaitOne()
             Try
                 ' The enum goes into the string as its number, 1 or 2.
-                If GetResponseOf(1, 0, "set system.access " & value).ReplyFlag = ReplyFlagValue.RJ Then
-                    Throw New Exception("The device rejected: set system.access " & value)
-                End If
+                SendSetting(0, "set system.access " & value)
             Finally
                 mMutex.ReleaseMutex()
             End Try
@@ -1055,6 +1037,15 @@ Public Class MimeliaXMCC
         WarningList.RemoveAt(0)
         Return WarningList
     End Function
+
+    ''' <summary>
+    ''' Sends a set command to device 1 and throws when the device rejects it.
+    ''' </summary>
+    Private Sub SendSetting(ByVal AxisNumber As Integer, ByVal Command As String)
+        If GetResponseOf(1, AxisNumber, Command).ReplyFlag = ReplyFlagValue.RJ Then
+            Throw New Exception("The device rejected: " & Command)
+        End If
+    End Sub
 
     Private Function GetResponseOf(ByVal Command As String) As MimeliaCommandResponse
         Return GetResponseOf(-1, -1, 0, -1, Command)
