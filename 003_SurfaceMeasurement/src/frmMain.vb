@@ -42,6 +42,7 @@ Partial Class frmMain
 
         Dim sOS As String
         Dim sMotherboard As String
+        Dim sModel As String = Nothing
         Dim sProcessor As String
         Dim vVideo As List(Of VelmeRel.Utility.SystemInformation.VideoInfo)
         Dim bVideoError As Boolean
@@ -59,7 +60,8 @@ Partial Class frmMain
         LogFile.info("SurfaceMeasurement", "OS: " & sOS)
 
         Try
-            sMotherboard = VelmeRel.Utility.SystemInformation.MotherboardManufacturer & " " & VelmeRel.Utility.SystemInformation.MotherboardModel
+            sModel = VelmeRel.Utility.SystemInformation.MotherboardModel
+            sMotherboard = VelmeRel.Utility.SystemInformation.MotherboardManufacturer & " " & sModel
             If String.IsNullOrWhiteSpace(sMotherboard) Then sMotherboard = "n/a"
         Catch myEx As Exception
             sMotherboard = "n/a"
@@ -113,11 +115,6 @@ Partial Class frmMain
 
         ' The comparison is exact and case-sensitive, so the serial card check runs only for this
         ' model string.
-        Dim sModel As String = Nothing
-        Try
-            sModel = VelmeRel.Utility.SystemInformation.MotherboardModel
-        Catch myEx As Exception
-        End Try
         If sModel = "IMB-1711" Then
 
             ' Is the SIIG card installed?  (We implement the SIIG serial port as COM10.)
