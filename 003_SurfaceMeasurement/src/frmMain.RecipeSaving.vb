@@ -329,6 +329,17 @@ Partial Public Class frmMain
         If Recipe.AdditionalParameters.ContainsKey("ISM") Then Recipe.AdditionalParameters.Remove("ISM")
         If AnalysisEngine.singleton.Equipment = AnalysisEngine.Equipment_t.iSTRESS_STIFFNESS Or Globals.Singleton.SimulateISM Then
             Recipe.AdditionalParameters.SetValue("ISM", "AutoMode", Globals.Singleton.CurrentIsmSettings.AutoMode.ToString)
+            ' Every quadrant tracking file is removed, matched by its lower-cased name prefix; with
+            ' a die size, the current ones are added again below.
+            ' Remove any existing akx_track files from the list
+            Dim TrackFilesToRemove As List(Of String) = (From x As AKMFile.content_item_t In Recipe.AKMFile.contents
+                                                         Where x.name.ToLower.StartsWith("ismwaferquadrant")
+                                                         Select x.name).ToList
+
+            For Each TrackFile As String In TrackFilesToRemove
+                Recipe.AKMFile.remove(TrackFile)
+            Next
+
             If Globals.Singleton.CurrentIsmSettings.DieSize IsNot Nothing Then
                 Recipe.AdditionalParameters.SetValue("ISM",
                                                      "DieSize",
@@ -336,12 +347,6 @@ Partial Public Class frmMain
                                                      Globals.Singleton.CurrentIsmSettings.DieSize.Value.Height)
                 ' Save AKX tracking settings files
                 Recipe.AdditionalAkxTrack.Clear()
-                Dim StaleTrackFiles As List(Of String) = (From x As AKMFile.content_item_t In Recipe.AKMFile.contents
-                                                          Where x.name.ToLower.StartsWith("ismwaferquadrant")
-                                                          Select x.name).ToList
-                For Each StaleTrackFile As String In StaleTrackFiles
-                    Recipe.AKMFile.remove(StaleTrackFile)
-                Next
                 ' Track files are numbered in enumeration order from 1, as the loader reads them; the
                 ' third file, for example, is stored as "IsmWaferQuadrant3akx_track".
                 Dim i As Integer = 1
@@ -351,17 +356,8 @@ Partial Public Class frmMain
                 Next
 
             Else
-                ' Without a die size, both the key and every quadrant tracking file are removed,
-                ' matched by their lower-cased name prefix.
+                ' Without a die size, the key is removed too.
                 Recipe.AdditionalParameters.RemoveChildKey("ISM", "DieSize")
-                ' Remove any existing akx_track files from the list
-                Dim TrackFilesToRemove As List(Of String) = (From x As AKMFile.content_item_t In Recipe.AKMFile.contents
-                                                             Where x.name.ToLower.StartsWith("ismwaferquadrant")
-                                                             Select x.name).ToList
-
-                For Each TrackFile As String In TrackFilesToRemove
-                    Recipe.AKMFile.remove(TrackFile)
-                Next
 
             End If
             Recipe.AdditionalParameters.SetValue("ISM", "MeasurementConfiguration", Globals.Singleton.CurrentIsmSettings.MeasurementConfiguration.ToString)
