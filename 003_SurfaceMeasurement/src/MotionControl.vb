@@ -225,6 +225,7 @@ Public Class MotionControl
       ' call.
       AddHandler cmbMoveSpeed.SelectionChangeCommitted, AddressOf cmbMoveSpeed_SelectionChangeCommitted
       mMaxTravel = New Single_w_length(50.0!, units.length.millimeter)
+      CheckIfHomed()
     Else
       ' The other drives are polled; the timer is created stopped and starts through Enabled or an
       ' engine ready state. Misumi has no timer, so mTimer stays Nothing.
@@ -275,7 +276,7 @@ Public Class MotionControl
   End Property
 
   ''' <summary>
-  ''' For Misumi, mHomed and the absolute option are left unchanged.
+  ''' The Misumi controller reports an absolute position, so it counts as homed.
   ''' </summary>
   Public Sub CheckIfHomed()
     Select Case mControlSource
@@ -284,7 +285,7 @@ Public Class MotionControl
       Case ControlSourceValue.FringeMotion
         mHomed = DriverMgr.singleton.drv_fringe_motion.homed
       Case ControlSourceValue.Misumi
-        Exit Sub
+        mHomed = True
     End Select
     rbtMoveToAbsolute.Enabled = mHomed
   End Sub
@@ -618,11 +619,11 @@ Public Class MotionControl
         If distance = 0 Then
           Exit Sub
         ElseIf distance > 0 Then
-          ' Direction comes from the text of the far jog button, not from the sign alone. A
-          ' positive distance moves farther only if that text contains "up", and a negative
-          ' distance only if it contains "down"; otherwise the move goes nearer. Renaming the
-          ' buttons through FarMotion therefore changes which way a relative move runs.
-          If FarMotion.ToLower.Contains("up") = True Then
+          ' Direction comes from the text of the far jog button, not from the sign alone: a
+          ' positive distance moves up, so it moves nearer only if that text contains "down", and
+          ' a negative distance moves farther only if it does. A far button that names neither
+          ' direction takes the sign as far (+) or near (-).
+          If FarMotion.ToLower.Contains("down") = False Then
             moveFarther = True
           End If
         Else
@@ -661,10 +662,8 @@ Public Class MotionControl
         If rbtMoveToAbsolute.Checked = True Then
           moveTo = New Single_w_length(nudMoveToAbsolute.Value, mPositionUnit)
         Else
-          ' The required position is read back from the grid cell text, so it carries the
-          ' displayed rounding and is taken in mPositionUnit. For example, a target of 1234.6 mil
-          ' shows as "1235" and the stage moves to 1235 mil.
-          moveTo = New Single_w_length(dgvPosition.Rows(2).Cells("colPosition").Value, mPositionUnit)
+          ' The required position is the target itself, not the rounded text of its grid cell.
+          moveTo = mMeasurementPosition
         End If
         Select Case mControlSource
           Case ControlSourceValue.FringeMotion
@@ -680,7 +679,7 @@ Public Class MotionControl
         End Select
       End If
     Catch ex As Exception
-      'nop
+      MessageBox.Show(ex.Message, "Move", MessageBoxButtons.OK, MessageBoxIcon.Error)
     Finally
       ' Runs after success, failure or the inner early exit, so every AutoMoveStart is paired with
       ' AutoMoveEnd.

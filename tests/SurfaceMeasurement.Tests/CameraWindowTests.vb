@@ -492,6 +492,30 @@ Public Class CameraWindowTests
                    CameraProgram.Press(motion.Control, "Move")
                End Sub)
         P.WaitFor(Function() Math.Abs(stage.abs_pos().val_as(units.length.mil) - 250) < 0.01 AndAlso CStr(grid.Rows(0).Cells(1).Value) = "250")
+        ' In millimetres the required 200 mil shows as "5"; the stage still goes to 200 mil.
+        Dim unit As units.length = P.OnUi(Function() motion.PositionUnit)
+        Try
+            P.OnUi(Sub()
+                       motion.PositionUnit = units.length.millimeter
+                       motion.MeasurementPosition = New Single_w_length(200, units.length.mil)
+                       CameraProgram.Press(motion.Control, "Move")
+                   End Sub)
+            Assert.Equal(200.0F, stage.abs_pos().val_as(units.length.mil), 1)
+        Finally
+            P.OnUi(Sub() motion.PositionUnit = unit)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub H1_MisumiHeightWindowShowsTheAbsolutePositionAndReportsAMoveOutOfTravel()
+        Dim root As String = ProgramRun.NewUserData()
+        Dim engine As String = Path.Combine(root, "Engine.xml")
+        Call <Engine><Equipment>AkroTemp1</Equipment><Device Type="MisumiStage" Port="COM2" Travel="50 mm" Position="20 mm"/></Engine>.Save(engine)
+        Dim results As String = Path.Combine(root, "height.txt")
+        ExitRun.RunChild("CameraRun.MisumiHeight", root, engine, Args:="""" & results & """")
+        Assert.True(File.Exists(results), ExitRun.Output(root))
+        ' Down 10 mm (the far direction) from 20 mm; then up 40 mm, below the bottom of travel.
+        Assert.Equal("30.00,True,Move,30.00", File.ReadAllText(results))
     End Sub
 
     ''' <summary>The annotation named Name on the camera's viewer.</summary>
@@ -594,6 +618,45 @@ Public Module CameraRun
                            Dim opened As Integer
                            ProgramRun.Drive(main, Sub() opened = Open(main, Args(0)),
                                             Sub(failure) File.WriteAllText(Path.Combine(Args(0), "opened.txt"), If(failure Is Nothing, opened.ToString(), failure.ToString())))
+                       End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' H1 on a Misumi stage: a relative move of -10 mm, then of 40 mm. Writes the absolute position shown
+    ''' after the first, whether Move To Absolute is offered, the message boxes of the second and the
+    ''' position then to Args(0).
+    ''' </summary>
+    Public Sub MisumiHeight(Args As String())
+        Dim captions As New ConcurrentQueue(Of String)
+        ProgramRun.Run(Function(caption)
+                           captions.Enqueue(caption)
+                           Return True
+                       End Function,
+                       Sub(main)
+                           Dim seen As String = ""
+                           ProgramRun.Drive(main,
+                                            Sub()
+                                                Dim until As Date = Date.Now.AddSeconds(30)
+                                                Do Until CBool(main.Invoke(Function() Globals.Singleton.MotionControl IsNot Nothing AndAlso Globals.Singleton.MotionControl.Control.Enabled)) OrElse Date.Now > until
+                                                    Thread.Sleep(100)
+                                                Loop
+                                                Dim panel As Control = CType(main.Invoke(Function() Globals.Singleton.MotionControl.Control), Control)
+                                                Dim grid As DataGridView = CType(main.Invoke(Function() CameraProgram.Find(Of DataGridView)(panel).Single()), DataGridView)
+                                                Dim move = Sub(Distance As Integer) main.Invoke(Sub()
+                                                                                                    CameraProgram.Find(Of NumericUpDown)(panel).First().Value = Distance
+                                                                                                    CameraProgram.Press(panel, "Move")
+                                                                                                End Sub)
+                                                move(-10)
+                                                until = Date.Now.AddSeconds(10)
+                                                Do Until main.Invoke(Function() grid.Rows(0).Cells(1).Value).ToString() = "30.00" OrElse Date.Now > until
+                                                    Thread.Sleep(100)
+                                                Loop
+                                                seen = main.Invoke(Function() grid.Rows(0).Cells(1).Value & "," & CameraProgram.Find(Of RadioButton)(panel).Single(Function(r) r.Text = "Move To Absolute").Enabled).ToString()
+                                                captions = New ConcurrentQueue(Of String)
+                                                move(40)
+                                                seen &= "," & String.Join("|", captions) & "," & main.Invoke(Function() grid.Rows(0).Cells(1).Value).ToString()
+                                            End Sub,
+                                            Sub(failure) File.WriteAllText(Args(0), If(failure Is Nothing, seen, failure.ToString())))
                        End Sub)
     End Sub
 
