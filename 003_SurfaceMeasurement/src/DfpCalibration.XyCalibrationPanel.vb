@@ -203,7 +203,8 @@ Partial Public Class DfpCalibration
                 Case Else
                     ' Other drivers move relatively, by the difference from the last requested
                     ' height. For example, going from 100 um to 300 um moves 200 um farther. The
-                    ' final reset to 0 at the end of DoWork brings _stageHeight back to 0.
+                    ' reset to 0 at the end of DoWork, or on cancel or error, brings _stageHeight
+                    ' back to 0.
                     Dim delta As New Single_w_length(Height.val_as(units.length.micron) - _stageHeight.val_as(units.length.micron), units.length.micron)
                     DriverMgr.singleton.drv_part_motion().move_farther(delta, New Single_w_length(30, units.length.mil))
                     _stageHeight = New Single_w_length(Height)
@@ -235,7 +236,8 @@ Partial Public Class DfpCalibration
                 ' measurements "1 of 5" through "5 of 5".
                 Dim numSteps As Integer = mStageHeightsFromNominal.Count + 2 ' begin and end
                 ' Captures skip recipe analysis and use both fringe shift directions until the
-                ' loop finishes. Both settings are restored after the loop.
+                ' loop finishes. Both settings are restored after the loop, and in Finally when a
+                ' cancel or error ends the run.
                 RecipeProcessor.singleton().SkipRecipeAnalysis = True
 
                 DriverMgr.singleton.drv_camera_trigger().global_properties(ICameraTriggerDriver.PropertyName.FringeShift2Direction).set(FringeShift2DirectionEnum.Both)
@@ -369,9 +371,14 @@ Partial Public Class DfpCalibration
                 ReportProgress(bw, p2 & vbCrLf, mStageHeightsFromNominal.Count + 2, numSteps)
             Catch ex As OperationCanceledException
                 e.Cancel = True
+                SetStageHeight(New Single_w_length(0, units.length.micron))
             Catch ex As Exception
                 LogFile.info("SurfaceMeasurement", "XYCalibrationWizardPanel - DoWork - Exception: " & ex.Message & " " & ex.StackTrace)
+                SetStageHeight(New Single_w_length(0, units.length.micron))
                 Throw
+            Finally
+                RecipeProcessor.singleton.SkipRecipeAnalysis = False
+                DriverMgr.singleton.drv_camera_trigger().global_properties(ICameraTriggerDriver.PropertyName.FringeShift2Direction).set(FringeShift2DirectionEnum.DefaultDirection)
             End Try
         End Sub
 

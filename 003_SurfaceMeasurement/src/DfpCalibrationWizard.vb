@@ -237,7 +237,8 @@ Partial Public Class DfpCalibration
 
                 ' Targets are matched by their spacing in millimetres, rounded to one decimal
                 ' place. Spacings of 1.02 and 0.98 both give "1.0", so the first such target wins.
-                Dim index = mXyCalibrationTargets.FindIndex(Function(x) x.CircleSpacing.val_as(units.length.millimeter).ToString("F1") =
+                ' A target without a spacing (a user-defined one) matches none.
+                Dim index = mXyCalibrationTargets.FindIndex(Function(x) x.CircleSpacing IsNot Nothing AndAlso x.CircleSpacing.val_as(units.length.millimeter).ToString("F1") =
                                                             target.CircleSpacing.val_as(units.length.millimeter).ToString("F1"))
 
                 If index < 0 Then Throw New Exception("The specified CalibrationTarget (" & _

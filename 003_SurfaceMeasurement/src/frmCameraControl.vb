@@ -245,6 +245,9 @@ Public Class frmCameraControl
               'It is important to subtract the highest possible future oversampling*Number of Scans delay value, and US2G5050 leg wait time
               '   in order to get the most accurate min/max framerates
               mCameraMaximumAllowableExposureTime = CInt(DriverMgr.singleton.drv_camera_trigger.global_properties(ICameraTriggerDriver.PropertyName.ExposureTime).val) - 11600
+            Case Else
+              ' Equipment not listed gets the camera's full range, a factor of 1.
+              mCameraMaximumAllowableExposureTime = mCameraMaximumExposureTime
           End Select
         Case "aca4112-20um", "aca4112-30um"
           Select Case AnalysisEngine.singleton.Equipment
@@ -254,6 +257,8 @@ Public Class frmCameraControl
               'It is important to subtract the highest possible future oversampling*Number of Scans delay value, and US2G5050 leg wait time
               '   in order to get the most accurate min/max framerates
               mCameraMaximumAllowableExposureTime = CInt(DriverMgr.singleton.drv_camera_trigger.global_properties(ICameraTriggerDriver.PropertyName.ExposureTime).val) - 11600
+            Case Else
+              mCameraMaximumAllowableExposureTime = mCameraMaximumExposureTime
           End Select
         Case Else
           Return 1
@@ -1234,6 +1239,7 @@ Public Class frmCameraControl
   Private Sub Engine_CAMERA_LIVE_ON_Handler(ByVal e As EventNoData)
     grpHighlightPixels.Enabled = True
     grpExposure.Enabled = True
+    If grpExposure2 IsNot Nothing Then grpExposure2.Enabled = True
   End Sub
   Private Sub Engine_CAMERA_LIVE_OFF(ByVal e As EventNoData)
     If Not Visible Then Exit Sub
@@ -1243,6 +1249,7 @@ Public Class frmCameraControl
   Private Sub Engine_CAMERA_LIVE_OFF_Handler(ByVal e As EventNoData)
     grpHighlightPixels.Enabled = False
     grpExposure.Enabled = False
+    If grpExposure2 IsNot Nothing Then grpExposure2.Enabled = False
   End Sub
 
   Private Sub frmCameraControl_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing

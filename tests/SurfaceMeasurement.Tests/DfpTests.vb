@@ -8,7 +8,7 @@ Imports VelmeRel.Recipe
 Imports Velmerel.StudioControls
 
 ''' <summary>
-''' The DFP station (EQUIPMENT_DFP, a data file of a 20 µm bump, the projector's rotary mount on COM5)
+''' The DFP station (EQUIPMENT_DFP, an acA2500-60um camera on a data file of a 20 µm bump, the projector's rotary mount on COM5)
 ''' started once in an application domain of its own, since the engine serves one station a domain.
 ''' Its tests run after the others: the user data folder and the engine settings are named by the
 ''' environment, and the calibration folder is the machine's.
@@ -23,7 +23,7 @@ Public Class DfpStation
     Public Sub New()
         If Directory.Exists(CalibrationFolder) Then Directory.Delete(CalibrationFolder, True)
         Dim engine As String = Path.Combine(Root, "Engine.xml")
-        File.WriteAllText(engine, "<Engine><Equipment>EQUIPMENT_DFP</Equipment><Camera Datafile=""part.akx_disp"" Width=""120"" Height=""90"" Noise=""0""/>" &
+        File.WriteAllText(engine, "<Engine><Equipment>EQUIPMENT_DFP</Equipment><Camera Datafile=""part.akx_disp"" Width=""120"" Height=""90"" Noise=""0"" Model=""acA2500-60um""/>" &
                                   "<Device Type=""MimeliaRotaryStage"" Port=""COM5"" Serial=""4242""/></Engine>")
         File.WriteAllText(ProgramRun.UserFolder(Root) & "\UserConfiguration.xml", "<property_sets><property_set name=""UserConfiguration""><LensControllerConfigurationFile/>" &
                           "<DfpProjectorPositionController>4242</DfpProjectorPositionController><DfpProjectorPositionAbsoluteAngle>40</DfpProjectorPositionAbsoluteAngle></property_set></property_sets>")
@@ -276,6 +276,7 @@ Public Class DfpTests
         Assert.Equal("PAT: 100.0", DfpRun.Item("PAT:").Text)
         Assert.StartsWith("Field Of View (mm): ", DfpRun.Item("Field Of View").Text)
         Assert.Equal("Camera Exposure: 50.0%", DfpRun.Item("Camera Exposure").Text)
+        Assert.Equal(50.0F, CSng(DriverMgr.singleton.drv_camera().global_properties("ShutterSpeed").val))
     End Sub
 
     <Fact>
@@ -390,6 +391,24 @@ Public Class DfpTests
         Station.Run(AddressOf D6XyFails)
     End Sub
     Private Shared Sub D6XyFails()
+        ' A step failing inside the capture loop (the first image set can't be saved) puts the stage
+        ' and the capture settings back.
+        Dim blocker As String = DfpStation.CalibrationFolder & "\Working\XY Calibration Image Set 01.akx_daq"
+        Dim start As Single = DriverMgr.singleton.drv_part_motion().abs_pos().val_as(VelmeRel.Utility.units.length.micron)
+        Try
+            StartWizard()
+            Directory.CreateDirectory(blocker)
+            DfpRun.Press("DFP Calibration", "Next >", 60)
+            DfpRun.WaitFor(Function() WizardButton("< Back").Enabled, 120)
+            Assert.Contains("Error:", DfpRun.OnUi(Function() DfpRun.Controls(DfpRun.Dialog("DFP Calibration")).OfType(Of TextBox)().First(Function(t) t.Multiline).Text))
+            Assert.Equal(VelmeRel.DFP.DLPProjector.FringeShift2DirectionEnum.DefaultDirection.ToString(), DfpRun.Trigger.global_properties(ICameraTriggerDriver.PropertyName.FringeShift2Direction).val)
+            Assert.False(RecipeProcessor.singleton.SkipRecipeAnalysis)
+            Assert.Equal(start, DriverMgr.singleton.drv_part_motion().abs_pos().val_as(VelmeRel.Utility.units.length.micron), 1)
+        Finally
+            If Directory.Exists(blocker) Then Directory.Delete(blocker)
+            CloseWizard()
+        End Try
+
         Dim camera As ICameraDriver = DriverMgr.singleton.drv_camera()
         camera.global_properties("SimulateNoise").set(True)
         camera.global_properties("NoiseMagnitude").set(500.0F)
