@@ -443,6 +443,10 @@ Partial Public Class frmDicCameraConfiguration
     End Sub
 
     Private Sub btnSwapFrontAndBack_Click(sender As Object, e As EventArgs)
+        If MessageBox.Show("Are you sure?", "Confirm Swap Front/Back", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) = DialogResult.No Then
+            Return
+        End If
+
         Dim Configuration As VelmeRel.LensController.LensControllerConfiguration
         Configuration = mAvailableLensConfigurations.Item(cmbLenses.SelectedIndex)
 

@@ -106,7 +106,7 @@ Public Module DicRun
                     Buttons(dialog).Single(Function(x) x.Text = "Swap Front/Back").PerformClick()
                     dialog.LensConfiguration = ring
                     Buttons(dialog).Single(Function(x) x.Text = "Swap Left/Right").PerformClick()
-                    Seen("I4.confirmed") = Captions.Contains("Confirm Swap Left/Right").ToString()
+                    Seen("I4.confirmed") = Captions.Contains("Confirm Swap Front/Back") & "," & Captions.Contains("Confirm Swap Left/Right")
                 End Using
             End If
 
@@ -367,7 +367,7 @@ Public Class DicTests
 
     <Fact>
     Public Sub I4_CameraConfigurationSwapsAndSavesTheLensSet()
-        Assert.Equal("True", Value(Runs.Four, "I4.confirmed"))
+        Assert.Equal("True,True", Value(Runs.Four, "I4.confirmed"))
         Dim serial = Function(File As String, Location As LensControllerProperties.LensLocation) New LensControllerConfiguration(Path.Combine(Runs.Folder, File)).OwnerController(Location).SerialNumber1
         Assert.Equal("B1", serial("fb.akxLensConfiguration", LensControllerProperties.LensLocation.Front))
         Assert.Equal("R1", serial("ring.akxLensConfiguration", LensControllerProperties.LensLocation.Left))
