@@ -659,9 +659,9 @@ Public Class frmSimulationSettings
     End Sub
 
     ''' <summary>
-    ''' Requires mSourceFolder to be set. Exceptions from the enumeration, such as a missing or
-    ''' inaccessible folder, propagate to the caller. Every rescan resets both counters and the
-    ''' shuffle.
+    ''' Requires mSourceFolder to be set. A failed enumeration, such as a missing or inaccessible
+    ''' folder, is reported to the user and leaves the file lists empty. Every rescan resets both
+    ''' counters and the shuffle.
     ''' </summary>
     Private Sub ScanFolderFiles()
         'This routine will locate all files matching the selected filetype and store the filenames
@@ -693,7 +693,12 @@ Public Class frmSimulationSettings
 
         ' ToList forces the whole enumeration to run now on the UI thread, so the counts below are
         ' final.
-        mSourceFolderFiles = System.IO.Directory.EnumerateFiles(mSourceFolder, FilePattern, SearchOption).ToList
+        Try
+            mSourceFolderFiles = System.IO.Directory.EnumerateFiles(mSourceFolder, FilePattern, SearchOption).ToList
+        Catch ex As Exception
+            MessageBox.Show("The folder could not be scanned." + Chr(13) + ex.Message, "Source Folder", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            mSourceFolderFiles = New List(Of String)
+        End Try
         rbtCameraDataFolder.Text = "Source Folder (" & mSourceFolderFiles.Count & ")"
         Panel1.Enabled = True
         tsslStatus.Text = "Cycle Counter: 0, Indexer: 0 / " & mSourceFolderFiles.Count

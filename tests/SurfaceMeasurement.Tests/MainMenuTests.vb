@@ -369,6 +369,10 @@ Partial Public Class CameraWindowTests
             Next
             Assert.Equal({first, second}, used.OrderBy(Function(f) f))
             Assert.Equal(resolution, P.OnUi(Function() DriverMgr.singleton.drv_camera().resolution))
+            ' A folder gone from the disk scans as empty.
+            Directory.Delete(folder, True)
+            P.OnUi(Sub() radio("akx_phase").PerformClick())
+            Assert.Equal("Source Folder (0)", P.OnUi(Function() radio("Source Folder").Text))
         Finally
             P.OnUi(Sub()
                        radio("File").PerformClick()
