@@ -431,7 +431,7 @@ Partial Class frmThermalProfiler
 
                 If Not DriverMgr.singleton.drivers_ready Then
                     MessageBox.Show("Temperature Controller Driver Failed: " & DriverMgr.singleton.drv_temperature_controller().msg)
-                    Exit Sub
+                    Exit Select
                 End If
 
                 For i As Integer = 0 To DriverMgr.singleton.drv_temperature_controller.power_out_names.Count - 1

@@ -181,9 +181,9 @@ Partial Public Class frmThermalProfiler
 	Private Sub ThermalProfiler_ERROR_Handler(ByVal e As EventProfileError)
 		Dim ErrMsg = e.Msg
 		Dim CloseApp As Boolean
-		' Any message containing "com", in any case, is treated as fatal. End stops the process
-		' immediately, without running form closing events.
-		If ErrMsg.ToLower.Contains("com") Then
+		' A communication error, one that names a COM port or says "communicat...", in any case, is
+		' treated as fatal. End stops the process immediately, without running form closing events.
+		If System.Text.RegularExpressions.Regex.IsMatch(ErrMsg, "\bCOM\d|communicat", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
 			' Removing "_" turns enum names such as _5950A into the plain model number.
 			ErrMsg += Environment.NewLine & Environment.NewLine & "Thermal Profiler and Surface Measurement will now close. Power cycle the " & AnalysisEngine.singleton.BasePlatform.ToString.Replace("_", String.Empty) & " before restarting the software."
 			CloseApp = True
