@@ -50,7 +50,8 @@ Public Class PowerManagement
 
     ''' <summary>
     ''' Query only reports. Configure writes the target value wherever a setting differs, then reads
-    ''' it back. Configure without administrator rights throws before any WMI or power query runs.
+    ''' it back, and finally sets the active scheme again so the written values take effect.
+    ''' Configure without administrator rights throws before any WMI or power query runs.
     ''' Only AC values of the active scheme are read or written; DC values are left as they are.
     ''' </summary>
     Public Shared Function PowerSettings(Action As ActionValue) As PowerSettingsInfo
@@ -293,6 +294,12 @@ Public Class PowerManagement
             End Select
         End If
 
+        If Action = PowerManagement.ActionValue.Configure Then PowerSetActiveScheme(IntPtr.Zero, activeSchemeGuid)
+
         Return returnValue
+    End Function
+
+    <Runtime.InteropServices.DllImport("powrprof.dll")>
+    Private Shared Function PowerSetActiveScheme(UserRootPowerKey As IntPtr, ByRef SchemeGuid As Guid) As UInteger
     End Function
 End Class
