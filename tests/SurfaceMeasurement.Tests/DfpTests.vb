@@ -328,6 +328,11 @@ Public Class DfpTests
         Return DfpRun.Measure(AddressOf DfpRun.Item("Acquire").PerformClick).Single().Value.val_as(VelmeRel.Utility.units.length.micron())
     End Function
 
+    ''' <summary>The text of the wizard's event log.</summary>
+    Private Shared Function EventLog() As String
+        Return DfpRun.OnUi(Function() DfpRun.Controls(DfpRun.Dialog("DFP Calibration")).OfType(Of TextBox)().First(Function(t) t.Multiline).Text)
+    End Function
+
     Private Shared Function WizardButton(Text As String) As Button
         Return DfpRun.Controls(DfpRun.Dialog("DFP Calibration")).OfType(Of Button)().First(Function(b) b.Text = Text)
     End Function
@@ -400,7 +405,7 @@ Public Class DfpTests
             Directory.CreateDirectory(blocker)
             DfpRun.Press("DFP Calibration", "Next >", 60)
             DfpRun.WaitFor(Function() WizardButton("< Back").Enabled, 120)
-            Assert.Contains("Error:", DfpRun.OnUi(Function() DfpRun.Controls(DfpRun.Dialog("DFP Calibration")).OfType(Of TextBox)().First(Function(t) t.Multiline).Text))
+            Assert.Contains("Error:", EventLog())
             Assert.Equal(VelmeRel.DFP.DLPProjector.FringeShift2DirectionEnum.DefaultDirection.ToString(), DfpRun.Trigger.global_properties(ICameraTriggerDriver.PropertyName.FringeShift2Direction).val)
             Assert.False(RecipeProcessor.singleton.SkipRecipeAnalysis)
             Assert.Equal(start, DriverMgr.singleton.drv_part_motion().abs_pos().val_as(VelmeRel.Utility.units.length.micron), 1)
@@ -417,7 +422,7 @@ Public Class DfpTests
             DfpRun.Press("DFP Calibration", "Next >", 60)
             DfpRun.WaitFor(Function() WizardButton("< Back").Enabled, 120)
             Assert.False(DfpRun.OnUi(Function() WizardButton("Next >").Enabled))
-            Assert.Contains("Error: XY calibration failed", DfpRun.OnUi(Function() DfpRun.Controls(DfpRun.Dialog("DFP Calibration")).OfType(Of TextBox)().First(Function(t) t.Multiline).Text))
+            Assert.Contains("Error: XY calibration failed", EventLog())
         Finally
             camera.global_properties("SimulateNoise").set(False)
             CloseWizard()
